@@ -825,7 +825,7 @@ Public MustInherit Class DisplayRect
         End Get
     End Property
 
-    Default Public ReadOnly Property UsedAsDefault(ByVal forWichOrientation As Integer) As Boolean
+    Public ReadOnly Property UsedAsDefault(ByVal forWichOrientation As Integer) As Boolean
         Get
             ' Index 0 is landscape and 1 is portrait. Any other index throws, because the
             ' arrays have two elements.
@@ -858,6 +858,42 @@ Public MustInherit Class DisplayRect
         End Set
         Get
             Return m_DisplayRect
+        End Get
+    End Property
+
+    'The current rect under the name the rect classes and the program use: the same value as Rect
+    Public Property DisplayRect() As Rectangle
+        Set(ByVal value As Rectangle)
+            Me.Rect = value
+        End Set
+        Get
+            Return m_DisplayRect
+        End Get
+    End Property
+
+    'The unzoomed on-screen rect, as the text rects name it
+    Protected Property m_OnScreenRectangle() As Rectangle
+        Set(ByVal value As Rectangle)
+            Me.Rect = value
+        End Set
+        Get
+            Return m_DisplayRect
+        End Get
+    End Property
+
+    'The current rect in the panel's unrotated frame, mapped by the effective display rotation as the export maps rects
+    Public ReadOnly Property UnrotatedRect() As Rectangle
+        Get
+            Select Case g_EffectiveDisplayRotation
+                Case StandardRotations._90deg
+                    Return New Rectangle(m_DisplayRect.Top, DisplayResolutionX - m_DisplayRect.Right, m_DisplayRect.Height, m_DisplayRect.Width)
+                Case StandardRotations._180deg
+                    Return New Rectangle(DisplayResolutionX - m_DisplayRect.Right, DisplayResolutionY - m_DisplayRect.Bottom, m_DisplayRect.Width, m_DisplayRect.Height)
+                Case StandardRotations._270deg
+                    Return New Rectangle(DisplayResolutionY - m_DisplayRect.Bottom, m_DisplayRect.Left, m_DisplayRect.Height, m_DisplayRect.Width)
+                Case Else
+                    Return m_DisplayRect
+            End Select
         End Get
     End Property
 

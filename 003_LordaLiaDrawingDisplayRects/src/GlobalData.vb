@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports LordaLia.Forms.User_Forms
 
 #Region ":GlobalData:"
 Module GlobalData

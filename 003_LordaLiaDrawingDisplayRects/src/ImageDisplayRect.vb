@@ -169,7 +169,7 @@ Public MustInherit Class ImageDisplayRect
         MyBase.New(testForIntersect, parentScreenName, testForProximity)
     End Sub
 
-    Default Public ReadOnly Property DefaultImage(ByVal forWichOrientation As Integer, ByVal imageIndex As Integer) As String
+    Public ReadOnly Property DefaultImage(ByVal forWichOrientation As Integer, ByVal imageIndex As Integer) As String
         Get
             ' Orientation 0 selects the horizontal defaults, and any other value selects the
             ' vertical ones. Each list has two entries.

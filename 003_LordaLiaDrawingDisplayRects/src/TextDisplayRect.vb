@@ -87,7 +87,7 @@ Partial Public MustInherit Class TextDisplayRect
         MyBase.New(testForIntersect, parentScreenName, testForProximity)
     End Sub
 
-    Default Public Overridable Property PreviewText(ByVal Index As Integer) As String
+    Public Overridable Property PreviewText(ByVal Index As Integer) As String
         Get
             ' Index must be within 0 to PreviewTextCount - 1.
             Return m_PreviewText(Index)
@@ -1030,6 +1030,76 @@ Partial Public MustInherit Class TextDisplayRect
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Reads back what Save writes. Any failure ends the method silently, and settings already
+    ''' applied stay.
+    ''' </summary>
+    Private Sub ApplyLoadedParams(ByVal params As System.Collections.Specialized.NameValueCollection)
+        Try
+            Dim nPar As Integer, i As Integer, key As String
+            Dim l As Integer, t As Integer, r As Integer, b As Integer
+
+            If m_bExportUsed Then
+                Me.Used = CBool(params("Used"))
+            End If
+
+            ' As in ImageDisplayRect: the collection holds key names on entry and their values on
+            ' exit, in the same order.
+            If Me.m_AdditionalEsportableInfo IsNot Nothing Then
+                nPar = m_AdditionalEsportableInfo.Count
+                For i = 1 To nPar
+                    key = CStr(m_AdditionalEsportableInfo(i))
+                    m_AdditionalEsportableInfo.Add(params(key))
+                Next i
+                For i = 1 To nPar
+                    m_AdditionalEsportableInfo.Remove(1)
+                Next i
+            End If
+
+            m_IndexOfWrappingDisplayParameter = -1
+            m_PreventAutoSize = True
+            Try
+                If (params("FieldPositionInGrid") IsNot Nothing) Then
+                    m_IndexOfWrappingDisplayParameter = CInt(params("FieldPositionInGrid"))
+                End If
+            Catch ex As Exception
+                m_IndexOfWrappingDisplayParameter = -1
+            End Try
+            Try
+                If (params("PreventAutoSize") IsNot Nothing) Then
+                    m_PreventAutoSize = CBool(params("PreventAutoSize"))
+                End If
+            Catch ex As Exception
+                m_PreventAutoSize = True
+            End Try
+
+            Me.FontStyle = Utilities.Utilities.MakeFont(params("FontStyle"), params("FontStyleExt"))
+            Me.FontColor = New SolidBrush(Color.FromArgb(CInt(params("FontColor"))))
+            Me.TextAlignment = CType([Enum].Parse(GetType(TextAlignments), params("TextAlign")), TextAlignments)
+            Me.UseGradient = CBool(params("Gradient"))
+            Me.UseShadow = CBool(params("Shadow"))
+            Me.Scrolling = CType([Enum].Parse(GetType(ScrollingTypes), params("Scrolling")), ScrollingTypes)
+
+            If m_bExportDisplayRect Then
+                l = CInt(params("DisplayRect.Left"))
+                t = CInt(params("DisplayRect.Top"))
+                r = CInt(params("DisplayRect.Right"))
+                b = CInt(params("DisplayRect.Bottom"))
+                Me.m_OnScreenRectangle = New Rectangle(l, t, r - l, b - t)
+            End If
+
+            If m_bExportPreviewText Then
+                For i = 0 To Math.Min(Me.PreviewTextCount, m_strImageDescriptors.Length) - 1
+                    If params(m_strImageDescriptors(i)) IsNot Nothing Then
+                        Me.PreviewText(i) = params(m_strImageDescriptors(i)).Replace("{CrLf}", vbCrLf)
+                    End If
+                Next
+            End If
+        Catch
+            Exit Sub
+        End Try
+    End Sub
+
     Public ReadOnly Property DefaultFontStyle(ByVal forWichOrientation As Integer) As Font
         Get
             Return m_DefaultFontStyle(forWichOrientation)
@@ -1116,7 +1186,7 @@ Partial Public MustInherit Class TextDisplayRect
                 ' Each preview text is stored under its descriptor name on one line, with CRLF
                 ' written as "{CrLf}". m_strImageDescriptors needs at least PreviewTextCount
                 ' entries.
-                f.WriteLine(Me.m_strImageDescriptors(i) + "=" + Me(i).Replace(vbCrLf, "{CrLf}"))
+                f.WriteLine(Me.m_strImageDescriptors(i) + "=" + Me.PreviewText(i).Replace(vbCrLf, "{CrLf}"))
             Next
         End If
 

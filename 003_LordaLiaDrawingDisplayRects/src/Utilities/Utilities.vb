@@ -1012,7 +1012,7 @@ Namespace Utilities
         Try
           Dim tmp As Bitmap
 
-          tmp = CType(Image.FromFile(path), Bitmap)
+          tmp = CType(System.Drawing.Image.FromFile(path), Bitmap)
 
           img = New Bitmap(CType(tmp, Image))
 
@@ -1097,7 +1097,7 @@ Namespace Utilities
 
         If bmpInfoHeader.biBitCount = 8 Then
           f.Close()
-          tmpbmp = CType(Image.FromFile(path), Bitmap)
+          tmpbmp = CType(System.Drawing.Image.FromFile(path), Bitmap)
           bmp = New Bitmap(CType(tmpbmp, Image))
           tmpbmp.Dispose()
 
@@ -1404,6 +1404,28 @@ Namespace Utilities
       End Using
 
       Return res
+    End Function
+
+    ''' <summary>
+    ''' Measures the tight box of the drawn text, without the padding that Graphics.MeasureString adds
+    ''' </summary>
+    ''' <param name="marginX">Receives the horizontal offset of that box from the DrawString origin</param>
+    ''' <param name="marginY">Receives the vertical offset of that box from the DrawString origin</param>
+    ''' <returns>The size of the box</returns>
+    ''' <remarks>Callers draw at -marginX, -marginY to put the text at the top left of their rect</remarks>
+    Public Function MeasureString(ByVal g As Graphics, ByVal text As String, ByVal font As Font, ByRef marginX As Single, ByRef marginY As Single) As SizeF
+      Using sf As StringFormat = CType(StringFormat.GenericDefault.Clone(), StringFormat)
+        If GlobalData.g_DisableFontFallback Then
+          sf.FormatFlags = sf.FormatFlags Or StringFormatFlags.NoFontFallback
+        End If
+        sf.SetMeasurableCharacterRanges(New CharacterRange() {New CharacterRange(0, text.Length)})
+        Dim regions As Region() = g.MeasureCharacterRanges(text, font, New RectangleF(0, 0, 100000, 100000), sf)
+        Dim r As RectangleF = regions(0).GetBounds(g)
+        regions(0).Dispose()
+        marginX = r.Left
+        marginY = r.Top
+        Return r.Size
+      End Using
     End Function
 
     ''' <summary>
