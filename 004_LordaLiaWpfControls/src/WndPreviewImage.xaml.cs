@@ -200,6 +200,12 @@ namespace LordaLia.Wpf.Controls
       this.Opacity = opacity;
     }
 
+    private void Window_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
+    {
+      if (VisibleChanged != null)
+        VisibleChanged(sender, System.EventArgs.Empty);
+    }
+
     private void Window_Closing(object sender, System.ComponentModel.CancelEventArgs e)
     {
       // The CancelEventArgs is passed on, so a handler can set Cancel to keep the window open.
