@@ -542,7 +542,7 @@ namespace TFTDisplayEditor_7_inches
                         // emergency screen, gets the general limits.
                         if (Properties.Settings.Default.Resolution == "TFT28P")
                         {
-                            if (obj.ItemName == DisplayItem.LG_TEXTCAB)
+                            if (obj.ItemName == DisplayItem.LiftDir)
                             {
                                 obj.Limits = Devices.TFT28.LiftDirLimits;
                             }
@@ -740,7 +740,7 @@ namespace TFTDisplayEditor_7_inches
                 }
             }
         }
-        public TextDisplayRect.TextAlignments DefaultLiftStateMessageTextAlignment { get { return TextDisplayRect.TextAlignments.Center_UL; } }
+        public TextDisplayRect.TextAlignments DefaultLiftStateMessageTextAlignment { get { return TextDisplayRect.TextAlignments.Center; } }
 
         /// <summary>
         /// Gives the floor text pixel height: 180 on "TFT28P" and 230 for every other resolution.
@@ -774,7 +774,7 @@ namespace TFTDisplayEditor_7_inches
                 }
             }
         }
-        public TextDisplayRect.TextAlignments DefaultFloorTextAlignment { get { return TextDisplayRect.TextAlignments.Center_UL; } }
+        public TextDisplayRect.TextAlignments DefaultFloorTextAlignment { get { return TextDisplayRect.TextAlignments.Center; } }
         public string DefaultFloorText { get { return "36"; } }
         /// <summary>
         /// Only the "TFT28P" branch returns a new SolidBrush. The others return shared Brushes
@@ -805,7 +805,7 @@ namespace TFTDisplayEditor_7_inches
         public float DefaultFloorDescriptionFontSize { get { return 24; } }
         public Font DefaultFloorDescriptionFont { get { return new Font("Arial", DefaultFloorDescriptionFontSize, FontStyle.Bold, GraphicsUnit.Pixel); } }
         public Brush DefaultFloorDescriptionFontColor { get { return Brushes.Blue; } }
-        public TextDisplayRect.TextAlignments DefaultFloorDescriptionTextAlignment { get { return TextDisplayRect.TextAlignments.Center_UL; } }
+        public TextDisplayRect.TextAlignments DefaultFloorDescriptionTextAlignment { get { return TextDisplayRect.TextAlignments.Center; } }
         public string DefaultFloorDescriptionText { get { return "[DESCRIPTION]"; } }
 
         public float DefaultSerialNumFontSize { get { return 10; } }

@@ -11,7 +11,6 @@ using System.Windows.Media;
 using System.Drawing;
 using LordaLia.Drawing.DisplayRects;
 
-using DrDisplayRectangle = LordaLia.Drawing.DisplayRects.DisplayRectangle;
 using LocLanguages = LordaLia.Wpf.Controls.Localization.Languages;
 using LordaLia.Wpf.Controls;
 using LordaLia.Wpf.Controls.Localization;
@@ -124,7 +123,7 @@ namespace TFTDisplayEditor_7_inches
             get { if (Global.AppMainWindow != null && Global.AppMainWindow.groupMainScreen != null && Global.AppMainWindow.groupMainScreen.Mode != null)
                         return Global.AppMainWindow.groupMainScreen.Mode.LCDRotation;
 
-                        return StandardRotations.Rotate0;
+                        return StandardRotations._0deg;
             }
         }//CurrentDisplayRotation
 
@@ -134,7 +133,7 @@ namespace TFTDisplayEditor_7_inches
         public static bool IsDisplayVertical
         {
             get {
-                           if (Global.CurrentDisplayRotation == StandardRotations.Rotate90 || Global.CurrentDisplayRotation ==StandardRotations.Rotate270)
+                           if (Global.CurrentDisplayRotation == StandardRotations._90deg || Global.CurrentDisplayRotation ==StandardRotations._270deg)
                                return true;
                            return false;
                 }
@@ -233,7 +232,7 @@ namespace TFTDisplayEditor_7_inches
         /// </summary>
         public static string DefaultProjectPath(string forWichTargetDevice, StandardRotations wichRotation)
         {
-            if (wichRotation == StandardRotations.Rotate90 || wichRotation == StandardRotations.Rotate270)
+            if (wichRotation == StandardRotations._90deg || wichRotation == StandardRotations._270deg)
                 return DefaultProjectPath(forWichTargetDevice, DisplayMode.VERTICAL);
             else
                 return DefaultProjectPath(forWichTargetDevice, DisplayMode.HORIZONTAL);
@@ -300,7 +299,7 @@ namespace TFTDisplayEditor_7_inches
             wndLang.Width = 538;
             wndLang.Height = 152;
 
-            wndLang.Init(Global.StringsManagerObject, new LocLanguages[] { LocLanguages.EN, LocLanguages.IT, LocLanguages.FR, LocLanguages.DE, LocLanguages.RU, LocLanguages.ES, LocLanguages.CZ, LocLanguages.PT });
+            wndLang.Init(Global.StringsManagerObject, new LocLanguages[] { LocLanguages.En, LocLanguages.It, LocLanguages.Fr, LocLanguages.De, LocLanguages.Ru, LocLanguages.Es, LocLanguages.Cz, LocLanguages.Pt });
             Properties.Settings.Default.Language = wndLang.ChooseLanguage(Properties.Settings.Default.Language, Global.AppMainWindow);
         }//ShowSelectLanguage
 
@@ -489,8 +488,8 @@ namespace TFTDisplayEditor_7_inches
                 {
                     // Rotations 0 and 180 use the landscape bitmap, while 90 and 270 use the "90"
                     // variant.
-                    return (CurrentDisplayRotation == StandardRotations.Rotate0 ||
-                           CurrentDisplayRotation ==StandardRotations.Rotate180) ? "sfondodefaultblu.bmp" : "sfondodefaultblu90.bmp";
+                    return (CurrentDisplayRotation == StandardRotations._0deg ||
+                           CurrentDisplayRotation ==StandardRotations._180deg) ? "sfondodefaultblu.bmp" : "sfondodefaultblu90.bmp";
                 }
                 else
                     return ""; //Bacground is not used in TFT7, 13th July 2018
@@ -1204,13 +1203,13 @@ namespace TFTDisplayEditor_7_inches
         public static void RotateDisplayRes(StandardRotations rotation)
         {
             //Rotate-up everything
-            if (rotation == LordaLia.Drawing.DisplayRects.StandardRotations.Rotate90 || rotation == LordaLia.Drawing.DisplayRects.StandardRotations.Rotate270)
+            if (rotation == LordaLia.Drawing.DisplayRects.StandardRotations._90deg || rotation == LordaLia.Drawing.DisplayRects.StandardRotations._270deg)
             {
                 //switcdh between vertical and horizontal resolution
                 Global.m_TargetDisplayResolution.Width = DISPLAY_SIZE_H;
                 Global.m_TargetDisplayResolution.Height = DISPLAY_SIZE_W;
             }
-            else if (rotation == LordaLia.Drawing.DisplayRects.StandardRotations.Rotate0 || rotation == LordaLia.Drawing.DisplayRects.StandardRotations.Rotate180)
+            else if (rotation == LordaLia.Drawing.DisplayRects.StandardRotations._0deg || rotation == LordaLia.Drawing.DisplayRects.StandardRotations._180deg)
             {
                 //Set default horizontal resolution
                 Global.m_TargetDisplayResolution.Width = DISPLAY_SIZE_W;
@@ -1507,7 +1506,7 @@ namespace TFTDisplayEditor_7_inches
 
                 // A null string manager is passed because no strings are loaded yet at this point.
                 // EN is preselected.
-                wndLang.Init(null, new LocLanguages[] { LocLanguages.EN, LocLanguages.IT, LocLanguages.FR, LocLanguages.DE, LocLanguages.RU, LocLanguages.ES, LocLanguages.CZ, LocLanguages.PT });
+                wndLang.Init(null, new LocLanguages[] { LocLanguages.En, LocLanguages.It, LocLanguages.Fr, LocLanguages.De, LocLanguages.Ru, LocLanguages.Es, LocLanguages.Cz, LocLanguages.Pt });
                 Properties.Settings.Default.Language = wndLang.ChooseLanguage("EN", Application.Current.MainWindow);
             }
 

@@ -15,10 +15,8 @@ using System.Windows.Threading;
 using System.Windows.Interop;
 
 using Microsoft.Win32;
-using Microsoft.Windows.Controls;
 
 using LordaLia.Drawing;
-using LordaLia.Drawing.Fonts;
 using LordaLia.Drawing.DisplayRects;
 using LordaLia.Wpf.Controls;
 using ICSharpCode.SharpZipLib.Tar;
@@ -28,7 +26,6 @@ using TFTDisplayEditor_7_inches.Properties;
 using TFTDisplayEditor_7_inches.DisplayRects;
 using TFTDisplayEditor_7_inches.DisplayRects.Image;
 using TFTDisplayEditor_7_inches.Devices;
-using TFTDisplayEditor_7_inches.Utilities;
 using System.Windows.Markup;
 
 
@@ -40,7 +37,7 @@ namespace TFTDisplayEditor_7_inches
     /// <summary>
     /// Logica di interazione per MainWindow.xaml
     /// </summary>
-    public partial class MainWindow : Window, IComponentConnector, IStyleConnector
+    public partial class MainWindow : Window
     {
         #region Main Window Methods
 
@@ -76,7 +73,7 @@ namespace TFTDisplayEditor_7_inches
             }
 	    }
 
-        void _AdjustServiceMessagesColumnWidth(Microsoft.Windows.Controls.DataGridColumn column, System.Windows.Controls.MenuItem relatedToggleButton, ref int currHeaderIndex)
+        void _AdjustServiceMessagesColumnWidth(System.Windows.Controls.DataGridColumn column, System.Windows.Controls.MenuItem relatedToggleButton, ref int currHeaderIndex)
         {
             if (relatedToggleButton.IsChecked && currHeaderIndex < gridServiceMessagesColumnHeaders.ColumnDefinitions.Count)
             {
@@ -93,6 +90,14 @@ namespace TFTDisplayEditor_7_inches
 
         int FillComboDrives()
         {
+            // The project numbers of the export: index 0 is the unnumbered project (sys, Project.ssd),
+            // index N gives sysN, ProjectN.ssd, ...
+            if (cboExpProjNum.Items.Count == 0)
+            {
+                for (int i = 0; i < 10; i++) cboExpProjNum.Items.Add(i.ToString());
+                cboExpProjNum.SelectedIndex = 0;
+            }
+
             if (!cboDrives.IsEnabled) return cboDrives.SelectedIndex; // allora non riempo la combo Drives e ritorno subito...
 
             DriveInfo[] drivesList = DriveInfo.GetDrives();
@@ -674,6 +679,8 @@ namespace TFTDisplayEditor_7_inches
 
         private void cboDrives_DropDownOpened(object sender, System.EventArgs e)
         {
+	        // Drives plugged in since the last fill are listed now.
+	        cboDrives.SelectedIndex = FillComboDrives();
 	        m_PreviousDriveIndex = cboDrives.SelectedIndex;
         }
 

@@ -1,7 +1,5 @@
-using Aum7_protocol_generator;
 using Microsoft;
 using Microsoft.Win32;
-using Microsoft.Windows.Controls;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
@@ -21,19 +19,8 @@ using System.Windows;
 using System.Windows.Controls;
 using TFTDisplayEditor_7_inches.DisplayRects;
 using TFTDisplayEditor_7_inches.Properties;
-using LordaLia.ConfigurationManager;
-using LordaLia.CSVProcessing;
 using LordaLia.Drawing.DisplayRects;
-using LordaLia.Drawing.DisplayRects.DrawingObjects;
-using LordaLia.Drawing.DisplayRects.Resources;
-using LordaLia.Lang;
 using LordaLia.Wpf.Controls;
-using LordaLia.Wpf.Controls.AircraftStatusBar;
-using LordaLia.Wpf.Controls.DialogWindows;
-using LordaLia.Wpf.Controls.Media3D;
-using LordaLia.Wpf.Controls.WheelMenu;
-using LordaLia.Wpf.Resources;
-using LordaLia.XmlLanguageSettings;
 using VerticalAlignment = System.Windows.VerticalAlignment;
 
 namespace TFTDisplayEditor_7_inches
@@ -51,16 +38,16 @@ namespace TFTDisplayEditor_7_inches
 		private void BackupCurrentView()
 		{
 			// Prevent backup if is a newly created DLS.
-			if (this.Title == "TFT 7'' Display Editor" || this.Title == "TFT 7'' Display Editor (*)")
+			if (this.Title == Global.AppTitle || this.Title == string.Format("{0}  (*)", Global.AppTitle))
 			{
 				return; // Nothing to save actually.
 			}
 
-			// CW0 and CW180 share the "_0deg" tag, and CW90 and CW270 share "_90deg". Two
+			// _0deg and _180deg share the "_0deg" tag, and _90deg and _270deg share "_90deg". Two
 			// rotations with the same aspect therefore share one backup file per style. Because
 			// the tag already starts with an underscore, the name has a double underscore, e.g.
 			// "temp__0deg_" followed by the style.
-			var providedTag = groupMainScreen.Mode.LCDRotation == StandardRotations.CW0 || groupMainScreen.Mode.LCDRotation == StandardRotations.CW180 ? "_0deg" : "_90deg";
+			var providedTag = groupMainScreen.Mode.LCDRotation == StandardRotations._0deg || groupMainScreen.Mode.LCDRotation == StandardRotations._180deg ? "_0deg" : "_90deg";
 			string tFileName = string.Format("temp_{0}_{1}.ssd", providedTag, groupMainScreen.Mode.ID_Style);
 
 			// Any failure while saving is swallowed, so the rotation change goes ahead without a
@@ -83,12 +70,12 @@ namespace TFTDisplayEditor_7_inches
 		private void RestorePreviousView()
 		{
 			// Prevent restore if is a newly created DLS.
-			if (this.Title == "TFT 7'' Display Editor" || this.Title == "TFT 7'' Display Editor (*)")
+			if (this.Title == Global.AppTitle || this.Title == string.Format("{0}  (*)", Global.AppTitle))
 			{
 				return; // Nothing to load actually.
 			}
 
-			var providedTag = groupMainScreen.Mode.LCDRotation == StandardRotations.CW0 || groupMainScreen.Mode.LCDRotation == StandardRotations.CW180 ? "_0deg" : "_90deg";
+			var providedTag = groupMainScreen.Mode.LCDRotation == StandardRotations._0deg || groupMainScreen.Mode.LCDRotation == StandardRotations._180deg ? "_0deg" : "_90deg";
 			string tFileName = string.Format("temp_{0}_{1}.ssd", providedTag, groupMainScreen.Mode.ID_Style);
 
 			try
@@ -114,7 +101,7 @@ namespace TFTDisplayEditor_7_inches
 		{
 			// This uses the requested rotation, not the current one, so a caller can check for a
 			// backup of the target orientation before switching to it.
-			var providedTag = desiredRotation == StandardRotations.CW0 || desiredRotation == StandardRotations.CW180 ? "_0deg" : "_90deg";
+			var providedTag = desiredRotation == StandardRotations._0deg || desiredRotation == StandardRotations._180deg ? "_0deg" : "_90deg";
 			string tFileName = string.Format("temp_{0}_{1}.ssd", providedTag, groupMainScreen.Mode.ID_Style);
 
 			return File.Exists(tFileName);
@@ -129,25 +116,25 @@ namespace TFTDisplayEditor_7_inches
 			string[] backupFilesList = new string[]
 			{
 				// 0°, 90°, 180°, 270°.
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW0, LAYOUT_STYLE.Style0),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW90, LAYOUT_STYLE.Style0),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW180, LAYOUT_STYLE.Style0),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW270, LAYOUT_STYLE.Style0),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._0deg, LAYOUT_STYLE.Style0),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._90deg, LAYOUT_STYLE.Style0),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._180deg, LAYOUT_STYLE.Style0),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._270deg, LAYOUT_STYLE.Style0),
 
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW0, LAYOUT_STYLE.Style1),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW90, LAYOUT_STYLE.Style1),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW180, LAYOUT_STYLE.Style1),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW270, LAYOUT_STYLE.Style1),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._0deg, LAYOUT_STYLE.Style1),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._90deg, LAYOUT_STYLE.Style1),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._180deg, LAYOUT_STYLE.Style1),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._270deg, LAYOUT_STYLE.Style1),
 
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW0, LAYOUT_STYLE.Style2),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW90, LAYOUT_STYLE.Style2),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW180, LAYOUT_STYLE.Style2),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW270, LAYOUT_STYLE.Style2),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._0deg, LAYOUT_STYLE.Style2),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._90deg, LAYOUT_STYLE.Style2),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._180deg, LAYOUT_STYLE.Style2),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._270deg, LAYOUT_STYLE.Style2),
 
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW0, LAYOUT_STYLE.Style3),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW90, LAYOUT_STYLE.Style3),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW180, LAYOUT_STYLE.Style3),
-				string.Format("temp_{0}_{1}.ssd", StandardRotations.CW270, LAYOUT_STYLE.Style3)
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._0deg, LAYOUT_STYLE.Style3),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._90deg, LAYOUT_STYLE.Style3),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._180deg, LAYOUT_STYLE.Style3),
+				string.Format("temp_{0}_{1}.ssd", StandardRotations._270deg, LAYOUT_STYLE.Style3)
 			};
 
 			foreach (string tFileName in backupFilesList)
@@ -178,22 +165,22 @@ namespace TFTDisplayEditor_7_inches
 			// were.
 			switch (groupMainScreen.Mode.LCDRotation)
 			{
-				case StandardRotations.CW0:
+				case StandardRotations._0deg:
 					imgChangeDisplayRotation.Source = imgDeg0Style0.Source;
 					txbChangeDisplayRotation.Text = string.Format("{0}: {1}", Global.Strings("LCDPL"), "0°");
 					break;
 
-				case StandardRotations.CW90:
+				case StandardRotations._90deg:
 					imgChangeDisplayRotation.Source = imgDeg90Style0.Source;
 					txbChangeDisplayRotation.Text = string.Format("{0}: {1}", Global.Strings("LCDPL"), "90°");
 					break;
 
-				case StandardRotations.CW180:
+				case StandardRotations._180deg:
 					imgChangeDisplayRotation.Source = imgDeg180Style0.Source;
 					txbChangeDisplayRotation.Text = string.Format("{0}: {1}", Global.Strings("LCDPL"), "180°");
 					break;
 
-				case StandardRotations.CW270:
+				case StandardRotations._270deg:
 					imgChangeDisplayRotation.Source = imgDeg270Style0.Source;
 					txbChangeDisplayRotation.Text = string.Format("{0}: {1}", Global.Strings("LCDPL"), "270°");
 					break;

@@ -9,17 +9,14 @@ using Microsoft.Win32;
 using System.ComponentModel;
 using System.Net.NetworkInformation;
 using System.Windows.Interop;
-using Microsoft.Windows.Controls;
 using System.Windows.Media.Animation;
 using System.Runtime.CompilerServices;
 using System.Windows.Threading;
-using Aumpus;
 
 using LordaLia.Drawing.DisplayRects;
 using LordaLia.Wpf.Controls;
 using System.Security.Cryptography;
 
-using LordaLia.Audio;
 
 namespace TFTDisplayEditor_7_inches
 {
@@ -157,7 +154,7 @@ namespace TFTDisplayEditor_7_inches
 			// When the rotation is not held, the display goes back to portrait before the picture
 			// is resized, so the resize and the group setup that follow use portrait dimensions.
 			if (!holdCurrentDisplayRotation)
-				Global.RotateDisplayRes(StandardRotations.Portrait);
+				Global.RotateDisplayRes(StandardRotations._0deg);
 
 			_ResizeMainPicture();
 			InitMainScreenGroup();
@@ -165,8 +162,8 @@ namespace TFTDisplayEditor_7_inches
 
 			// Both orientations are loaded with the flag set to true, so the reset project holds
 			// defaults for portrait and landscape whichever rotation is shown afterwards.
-			LoadDefaultProject(Properties.Settings.Default.Resolution, StandardRotations.Portrait, true);	// Load Default project (Portrait)
-			LoadDefaultProject(Properties.Settings.Default.Resolution, StandardRotations.Landscape, true);  // Load Default project (Landscape)
+			LoadDefaultProject(Properties.Settings.Default.Resolution, StandardRotations._0deg, true);	// Load Default project (Portrait)
+			LoadDefaultProject(Properties.Settings.Default.Resolution, StandardRotations._90deg, true);  // Load Default project (Landscape)
 			m_ProjectFullPath = "";
 		}
 

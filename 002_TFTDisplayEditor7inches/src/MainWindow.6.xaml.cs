@@ -9,17 +9,13 @@ using System.Windows.Forms;
 using TFTDisplayEditor_7_inches.DisplayRects;
 using LordaLia.Drawing.DisplayRects;
 using System.Drawing;
-using Aumplib_10b3;
 using System.Drawing.Imaging;
 using Xceed.Wpf.Toolkit;
 using Microsoft.Win32;
-using Xceed.Wpf.Toolkit.PropertyGrid.Editors;
 using System.Windows.Interop;
 using System.Windows.Media;
 using System.Xml.Serialization;
 using System.Windows.Threading;
-using TFTDisplayEditor_7_inches.Image_Manipulation;
-using LordaLia.Audio;
 using ICSharpCode.SharpZipLib.Zip;
 using System.Windows.Forms.Integration;
 
@@ -100,7 +96,7 @@ namespace TFTDisplayEditor_7_inches
 
 			System.Drawing.Size messageSize = textRect.GetTextMetrics43Inches(
 				ref gr,
-				StandardRotations.Rot0,
+				StandardRotations._0deg,
 				ref marginX,
 				ref marginY,
 				ref fontHeight,
@@ -125,7 +121,7 @@ namespace TFTDisplayEditor_7_inches
 				// text is wider than the rect.
 				leftRelToRect = (int)Math.Round(0.5 * (textRect.ViewWidth - messageWidth));
 			}
-			else if (textRect.TextAlignment == TextDisplayRect.TextAlignments.RightAlign)   // Text must be Right aligned
+			else if (textRect.TextAlignment == TextDisplayRect.TextAlignments.Right)   // Text must be Right aligned
 			{
 				// With the same numbers, 200 - 123 = 77. Left alignment keeps 0.
 				leftRelToRect = textRect.ViewWidth - messageWidth;

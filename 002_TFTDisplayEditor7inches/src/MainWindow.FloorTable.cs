@@ -12,18 +12,17 @@ using System.Drawing;
 using LordaLia.Drawing.DisplayRects;
 using LordaLia.Wpf.Controls;
 
-using Aumplib_10;
 
-using DataGrid = Microsoft.Windows.Controls.DataGrid;
-using DataGridRow = Microsoft.Windows.Controls.DataGridRow;
-using DataGridCell = Microsoft.Windows.Controls.DataGridCell;
-using DataGridColumn = Microsoft.Windows.Controls.DataGridColumn;
-using DataGridRowEventArgs = Microsoft.Windows.Controls.DataGridRowEventArgs;
-using DataGridRowDetailsEventArgs = Microsoft.Windows.Controls.DataGridRowDetailsEventArgs;
-using SelectedCellsChangedEventArgs = Microsoft.Windows.Controls.SelectedCellsChangedEventArgs;
-using DataGridBeginningEditEventArgs = Microsoft.Windows.Controls.DataGridBeginningEditEventArgs;
-using DataGridCellEditEndingEventArgs = Microsoft.Windows.Controls.DataGridCellEditEndingEventArgs;
-using DataGridRowEditEndingEventArgs = Microsoft.Windows.Controls.DataGridRowEditEndingEventArgs;
+using DataGrid = System.Windows.Controls.DataGrid;
+using DataGridRow = System.Windows.Controls.DataGridRow;
+using DataGridCell = System.Windows.Controls.DataGridCell;
+using DataGridColumn = System.Windows.Controls.DataGridColumn;
+using DataGridRowEventArgs = System.Windows.Controls.DataGridRowEventArgs;
+using DataGridRowDetailsEventArgs = System.Windows.Controls.DataGridRowDetailsEventArgs;
+using SelectedCellsChangedEventArgs = System.Windows.Controls.SelectedCellsChangedEventArgs;
+using DataGridBeginningEditEventArgs = System.Windows.Controls.DataGridBeginningEditEventArgs;
+using DataGridCellEditEndingEventArgs = System.Windows.Controls.DataGridCellEditEndingEventArgs;
+using DataGridRowEditEndingEventArgs = System.Windows.Controls.DataGridRowEditEndingEventArgs;
 
 namespace TFTDisplayEditor_7_inches
 {
@@ -242,15 +241,15 @@ namespace TFTDisplayEditor_7_inches
             {
                 m_wndPreview = new WndPreviewImage(Global.TargetDisplayResolution.Width,
                     Global.TargetDisplayResolution.Height,
-                    !(rotation == StandardRotations.Rotate90 ||
-                    rotation == StandardRotations.Rotate270));
+                    !(rotation == StandardRotations._90deg ||
+                    rotation == StandardRotations._270deg));
             }
             else
             {
                 m_wndPreview = new WndPreviewImage(Global.TargetDisplayResolution.Width,
                         Global.TargetDisplayResolution.Height,
-                        (rotation == StandardRotations.Rotate90 ||
-                        rotation == StandardRotations.Rotate270));
+                        (rotation == StandardRotations._90deg ||
+                        rotation == StandardRotations._270deg));
             }
 
             m_wndPreview.WindowStartupLocation = WindowStartupLocation.Manual;
@@ -426,14 +425,14 @@ namespace TFTDisplayEditor_7_inches
         {
             try
             {
-                Rectangle newRect = groupMainScreen.AdjustFloorRectToTextAndFont(item, DisplayItem.FloorDescription);
+                Rectangle newRect = groupMainScreen.AdjustFloorRectToTextAndFont(item, DisplayItem.FloorDecriptionMessage);
 
                 if (Properties.Settings.Default.Resolution == "TFT70P")
-                    groupEmergencyScreen.AdjustFloorRectToTextAndFont(item, DisplayItem.FloorDescription);
+                    groupEmergencyScreen.AdjustFloorRectToTextAndFont(item, DisplayItem.FloorDecriptionMessage);
 
                 Global.AppMainWindow.UndoRedoBackupAction(item,
                     new PreviewTextAndRect((int)(item.RelatedGridRow.GetIndex()), item.FloorDescriptionBackupped, newRect),
-                    DisplayItem.FloorDescription);
+                    DisplayItem.FloorDecriptionMessage);
             }
             catch { }
         }

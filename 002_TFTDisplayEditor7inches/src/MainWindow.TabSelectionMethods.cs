@@ -216,7 +216,7 @@ namespace TFTDisplayEditor_7_inches
 			}
 
 
-			TextDisplayRect textRect = m_SelectedScreen.SelectedRect as TextDisplayRect;
+			textRect = m_SelectedScreen.SelectedRect as TextDisplayRect;
 
 			double R255 = Math.Abs(255 - textRect.FontColor.Color.R);
 			double G255 = Math.Abs(255 - textRect.FontColor.Color.G);
@@ -228,7 +228,7 @@ namespace TFTDisplayEditor_7_inches
 			// dark.
 			bool isHighIntensityColor = ( R255 + G255 + B255 > 30 );
 
-			var textBox = new
+			textBox = new
                System.Windows.Controls.TextBox()
                {
                     Text = textRect.get_PreviewText ( textRect.SelectedText ),
@@ -266,11 +266,11 @@ namespace TFTDisplayEditor_7_inches
 				Child = textBox
 			};
 
-			Graphics gr = m_SelectedScreen.Graphics;
+			gr = m_SelectedScreen.Graphics;
 			float marginX = 0, marginY = 0, fontHeight = 0;
 			
 			var messageSize = textRect.GetTextMetrics43Inches ( ref gr,
-				                                               StandardRotations._0,
+				                                               StandardRotations._0deg,
 				                                               ref marginX,
 				                                               ref marginY,
 				                                               ref fontHeight );
@@ -343,7 +343,7 @@ namespace TFTDisplayEditor_7_inches
 			// as the initial layout.
 			textBox.TextChanged += ( tbox, args ) =>
 			{
-				messageSize = textRect.GetTextMetrics43Inches ( ref gr, StandardRotations._0,
+				messageSize = textRect.GetTextMetrics43Inches ( ref gr, StandardRotations._0deg,
 				                                               ref marginX, ref marginY, ref fontHeight, textBox.Text );
 				messageWidth = messageSize.Width + 3;
 				if ( messageWidth > Global.TargetDisplayResolution.Width ) messageWidth = Global.TargetDisplayResolution.Width;
@@ -371,8 +371,41 @@ namespace TFTDisplayEditor_7_inches
 			textBox.VerticalScrollBarVisibility = System.Windows.Controls.ScrollBarVisibility.Disabled;
 		}
 
+		/// <summary>
+		/// The arrow keys move the selected rect by one pixel, as a drag of the mouse would.
+		/// </summary>
 		private void picImage_KeyDown( object sender, System.Windows.Input.KeyEventArgs e )
 		{
+			if ( m_bLoadingProject || m_SelectedScreen == null || m_SelectedScreen.SelectedRect == null ) return;
+			if ( m_SelectedScreen.SelectedRect is TFTDisplayEditor_7_inches.DisplayRects.Image.BackgroundImageDisplayRect ) return;
+
+			int dx = 0, dy = 0;
+			switch ( e.Key )
+			{
+				case Key.Left: dx = -1; break;
+				case Key.Right: dx = 1; break;
+				case Key.Up: dy = -1; break;
+				case Key.Down: dy = 1; break;
+				default: return;
+			}
+
+			DisplayRect rect = m_SelectedScreen.SelectedRect;
+			Rectangle backupRect = rect.ViewRect;
+			rect.BeginRectOperationFromView ( RectOperationsFromView.Move );
+			rect.MouseOffset = new System.Drawing.Point ( rect.ViewLeft, rect.ViewTop );
+			rect.MoveFromView ( new System.Drawing.Point ( rect.ViewLeft + (int)( dx * Global.ViewZoom ), rect.ViewTop + (int)( dy * Global.ViewZoom ) ) );
+			rect.Overlaps ();
+			rect.EndRectOperationFromView ();
+
+			if ( rect.ViewRect != backupRect )
+			{
+				m_SelectedScreen.RefreshSelectedRectGridItems ( true, false );
+				UndoRedoBackupAction( m_SelectedScreen.SelectedParameterFromRect, backupRect );
+				SomeDocumentValueChanged( m_SelectedScreen.SelectedParameterFromRect );
+				if ( btnStartAnimation.IsEnabled ) m_SelectedScreen.DrawDisplay ();
+				else m_SelectedScreen.DrawDisplayWithout ( m_SelectedScreen.AnimatingRect );
+			}
+			e.Handled = true;
 		}
 
 		#endregion
@@ -414,39 +447,39 @@ namespace TFTDisplayEditor_7_inches
 				m_SelectedScreen.SelectedRect.MouseOffset = e.Location;
 				if ( m_bOnBorder.Horizontal == BorderHor.None && m_bOnBorder.Vertical == BorderVer.None )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.None );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.Move );
 				}
 				else if ( m_bOnBorder.Horizontal == BorderHor.Left && m_bOnBorder.Vertical == BorderVer.Top )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeTopLeft );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeLeftTop );
 				}
 				else if ( m_bOnBorder.Horizontal == BorderHor.Left && m_bOnBorder.Vertical == BorderVer.Bottom )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeBottomLeft );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeLeftBottom );
 				}
 				else if ( m_bOnBorder.Horizontal == BorderHor.Right && m_bOnBorder.Vertical == BorderVer.Top )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeTopRight );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeRightTop );
 				}
 				else if ( m_bOnBorder.Horizontal == BorderHor.Right && m_bOnBorder.Vertical == BorderVer.Bottom )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeBottomRight );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeRightBottom );
 				}
 				else if ( m_bOnBorder.Horizontal == BorderHor.Left )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeLeft );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeLeft );
 				}
 				else if ( m_bOnBorder.Horizontal == BorderHor.Right )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeRight );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeRight );
 				}
 				else if ( m_bOnBorder.Vertical == BorderVer.Top )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeTop );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeTop );
 				}
 				else if ( m_bOnBorder.Vertical == BorderVer.Bottom )
 				{
-					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.ResizeBottom );
+					m_SelectedScreen.SelectedRect.BeginRectOperationFromView ( RectOperationsFromView.SizeBottom );
 				}
 				m_SelectedScreen.DrawDisplayWithout ( m_SelectedScreen.SelectedRect );
 			}
@@ -459,39 +492,39 @@ namespace TFTDisplayEditor_7_inches
 					rect.MouseOffset = e.Location;
 					if ( m_bOnBorder.Horizontal == BorderHor.None && m_bOnBorder.Vertical == BorderVer.None )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.None );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.Move );
 					}
 					else if ( m_bOnBorder.Horizontal == BorderHor.Left && m_bOnBorder.Vertical == BorderVer.Top )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeTopLeft );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeLeftTop );
 					}
 					else if ( m_bOnBorder.Horizontal == BorderHor.Left && m_bOnBorder.Vertical == BorderVer.Bottom )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeBottomLeft );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeLeftBottom );
 					}
 					else if ( m_bOnBorder.Horizontal == BorderHor.Right && m_bOnBorder.Vertical == BorderVer.Top )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeTopRight );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeRightTop );
 					}
 					else if ( m_bOnBorder.Horizontal == BorderHor.Right && m_bOnBorder.Vertical == BorderVer.Bottom )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeBottomRight );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeRightBottom );
 					}
 					else if ( m_bOnBorder.Horizontal == BorderHor.Left )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeLeft );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeLeft );
 					}
 					else if ( m_bOnBorder.Horizontal == BorderHor.Right )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeRight );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeRight );
 					}
 					else if ( m_bOnBorder.Vertical == BorderVer.Top )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeTop );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeTop );
 					}
 					else if ( m_bOnBorder.Vertical == BorderVer.Bottom )
 					{
-						rect.BeginRectOperationFromView ( RectOperationsFromView.ResizeBottom );
+						rect.BeginRectOperationFromView ( RectOperationsFromView.SizeBottom );
 					}
 				}
 				m_SelectedScreen.DrawDisplayWithout ( curGroup.ChildrenAsRects );

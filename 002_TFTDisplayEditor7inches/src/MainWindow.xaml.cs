@@ -26,7 +26,6 @@ using LordaLia.Wpf.Controls;
 using TFTDisplayEditor_7_inches.DisplayRects.Image;
 using TFTDisplayEditor_7_inches.Properties;
 
-using LordaLia.Audio;
 using LordaLia.Drawing.DisplayRects;
 
 using ICSharpCode.SharpZipLib;
@@ -626,7 +625,7 @@ namespace TFTDisplayEditor_7_inches {
                 return;
 
             // Check if rotation is the same
-            if (groupMainScreen.Mode.LCDRotation == StandardRotations.Deg0)
+            if (groupMainScreen.Mode.LCDRotation == StandardRotations._0deg)
                 return;
 
             // Backup rotation type
@@ -637,11 +636,11 @@ namespace TFTDisplayEditor_7_inches {
                 BackupCurrentView();
 
             // Switch to a fresh rotated display settings
-            Global.RotateDisplayRes(StandardRotations.Deg0);
+            Global.RotateDisplayRes(StandardRotations._0deg);
             _ResizeMainPicture();
 
             // Change rotation type of display area
-            groupMainScreen.Mode.LCDRotation = StandardRotations.Deg0;
+            groupMainScreen.Mode.LCDRotation = StandardRotations._0deg;
             groupMainScreen.SetDefaultRects(0);
             groupMainScreen.SetDefaultOptionsH();
 
@@ -654,7 +653,7 @@ namespace TFTDisplayEditor_7_inches {
             SyncOptionsImage();
 
             // Do this before forcing a DataGrid refresh: recalculate all rects DX, DY values
-            if (sender != null && IsThereBackupForView(StandardRotations.Deg0))
+            if (sender != null && IsThereBackupForView(StandardRotations._0deg))
                 RestorePreviousView();
 
             // Redraw the current display
@@ -681,7 +680,7 @@ namespace TFTDisplayEditor_7_inches {
                 return;
 
             // Check if rotation is the same
-            if (groupMainScreen.Mode.LCDRotation == StandardRotations.Deg90)
+            if (groupMainScreen.Mode.LCDRotation == StandardRotations._90deg)
                 return;
 
             // Backup rotation type
@@ -692,11 +691,11 @@ namespace TFTDisplayEditor_7_inches {
                 BackupCurrentView();
 
             // Switch to a fresh rotated display settings
-            Global.RotateDisplayRes(StandardRotations.Deg90);
+            Global.RotateDisplayRes(StandardRotations._90deg);
             _ResizeMainPicture();
 
             // Change rotation type of display area
-            groupMainScreen.Mode.LCDRotation = StandardRotations.Deg90;
+            groupMainScreen.Mode.LCDRotation = StandardRotations._90deg;
             groupMainScreen.SetDefaultRects(1);
             groupMainScreen.SetDefaultOptionsV();
 
@@ -709,7 +708,7 @@ namespace TFTDisplayEditor_7_inches {
             SyncOptionsImage();
 
             // Do this before forcing a DataGrid refresh: recalculate all rects DX, DY values
-            if (sender != null && IsThereBackupForView(StandardRotations.Deg90))
+            if (sender != null && IsThereBackupForView(StandardRotations._90deg))
                 RestorePreviousView();
 
             // Redraw the current display
@@ -735,7 +734,7 @@ namespace TFTDisplayEditor_7_inches {
                 return;
 
             // Check if rotation is the same
-            if (groupMainScreen.Mode.LCDRotation == StandardRotations.Deg180)
+            if (groupMainScreen.Mode.LCDRotation == StandardRotations._180deg)
                 return;
 
             // Backup rotation type
@@ -746,11 +745,11 @@ namespace TFTDisplayEditor_7_inches {
                 BackupCurrentView();
 
             // Switch to a fresh rotated display settings
-            Global.RotateDisplayRes(StandardRotations.Deg180);
+            Global.RotateDisplayRes(StandardRotations._180deg);
             _ResizeMainPicture();
 
             // Change rotation type of display area
-            groupMainScreen.Mode.LCDRotation = StandardRotations.Deg180;
+            groupMainScreen.Mode.LCDRotation = StandardRotations._180deg;
             groupMainScreen.SetDefaultRects(0);
             groupMainScreen.SetDefaultOptionsH();
 
@@ -763,7 +762,7 @@ namespace TFTDisplayEditor_7_inches {
             SyncOptionsImage();
 
             // Do this before forcing a DataGrid refresh: recalculate all rects DX, DY values
-            if (sender != null && IsThereBackupForView(StandardRotations.Deg180))
+            if (sender != null && IsThereBackupForView(StandardRotations._180deg))
                 RestorePreviousView();
 
             // Redraw the current display
@@ -789,7 +788,7 @@ namespace TFTDisplayEditor_7_inches {
                 return;
 
             // Check if rotation is the same
-            if (groupMainScreen.Mode.LCDRotation == StandardRotations.Deg270)
+            if (groupMainScreen.Mode.LCDRotation == StandardRotations._270deg)
                 return;
 
             // Backup rotation type
@@ -800,11 +799,11 @@ namespace TFTDisplayEditor_7_inches {
                 BackupCurrentView();
 
             // Switch to a fresh rotated display settings
-            Global.RotateDisplayRes(StandardRotations.Deg270);
+            Global.RotateDisplayRes(StandardRotations._270deg);
             _ResizeMainPicture();
 
             // Change rotation type of display area
-            groupMainScreen.Mode.LCDRotation = StandardRotations.Deg270;
+            groupMainScreen.Mode.LCDRotation = StandardRotations._270deg;
             groupMainScreen.SetDefaultRects(1);
             groupMainScreen.SetDefaultOptionsV();
 
@@ -817,7 +816,7 @@ namespace TFTDisplayEditor_7_inches {
             SyncOptionsImage();
 
             // Do this before forcing a DataGrid refresh: recalculate all rects DX, DY values
-            if (sender != null && IsThereBackupForView(StandardRotations.Deg270))
+            if (sender != null && IsThereBackupForView(StandardRotations._270deg))
                 RestorePreviousView();
 
             // Redraw the current display
@@ -856,7 +855,7 @@ namespace TFTDisplayEditor_7_inches {
                 (m_SelectedScreen.AnimatingRect as AnimatedImageDisplayRect).StartAnimation();
                 msecs = (m_SelectedScreen.AnimatingRect as AnimatedImageDisplayRect).AnimationSpeed;
             }
-            else if (m_SelectedScreen.AnimatingRect is TextDisplayRect && (m_SelectedScreen.AnimatingRect as TextDisplayRect).Scrolling != TextDisplayRect.ScrollingTypes.NoScrolling) {
+            else if (m_SelectedScreen.AnimatingRect is TextDisplayRect && (m_SelectedScreen.AnimatingRect as TextDisplayRect).Scrolling != TextDisplayRect.ScrollingTypes.None) {
                 (m_SelectedScreen.AnimatingRect as TextDisplayRect).StartScrollingAnimation();
                 msecs = (m_SelectedScreen.AnimatingRect as TextDisplayRect).ScrollingSpeed;
             }

@@ -9,7 +9,6 @@ using System.Windows.Input;
 using System.Windows.Media;
 using System.Windows.Threading;
 
-using LordaLia.Drawing.Extensions;
 
 using System.Drawing;
 
@@ -17,7 +16,6 @@ using TFTDisplayEditor_7_inches.DisplayRects.Image;
 
 using LordaLia.Drawing.DisplayRects;
 using LordaLia.Wpf.Controls;
-using TFTDisplayEditor_7_inches.Helpers.Extensions;
 
 namespace TFTDisplayEditor_7_inches
 {
@@ -60,7 +58,7 @@ namespace TFTDisplayEditor_7_inches
 
                     // Only the background item triggers au() after its image is reset. Failures
                     // there are swallowed so the reset of the other properties is not interrupted.
-                    if (par.RelatedDisplayRect.ItemName == DisplayItem.Background)
+                    if (par.RelatedDisplayRect.ItemName == DisplayItem.UserBackground)
                         try
                         {
                             au();
@@ -243,7 +241,7 @@ namespace TFTDisplayEditor_7_inches
                 {
                     if (Properties.Settings.Default.Resolution != "TFT28P")
                         rect.Limits = limits;
-                    else if (rect.ItemName != DisplayItem.TDD08Keypad)
+                    else if (rect.ItemName != DisplayItem.LiftDir)
                         rect.Limits = limits;
                     else
                         rect.Limits = Devices.TFT28.LiftDirLimits;
@@ -515,7 +513,7 @@ namespace TFTDisplayEditor_7_inches
 
             // Column 2 is the value column. The edit begins on that cell, and its TextBox, if one
             // is created, gets the focus with all its text selected.
-            par.RelatedGrid.CurrentCell = new Microsoft.Windows.Controls.DataGridCellInfo(par.RelatedGrid.Items[par.RelatedGridRow.GetIndex()], par.RelatedGrid.Columns[2]);
+            par.RelatedGrid.CurrentCell = new System.Windows.Controls.DataGridCellInfo(par.RelatedGrid.Items[par.RelatedGridRow.GetIndex()], par.RelatedGrid.Columns[2]);
             par.RelatedGrid.BeginEdit();
             TextBox text = par.RelatedGrid.GetCell(par.RelatedGridRow, 2).GetVisualChild<TextBox>();
             if (text != null)
@@ -565,7 +563,7 @@ namespace TFTDisplayEditor_7_inches
             try
             {
                 TargetDisplayParameter  par = modifiedParam.Parent.Details.First(p => p.PropertyName == TargetDisplayParameter.PropertyNames.UseGradient);
-                if ((modifiedParam.RelatedDisplayRect as TextDisplayRect).Scrolling != TextDisplayRect.ScrollingTypes.NoScrolling)
+                if ((modifiedParam.RelatedDisplayRect as TextDisplayRect).Scrolling != TextDisplayRect.ScrollingTypes.None)
                 {
                     par.Value = false.ToString();
                     par.IsReadOnly = true;
@@ -583,7 +581,7 @@ namespace TFTDisplayEditor_7_inches
             try
             {
                 TargetDisplayParameter  par = modifiedParam.Parent.Details.First(p => p.PropertyName == TargetDisplayParameter.PropertyNames.UseShadow);
-                if ((modifiedParam.RelatedDisplayRect as TextDisplayRect).Scrolling != TextDisplayRect.ScrollingTypes.NoScrolling)
+                if ((modifiedParam.RelatedDisplayRect as TextDisplayRect).Scrolling != TextDisplayRect.ScrollingTypes.None)
                 {
                     par.Value = false.ToString();
                     par.IsReadOnly = true;
@@ -678,7 +676,7 @@ namespace TFTDisplayEditor_7_inches
                 par.Value = "true";
                 par.RelatedGrid.CommitEdit();
                 // Enabling the playlist layer resyncs the playlist buttons.
-                if (par.RelatedDisplayRect.ItemName == DisplayItem.PlaylistLayer)
+                if (par.RelatedDisplayRect.ItemName == DisplayItem.PlayList)
                     m_Parent.SynchPlaylistControlButtons();
             }
             DrawDisplay();
@@ -703,7 +701,7 @@ namespace TFTDisplayEditor_7_inches
                 par.Value = "false";
                 par.RelatedGrid.CommitEdit();
                 // Disabling the playlist layer stops playback and disables the start button.
-                if (par.RelatedDisplayRect.ItemName == DisplayItem.PlaylistLayer)
+                if (par.RelatedDisplayRect.ItemName == DisplayItem.PlayList)
                 {
                     Global.AppMainWindow.btnStopPlayList_Click(null, null);
                     Global.AppMainWindow.btnStartPlayList.IsEnabled = false;

@@ -1,4 +1,3 @@
-using CommUtils;
 using Microsoft.Win32;
 using System;
 using System.Collections.Generic;
@@ -29,20 +28,20 @@ namespace TFTDisplayEditor_7_inches
             DisplayRects.Text.GenericText genTxt = null;
 
 
-            if (type == LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMsg)
+            if (type == LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMessage)
             {
                 // The multi-text constructors read texts.Length, so texts must not be null for
                 // LiftStateMsg and WeedayMsg; the later "Messages" sub-tree also sizes itself from
                 // texts.Length.
-                genTxt = new DisplayRects.Text.GenericMultiText(LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMsg, fileSectionHeader, imageDescriptor, m_fileSectionPrefix, "LiftStateMsg", IDX.LiftStateMsg_Used, false, texts.Length, isUsed, this.ScreenName);
+                genTxt = new DisplayRects.Text.GenericMultiText(LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMessage, fileSectionHeader, imageDescriptor, m_fileSectionPrefix, "LiftStateMsg", IDX.LiftStateMsg_Used, false, texts.Length, isUsed, this.ScreenName);
             }
-            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.WeedayMsg)
+            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.WeekMessage)
             {
-                genTxt = new DisplayRects.Text.GenericMultiText(LordaLia.Drawing.DisplayRects.DisplayItem.WeedayMsg, fileSectionHeader, imageDescriptor, m_fileSectionPrefix, "WeekDayMsg", IDX.Unused, false, texts.Length, isUsed, this.ScreenName);
+                genTxt = new DisplayRects.Text.GenericMultiText(LordaLia.Drawing.DisplayRects.DisplayItem.WeekMessage, fileSectionHeader, imageDescriptor, m_fileSectionPrefix, "WeekDayMsg", IDX.Unused, false, texts.Length, isUsed, this.ScreenName);
             }
-            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.DateText)
+            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.DateMessage)
             {
-                genTxt = new DisplayRects.Text.DateMsg(LordaLia.Drawing.DisplayRects.DisplayItem.DateText, IDX.DateText_Used, false, isUsed, this.ScreenName, m_fileSectionPrefix);
+                genTxt = new DisplayRects.Text.DateMsg(LordaLia.Drawing.DisplayRects.DisplayItem.DateMessage, IDX.DateText_Used, false, isUsed, this.ScreenName, m_fileSectionPrefix);
                 DisplayRects.Text.DateMsg dateItem = genTxt as DisplayRects.Text.DateMsg;
                 // TFT43P starts with date style 7 and TFT70P with style 3, which match the eight
                 // and four style choices offered further down for each resolution. Anglo-Saxon
@@ -72,9 +71,9 @@ namespace TFTDisplayEditor_7_inches
                 dateItem.SampleDate = DateTime.Now;
                 dateItem.SelectedText = 0;
             }
-            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.TimeText)
+            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.TimeMessage)
             {
-                genTxt = new DisplayRects.Text.TimeMsg(LordaLia.Drawing.DisplayRects.DisplayItem.TimeText, m_fileSectionPrefix, IDX.TimeText_Used, false, isUsed, this.ScreenName);
+                genTxt = new DisplayRects.Text.TimeMsg(LordaLia.Drawing.DisplayRects.DisplayItem.TimeMessage, m_fileSectionPrefix, IDX.TimeText_Used, false, isUsed, this.ScreenName);
             }
             else
             {
@@ -87,7 +86,7 @@ namespace TFTDisplayEditor_7_inches
             genTxt.FontColor = (System.Drawing.SolidBrush)fontColor;
             genTxt.TextAlignment = textAlignment;
             genTxt.TransparentColor = "[0,0,0]";
-            if (genTxt.ItemName != LordaLia.Drawing.DisplayRects.DisplayItem.DateText)
+            if (genTxt.ItemName != LordaLia.Drawing.DisplayRects.DisplayItem.DateMessage)
             {
                 // DateText is skipped because its PreviewTextCount was already set to 1 in the
                 // DateText branch; a null texts gives a count of 1 here.
@@ -101,7 +100,7 @@ namespace TFTDisplayEditor_7_inches
             }
 
             // The weekday message selects today's entry; every other item shows its first text.
-            if (type != LordaLia.Drawing.DisplayRects.DisplayItem.WeedayMsg)
+            if (type != LordaLia.Drawing.DisplayRects.DisplayItem.WeekMessage)
                 genTxt.SelectedText = 0;
             else
             {
@@ -111,7 +110,7 @@ namespace TFTDisplayEditor_7_inches
                 // e.g. on a Wednesday index 3 is shown.
                 tmpGenText.SelectedText = (int)DateTime.Today.DayOfWeek;
             }
-            if (TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P" && type == LordaLia.Drawing.DisplayRects.DisplayItem.Floormsg)
+            if (TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P" && type == LordaLia.Drawing.DisplayRects.DisplayItem.FloorMessage)
             {
                 // On TFT43P a floor message has no area cap; with UnlockFloorMessageLimits set,
                 // its limits start at -800,-800, so it may sit partly off screen. Every other case
@@ -140,7 +139,7 @@ namespace TFTDisplayEditor_7_inches
             group3SubParams.Add(new TargetDisplayParameter(IDScreen: -1, PropertyName: "Height", IsParentGroup: false, IsMsg: false, PropName: TargetDisplayParameter.PropertyNames.Height, PropType: TargetDisplayParameter.PropertyTypes.Text, IsHeader: false, DispRect: genTxt, FilledMultiFields: null, FillFieldsGroup: null));
             group3Params.Add(new TargetDisplayParameter(-1, "COORDS", false, false, TargetDisplayParameter.PropertyNames.Coordinates, TargetDisplayParameter.PropertyTypes.Text, true, genTxt, group3SubParams, null));
 
-            if (type == LordaLia.Drawing.DisplayRects.DisplayItem.DateText)
+            if (type == LordaLia.Drawing.DisplayRects.DisplayItem.DateMessage)
             {
                 if (TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P")
                 {
@@ -191,7 +190,7 @@ namespace TFTDisplayEditor_7_inches
             group3Params.Add(new TargetDisplayParameter(IDScreen: -1, PropertyName: "TextAlignment", IsParentGroup: false, IsMsg: false, PropName: TargetDisplayParameter.PropertyNames.TextAlignment,
                 PropType: TargetDisplayParameter.PropertyTypes.Combo, IsHeader: false, DispRect: genTxt, FilledMultiFields: null, FillFieldsGroup: null, MemberValues: new string[] { "Left", "Center", "Right" }));
 
-            if (type == LordaLia.Drawing.DisplayRects.DisplayItem.DateText)
+            if (type == LordaLia.Drawing.DisplayRects.DisplayItem.DateMessage)
             {
                 List<TargetDisplayParameter> subTargetParams = null;
                 if (TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P")
@@ -213,7 +212,7 @@ namespace TFTDisplayEditor_7_inches
                     subTargetParams.Add(new TargetDisplayParameter(i, strMonthsID[i], false, false, TargetDisplayParameter.PropertyNames.PreviewText, TargetDisplayParameter.PropertyTypes.Text, false, genTxt, null));
                 group3Params.Add(new TargetDisplayParameter(-1, "MonthsText", false, false, TargetDisplayParameter.PropertyNames.MonthsText, TargetDisplayParameter.PropertyTypes.Text, true, genTxt, subTargetParams));
             }
-            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMsg || type == LordaLia.Drawing.DisplayRects.DisplayItem.WeedayMsg)
+            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMessage || type == LordaLia.Drawing.DisplayRects.DisplayItem.WeekMessage)
             {
                 // TFT70P messages may span several lines; on TFT43P they stay single line.
                 TargetDisplayParameter.PropertyTypes strProps = TargetDisplayParameter.PropertyTypes.Text;
@@ -236,9 +235,9 @@ namespace TFTDisplayEditor_7_inches
                 // stands apart from the weekday group.
                 group3Params.Add(new TargetDisplayParameter(-1, "Messages", false, false, TargetDisplayParameter.PropertyNames.PreviewTextCount, TargetDisplayParameter.PropertyTypes.Text,
                     true, genTxt, subTargetParams, false, null,
-                    type == LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMsg ? new ParameterFontStyle(Global.GridSpecialRowForeBrush, System.Windows.FontWeights.Bold) : new ParameterFontStyle(Global.GridEnabledRowForeBrush, System.Windows.FontWeights.Normal)));
+                    type == LordaLia.Drawing.DisplayRects.DisplayItem.LiftStateMessage ? new ParameterFontStyle(Global.GridSpecialRowForeBrush, System.Windows.FontWeights.Bold) : new ParameterFontStyle(Global.GridEnabledRowForeBrush, System.Windows.FontWeights.Normal)));
             }
-            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.Floormsg || type == LordaLia.Drawing.DisplayRects.DisplayItem.ComfortText)
+            else if (type == LordaLia.Drawing.DisplayRects.DisplayItem.FloorMessage || type == LordaLia.Drawing.DisplayRects.DisplayItem.ComfortText)
             {
                 // Tag is set to 0 so that the PreviewText parameter, whose index is fixed at 0,
                 // applies to this item's first preview text.
@@ -254,7 +253,7 @@ namespace TFTDisplayEditor_7_inches
             bool isResolved = false;
             // The non-short-circuit & still yields true only when both tests hold; with it, the
             // root "Used" parameter of a TFT43P floor message is built as a header.
-            if ((TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P" & type == LordaLia.Drawing.DisplayRects.DisplayItem.Floormsg))
+            if ((TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P" & type == LordaLia.Drawing.DisplayRects.DisplayItem.FloorMessage))
                 isResolved = true;
 
             // The member values are listed as "True" then "False", which is the reverse of the

@@ -5,13 +5,12 @@ using System.Windows.Controls;
 using System.Windows.Markup;
 using System.Windows.Media;
 using LordaLia.Drawing.DisplayRects;
-using Xceed.Wpf.Toolkit.PropertyGrid;
 using System.Windows.Threading;
 using System.Linq;
 
 namespace TFTDisplayEditor_7_inches
 { 
-  public partial class ParametersGroup : UserControl, IComponentConnector, IStyleConnector
+  public partial class ParametersGroup : UserControl
   {
         #region Custom Fields
 
@@ -22,7 +21,7 @@ namespace TFTDisplayEditor_7_inches
             // gets "CustomImage3" and "Custom_Image3" and index 3, and the fourth call after that
             // is refused. If a field is removed, the count drops, so a later field can get a
             // suffix that an existing one still uses.
-            int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.ImageRect);
+            int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.JollyImage);
             // Ten custom fields of each kind is the ceiling. At the limit the user sees a message,
             // and nothing is created, registered or recorded for undo.
             if (currentCount >= 10)
@@ -37,7 +36,7 @@ namespace TFTDisplayEditor_7_inches
             }
 
             TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage rect = new TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage(
-                                                            DisplayItem.ImageRect,
+                                                            DisplayItem.JollyImage,
                                                             IDX.Unused,
                                                             false,
                                                             m_fileSectionPrefix,
@@ -51,7 +50,7 @@ namespace TFTDisplayEditor_7_inches
             // 90-degree defaults, and 0 and 180 take the 0-degree ones.
             DefaultValuesClass.DefaultValuesGroup dv = Global.DefaultValues.Def0DegStyle0Values;
 
-            if (Global.CurrentDisplayRotation == StandardRotations.Rotation90Degrees || Global.CurrentDisplayRotation == StandardRotations.Rotation270Degrees)
+            if (Global.CurrentDisplayRotation == StandardRotations._90deg || Global.CurrentDisplayRotation == StandardRotations._270deg)
             {
                 dv = Global.DefaultValues.Def90DegStyle0Values;
             }
@@ -77,7 +76,7 @@ namespace TFTDisplayEditor_7_inches
             // other setting the rect keeps its constructed resize mode.
             if (Properties.Settings.Default.Resolution == "TFT70P")
             {
-                rect.ImageAutoSizeMode = LordaLia.Drawing.DisplayRects.ImageDisplayRect.ImageResizeModes.Fit;
+                rect.ImageAutoSizeMode = LordaLia.Drawing.DisplayRects.ImageDisplayRect.ImageResizeModes.StretchAll;
             }
 
             // Slot 0 always holds the 0-degree default and slot 1 the 90-degree default, whatever
@@ -136,7 +135,7 @@ namespace TFTDisplayEditor_7_inches
         {
             // The animation limit and its naming suffix count only AnimatedImageRect items on this
             // screen.
-            int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.AnimatedImageRect);
+            int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.JollyAnimation);
             if (currentCount >= 10)
             {
                 MessageBox.Show(
@@ -151,7 +150,7 @@ namespace TFTDisplayEditor_7_inches
             // The section-name argument is empty here, unlike the image and text fields, which get
             // "[RGB565.<prefix>Custom...<n>]" names built from the same count.
             TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation rect = new TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation(
-                                                                DisplayItem.AnimatedImageRect,
+                                                                DisplayItem.JollyAnimation,
                                                                 IDX.Unused,
                                                                 false,
                                                                 m_fileSectionPrefix,
@@ -161,7 +160,7 @@ namespace TFTDisplayEditor_7_inches
                                                                 ScreenName);
             DefaultValuesClass.DefaultValuesGroup dv = Global.DefaultValues.Def0DegStyle0Values;
 
-            if (Global.CurrentDisplayRotation == StandardRotations.Rotation90Degrees || Global.CurrentDisplayRotation == StandardRotations.Rotation270Degrees)
+            if (Global.CurrentDisplayRotation == StandardRotations._90deg || Global.CurrentDisplayRotation == StandardRotations._270deg)
             {
                 dv = Global.DefaultValues.Def90DegStyle0Values;
             }
@@ -186,7 +185,7 @@ namespace TFTDisplayEditor_7_inches
 
             if (Properties.Settings.Default.Resolution == "TFT70P")
             {
-                rect.ImageAutoSizeMode = LordaLia.Drawing.DisplayRects.ImageDisplayRect.ImageResizeModes.Fit;
+                rect.ImageAutoSizeMode = LordaLia.Drawing.DisplayRects.ImageDisplayRect.ImageResizeModes.StretchAll;
             }
 
             rect.set_DefaultRect(0, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CustomAnimationRect.X, Global.DefaultValues.Def0DegStyle0Values.CustomAnimationRect.Y, Global.DefaultValues.Def0DegStyle0Values.CustomAnimationRect.Width, Global.DefaultValues.Def0DegStyle0Values.CustomAnimationRect.Height));
@@ -233,7 +232,7 @@ namespace TFTDisplayEditor_7_inches
         {
             // The text-field limit counts every TwoStateTextRect on the screen, so text rects of
             // that kind added by other means also use up the ten slots.
-            int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.TwoStateTextRect);
+            int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.JollyMessage);
             if (currentCount >= 10)
             {
                 MessageBox.Show(
@@ -246,7 +245,7 @@ namespace TFTDisplayEditor_7_inches
             }
 
             TFTDisplayEditor_7_inches.DisplayRects.Text.GenericTwoStateText rect = new TFTDisplayEditor_7_inches.DisplayRects.Text.GenericTwoStateText(
-                                                                    DisplayItem.TwoStateTextRect,
+                                                                    DisplayItem.JollyMessage,
                                                                     IDX.Unused,
                                                                     false,
                                                                     $"[RGB565.{m_fileSectionPrefix}CustomMessage{currentCount}]",
@@ -257,7 +256,7 @@ namespace TFTDisplayEditor_7_inches
                                                                     this.ScreenName);
             DefaultValuesClass.DefaultValuesGroup dv = Global.DefaultValues.Def0DegStyle0Values;
 
-            if (Global.CurrentDisplayRotation == StandardRotations.Rotation90Degrees || Global.CurrentDisplayRotation == StandardRotations.Rotation270Degrees)
+            if (Global.CurrentDisplayRotation == StandardRotations._90deg || Global.CurrentDisplayRotation == StandardRotations._270deg)
             {
                 dv = Global.DefaultValues.Def90DegStyle0Values;
             }
@@ -266,7 +265,7 @@ namespace TFTDisplayEditor_7_inches
             // Font, colour and alignment come from the shared custom-message defaults. The colour
             // also depends on which screen the field is on.
             rect.FontStyle = Global.DefaultValues.DefaultCustomMsgFont;
-            rect.FontColor = Global.DefaultValues.DefaultCustomMsgFontColor(ScreenName);
+            rect.FontColor = (System.Drawing.SolidBrush)Global.DefaultValues.DefaultCustomMsgFontColor(ScreenName);
             rect.TextAlignment = Global.DefaultValues.DefaultCustomMsgTextAlignment;
             rect.TransparentColor = "[0,0,0]";
             rect.MonoSpaceHeight = true;
@@ -340,15 +339,15 @@ namespace TFTDisplayEditor_7_inches
 
                 switch (par.RelatedDisplayRect.ItemName)
                 {
-                    case DisplayItem.TwoStateTextRect:
+                    case DisplayItem.JollyMessage:
                         // The as-casts give null if the rect is not of the expected class, and
                         // that null is what gets added to the list.
                         m_CustomTextRects.Add(par.RelatedDisplayRect as TFTDisplayEditor_7_inches.DisplayRects.Text.GenericText);
                         break;
-                    case DisplayItem.ImageRect:
+                    case DisplayItem.JollyImage:
                         m_CustomImageRects.Add(par.RelatedDisplayRect as TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage);
                         break;
-                    case DisplayItem.AnimatedImageRect:
+                    case DisplayItem.JollyAnimation:
                         m_CustomAnimationRects.Add(par.RelatedDisplayRect as TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation);
                         break;
                 }

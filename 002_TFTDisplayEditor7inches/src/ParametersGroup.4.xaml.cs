@@ -1,4 +1,3 @@
-using Microsoft.Windows.Controls;
 using System;
 using System.Linq;
 using System.Collections.Generic;
@@ -125,13 +124,13 @@ namespace TFTDisplayEditor_7_inches
 				m_TargetDisplayParameters.Remove(par);
 				switch (par.RelatedDisplayRect.ItemName)
 				{
-					case DisplayItem.Track:
+					case DisplayItem.JollyAnimation:
 					    m_CustomAnimationRects.Remove(par.RelatedDisplayRect as GenericAnimation);
 						break;
-					case DisplayItem.Image:
+					case DisplayItem.JollyImage:
 					    m_CustomImageRects.Remove(par.RelatedDisplayRect as GenericImage);
 						break;
-					case DisplayItem.Text:
+					case DisplayItem.JollyMessage:
 					    m_CustomTextRects.Remove(par.RelatedDisplayRect as GenericText);
 						break;
 				}
@@ -433,7 +432,7 @@ namespace TFTDisplayEditor_7_inches
 				else if (par.RelatedDisplayRect.ItemName != DisplayItem.PlayList && par.RelatedDisplayRect.ItemName != DisplayItem.DefinedRect)
 				{
 					(par.RelatedDisplayRect as ImageDisplayRect).set_Image((short)par.Index, "");
-					if (par.RelatedDisplayRect.ItemName == DisplayItem.BackgroundImage)
+					if (par.RelatedDisplayRect.ItemName == DisplayItem.UserBackground)
 					{
 						//update the display dropdown only if its a background image...
 						au();
@@ -512,6 +511,7 @@ namespace TFTDisplayEditor_7_inches
 			par.IsEditingFromDataGrid = false;
 			par.Value = "{REFRESH}";
 			(System.Windows.Application.Current.MainWindow as MainWindow).RedrawSelectedScreen();
+			Global.AppMainWindow.IsRestoringAction = false;
 			// The old value is compared with the value after the refresh, so an undo step is
 			// recorded only when the reset changed something.
 			if (oldValue != null && oldValue != par.Value)
@@ -534,7 +534,7 @@ namespace TFTDisplayEditor_7_inches
 			// Orientation index 1 is used for the 90 and 270 rotations; every other rotation uses
 			// 0. This index selects each default pair.
 			int orientationIndex = 0;
-			if(currentDisplayRotation == StandardRotations.Rotate270Flip0 || currentDisplayRotation == StandardRotations.Rotate90Flip0)
+			if(currentDisplayRotation == StandardRotations._270deg || currentDisplayRotation == StandardRotations._90deg)
 			{
 				orientationIndex = 1;
 			}
@@ -605,10 +605,10 @@ namespace TFTDisplayEditor_7_inches
 				// them with their own defaults for this orientation.
 				System.Drawing.Font defaultFontStyle = new System.Drawing.Font("Times New Roman", 20);
 				System.Drawing.SolidBrush defaultFontColor = new System.Drawing.SolidBrush(DrawingColor.Red);
-				TextDisplayRect.TextAlignments defaultTextAlignment = TextDisplayRect.TextAlignments.Bottom_Left;
+				TextDisplayRect.TextAlignments defaultTextAlignment = TextDisplayRect.TextAlignments.Left;
 				bool defaultUseGradient = false;
 				bool defaultUseShadow = false;
-				TextDisplayRect.ScrollingTypes scrollType = TextDisplayRect.ScrollingTypes.DontScroll;
+				TextDisplayRect.ScrollingTypes scrollType = TextDisplayRect.ScrollingTypes.None;
 				string defaultCustomTextValue = "";
 				TextDisplayRect textDisplayRect = par.RelatedDisplayRect as TextDisplayRect;
 				if (textDisplayRect != null)
@@ -626,10 +626,10 @@ namespace TFTDisplayEditor_7_inches
 					case DisplayItem.Labels:
 						_ResetTextRectValue(par, defaultRectangle, 0, defaultCustomTextValue, defaultFontStyle, defaultFontColor, defaultUseGradient, defaultUseShadow, scrollType, defaultTextAlignment, orientationIndex);
 						break;
-					case DisplayItem.BackgroundImage:
+					case DisplayItem.UserBackground:
 						(image as BackgroundDisplayRect).setColor((image as BackgroundDisplayRect).DefaultColor[orientationIndex]);
 						break;
-					case DisplayItem.Dir:
+					case DisplayItem.LiftDir:
 						// For images, the frame-up series is the starting point, and the parent
 						// row switches it to the frame-down or static series. Other dir properties
 						// reset with image index 0 and no default image.
@@ -672,7 +672,7 @@ namespace TFTDisplayEditor_7_inches
 						}
 						_ResetImageRectValue(par, defaultRectangle, imageIndex, defaultImage, orientationIndex);
 						break;
-					case DisplayItem.State:
+					case DisplayItem.LiftState:
 						int defaultStateImageIndex = (par.RelatedDisplayRect as LiftState).SelectedImage;
 						// The selected state image is reset only when it is within the Images
 						// array. Otherwise the default image found earlier is kept.
@@ -697,7 +697,7 @@ namespace TFTDisplayEditor_7_inches
 						}
 						_ResetImageRectValue(par, defaultRectangle, par.Index, defaultImage, orientationIndex);
 						break;
-					case DisplayItem.Overlay:
+					case DisplayItem.CustomerLogo:
 						// Overlays always reset image index 0.
 						_ResetImageRectValue(par, defaultRectangle, 0, defaultImage, orientationIndex);
 						break;

@@ -8,8 +8,6 @@ using LordaLia.Drawing.DisplayRects;
 using TFTDisplayEditor_7_inches.DisplayRects;
 using TFTDisplayEditor_7_inches.DisplayRects.Text;
 using TFTDisplayEditor_7_inches.DisplayRects.Image;
-using Xceed.Wpf.Toolkit.PropertyGrid;
-using Xceed.Wpf.Toolkit.PropertyGrid.Attributes;
 
 namespace TFTDisplayEditor_7_inches
 {
@@ -28,7 +26,7 @@ namespace TFTDisplayEditor_7_inches
             // other value, 1 for Left/Right. All the DefaultXxx lookups below take this same
             // index, so every reset follows the screen's current rotation.
             int forWichOrientation = 0;
-            if (currentDisplayRotation == StandardRotations.Left || currentDisplayRotation == StandardRotations.Right)
+            if (currentDisplayRotation == StandardRotations._270deg || currentDisplayRotation == StandardRotations._90deg)
                 forWichOrientation = 1;
 
 
@@ -151,21 +149,21 @@ namespace TFTDisplayEditor_7_inches
 
                 switch (par.RelatedDisplayRect.ItemName)
                 {
-                    case DisplayItem.Background:
+                    case DisplayItem.UserBackground:
                         // Background keeps the parameter's own Index, which may be -1. The other
                         // image items below always pass 0.
                         _ResetImageRectValue(par, defaultValues, par.Index, imgPath, forWichOrientation);
                         break;
-                    case DisplayItem.BackgroundImage:
-                    case DisplayItem.Logo:
-                    case DisplayItem.IniImage:
+                    case DisplayItem.DefaultUserBackground:
+                    case DisplayItem.CustomerLogo:
+                    case DisplayItem.SplashScreen:
                     case DisplayItem.Gear:
-                    case DisplayItem.Clock:
+                    case DisplayItem.AnalogueClock:
                         {
                             _ResetImageRectValue(par, defaultValues, 0, imgPath, forWichOrientation);
                         }
                         break;
-                    case DisplayItem.Move:
+                    case DisplayItem.LiftDir:
                         {
                             // For any property other than Image, imgInd stays 0. The frame-0
                             // default path is still resolved for it.
@@ -207,7 +205,7 @@ namespace TFTDisplayEditor_7_inches
                         }
                         break;
 
-                    case DisplayItem.State:
+                    case DisplayItem.LiftState:
                         // The index comes from the element's currently selected image, not from
                         // par.Index.
                         int imageIndex = ((LiftState)par.RelatedDisplayRect).SelectedImage;
@@ -242,7 +240,7 @@ namespace TFTDisplayEditor_7_inches
                         _ResetImageRectValue(par, defaultValues, 0, String.Format("{0}{1}", Global.StartupStateImgPath, @"alarm.png"), forWichOrientation);
                         break;
 
-                    case DisplayItem.Msg:
+                    case DisplayItem.LiftStateMessage:
                         int sInd = 0;
 
                         // A negative Index is clamped to 0 before it selects the message string.
@@ -251,7 +249,7 @@ namespace TFTDisplayEditor_7_inches
 
                         _ResetTextRectValue(par, defaultValues, sInd, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
-                    case DisplayItem.Date:
+                    case DisplayItem.DateMessage:
                         int sInd2 = 0;
 
                         if (par.Index > 0)
@@ -300,7 +298,7 @@ namespace TFTDisplayEditor_7_inches
                                 else if (par.PropertyName == TargetDisplayParameter.PropertyNames.SpanOnTwoRows)
                                     tempDateMsg.SplitOn2Rows = ((DateMsg)tmpRect).DefaultSplitOn2Rows[forWichOrientation];
                             break;
-                    case DisplayItem.Time:
+                    case DisplayItem.TimeMessage:
                         // A negative Index is clamped to 0 before it selects the time string.
                         int sInd3 = 0;
 
@@ -323,7 +321,7 @@ namespace TFTDisplayEditor_7_inches
                     case DisplayItem.VocJam:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
-                    case DisplayItem.CurrFloor:
+                    case DisplayItem.FloorMessage:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
                     case DisplayItem.SelFloor:
@@ -333,7 +331,7 @@ namespace TFTDisplayEditor_7_inches
                     case DisplayItem.DoorState:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
-                    case DisplayItem.UserText:
+                    case DisplayItem.JollyMessage:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
                     case DisplayItem.JamFloor:
@@ -358,7 +356,7 @@ namespace TFTDisplayEditor_7_inches
             // Same orientation rule as the 4.3-inch version: 0 for Up/Down and any other value, 1
             // for Left/Right.
             int forWichOrientation = 0;
-            if (currentDisplayRotation == StandardRotations.Left || currentDisplayRotation == StandardRotations.Right)
+            if (currentDisplayRotation == StandardRotations._270deg || currentDisplayRotation == StandardRotations._90deg)
                 forWichOrientation = 1;
 
             if (par.RelatedOptionsGroup != null)
@@ -479,28 +477,28 @@ namespace TFTDisplayEditor_7_inches
 
                 switch (par.RelatedDisplayRect.ItemName)
                 {
-                    case DisplayItem.Background:
+                    case DisplayItem.UserBackground:
                         // Background, BackgroundImage, Logo and IniImage all keep par.Index here,
                         // unlike the 4.3-inch version, which passes 0 for most of these.
                         _ResetImageRectValue(par, defaultValues, par.Index, imgPath, forWichOrientation);
                         break;
-                    case DisplayItem.BackgroundImage:
+                    case DisplayItem.DefaultUserBackground:
                         _ResetImageRectValue(par, defaultValues, par.Index, imgPath, forWichOrientation);
                         break;
-                    case DisplayItem.Logo:
-                    case DisplayItem.IniImage:
+                    case DisplayItem.CustomerLogo:
+                    case DisplayItem.SplashScreen:
                         {
                             _ResetImageRectValue(par, defaultValues, par.Index, imgPath, forWichOrientation);
                         }
                         break;
-                    case DisplayItem.Clock:
+                    case DisplayItem.AnalogueClock:
                         {
                             // Clock always resets to a fixed image from the logos folder at index
                             // 0.
                             _ResetImageRectValue(par, defaultValues, 0, String.Format("{0}{1}", Global.StartupLogosImgPath, @"vietato.png"), forWichOrientation);
                         }
                         break;
-                    case DisplayItem.Move:
+                    case DisplayItem.LiftDir:
                         {
                             // imgInd is the slot being reset in the element. defaultImgInd is the
                             // slot in the default set whose image should fill it. The two can
@@ -554,7 +552,7 @@ namespace TFTDisplayEditor_7_inches
                         }
                         break;
 
-                    case DisplayItem.State:
+                    case DisplayItem.LiftState:
                         // State uses only the shared Image lookup by par.Index. This version has
                         // no SelectedImage handling.
                         _ResetImageRectValue(par, defaultValues, par.Index, imgPath, forWichOrientation);
@@ -564,7 +562,7 @@ namespace TFTDisplayEditor_7_inches
                         _ResetImageRectValue(par, defaultValues, 0, String.Format("{0}{1}", Global.StartupStateImgPath, @"alarm.png"), forWichOrientation);
                         break;
 
-                    case DisplayItem.Msg:
+                    case DisplayItem.LiftStateMessage:
                         int sInd = 0;
 
                         // A negative Index is clamped to 0.
@@ -573,7 +571,7 @@ namespace TFTDisplayEditor_7_inches
 
                         _ResetTextRectValue(par, defaultValues, sInd, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
-                    case DisplayItem.Date:
+                    case DisplayItem.DateMessage:
                         int sInd2 = 0;
 
                         if (par.Index > 0)
@@ -619,7 +617,7 @@ namespace TFTDisplayEditor_7_inches
                             tempDateMsg.UseAngloSaxonFormat = ((DateMsg)tmpRect).DefaultUseAngloSaxonFormat[forWichOrientation];
                         break;
 
-                    case DisplayItem.Time:
+                    case DisplayItem.TimeMessage:
                         int sInd3 = 0;
 
                         // A negative Index is clamped to 0.
@@ -642,7 +640,7 @@ namespace TFTDisplayEditor_7_inches
                     case DisplayItem.VocJam:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
-                    case DisplayItem.CurrFloor:
+                    case DisplayItem.FloorMessage:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
                     case DisplayItem.SelFloor:
@@ -652,7 +650,7 @@ namespace TFTDisplayEditor_7_inches
                     case DisplayItem.DoorState:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
-                    case DisplayItem.UserText:
+                    case DisplayItem.JollyMessage:
                         _ResetTextRectValue(par, defaultValues, 0, drText, defaultFont, fontBrush, UseGrad, WShadow, isScrolling, textAlign, forWichOrientation);
                         break;
                     case DisplayItem.Weigth:

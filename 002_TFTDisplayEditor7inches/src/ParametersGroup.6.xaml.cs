@@ -13,16 +13,16 @@ using TFTDisplayEditor_7_inches.DisplayRects.Text;
 using TFTDisplayEditor_7_inches.Properties;
 using LordaLia.Drawing.DisplayRects;
 using LordaLia.Wpf.Controls;
-using DataGrid = Microsoft.Windows.Controls.DataGrid;
-using DataGridRow = Microsoft.Windows.Controls.DataGridRow;
-using DataGridCell = Microsoft.Windows.Controls.DataGridCell;
-using DataGridCellInfo = Microsoft.Windows.Controls.DataGridCellInfo;
-using DataGridRowEventArgs = Microsoft.Windows.Controls.DataGridRowEventArgs;
-using DataGridBeginningEditEventArgs = Microsoft.Windows.Controls.DataGridBeginningEditEventArgs;
-using DataGridCellEditEndingEventArgs = Microsoft.Windows.Controls.DataGridCellEditEndingEventArgs;
-using DataGridRowEditEndingEventArgs = Microsoft.Windows.Controls.DataGridRowEditEndingEventArgs;
-using SelectedCellsChangedEventArgs = Microsoft.Windows.Controls.SelectedCellsChangedEventArgs;
-using DataGridRowDetailsEventArgs = Microsoft.Windows.Controls.DataGridRowDetailsEventArgs;
+using DataGrid = System.Windows.Controls.DataGrid;
+using DataGridRow = System.Windows.Controls.DataGridRow;
+using DataGridCell = System.Windows.Controls.DataGridCell;
+using DataGridCellInfo = System.Windows.Controls.DataGridCellInfo;
+using DataGridRowEventArgs = System.Windows.Controls.DataGridRowEventArgs;
+using DataGridBeginningEditEventArgs = System.Windows.Controls.DataGridBeginningEditEventArgs;
+using DataGridCellEditEndingEventArgs = System.Windows.Controls.DataGridCellEditEndingEventArgs;
+using DataGridRowEditEndingEventArgs = System.Windows.Controls.DataGridRowEditEndingEventArgs;
+using SelectedCellsChangedEventArgs = System.Windows.Controls.SelectedCellsChangedEventArgs;
+using DataGridRowDetailsEventArgs = System.Windows.Controls.DataGridRowDetailsEventArgs;
 
 namespace TFTDisplayEditor_7_inches
 {
@@ -47,8 +47,8 @@ namespace TFTDisplayEditor_7_inches
 				bool isSemaphoreOrLevel = false;
 				if (spinner.RelatedDisplayRect != null)
 				{
-					if (spinner.RelatedDisplayRect.ItemName == DisplayItem.Semaphore ||
-						spinner.RelatedDisplayRect.ItemName == DisplayItem.Level)
+					if (spinner.RelatedDisplayRect.ItemName == DisplayItem.FloorMessage ||
+						spinner.RelatedDisplayRect.ItemName == DisplayItem.FloorDecriptionMessage)
 					{
 						// Set before the value changes so the "++"/"--" assignments on these items
 						// are not subject to the usual value-changed check.
@@ -338,7 +338,7 @@ namespace TFTDisplayEditor_7_inches
 											{
 												try
 												{
-													GenericMultiText textAnimated = (from p in m_TargetDisplayParameters where p.RelatedDisplayRect is GenericMultiText && p.RelatedDisplayRect.ItemName == DisplayItem.TextAnimated select p).First().RelatedDisplayRect as GenericMultiText;
+													GenericMultiText textAnimated = (from p in m_TargetDisplayParameters where p.RelatedDisplayRect is GenericMultiText && p.RelatedDisplayRect.ItemName == DisplayItem.LiftStateMessage select p).First().RelatedDisplayRect as GenericMultiText;
 													if (textAnimated != null)
 													{
 														textAnimated.SelectedText = (short)selected.Index;
@@ -379,7 +379,7 @@ namespace TFTDisplayEditor_7_inches
 								{
 									try
 									{
-										(m_StandardTextRects.First(p => p.ItemName == DisplayItem.TextAnimated)).SelectedText = (selected.RelatedDisplayRect as LiftState).Index;
+										(m_StandardTextRects.First(p => p.ItemName == DisplayItem.LiftStateMessage)).SelectedText = (selected.RelatedDisplayRect as LiftState).Index;
 									}
 									catch
 									{
@@ -410,7 +410,7 @@ namespace TFTDisplayEditor_7_inches
 								{
 									gmt.SelectedText = selected.Index;
 									if (Settings.Default.Resolution == "TFT43P" &&
-										gmt.ItemName == DisplayItem.TextAnimated )
+										gmt.ItemName == DisplayItem.LiftStateMessage )
 									{
 										try
 										{
@@ -596,13 +596,13 @@ namespace TFTDisplayEditor_7_inches
 			// for Level.
 			if (clicked.PropertyName == TargetDisplayParameter.PropertyNames.PreviewText && clicked.RelatedDisplayRect != null)
 			{
-				if (clicked.RelatedDisplayRect.ItemName == DisplayItem.Semaphore ||
-					clicked.RelatedDisplayRect.ItemName == DisplayItem.Level)
+				if (clicked.RelatedDisplayRect.ItemName == DisplayItem.FloorMessage ||
+					clicked.RelatedDisplayRect.ItemName == DisplayItem.FloorDecriptionMessage)
 				{
 					var tag = (clicked.RelatedDisplayRect as GenericText).Tag;
 					var col = 0;
 					m_Parent.tabMain.SelectedItem = m_Parent.tabFloorTable;
-					if (clicked.RelatedDisplayRect.ItemName == DisplayItem.Semaphore)
+					if (clicked.RelatedDisplayRect.ItemName == DisplayItem.FloorMessage)
 					{
 						col = 0;
 					}

@@ -5,7 +5,6 @@ using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Media;
 using System.Windows.Forms;
-using Microsoft.Windows.Controls;
 using System.Windows;
 using TFTDisplayEditor_7_inches.DisplayRects.Image;
 using TFTDisplayEditor_7_inches.DisplayRects;
@@ -45,7 +44,7 @@ namespace TFTDisplayEditor_7_inches
             if ( prependMainOptions )
             {
                 m_Mode = new DisplayMode();
-                m_Mode.LCDRotation = StandardRotations.Normal;
+                m_Mode.LCDRotation = StandardRotations._0deg;
 
                 m_Mode.ID_Style = LAYOUT_STYLE.Style0;
 
@@ -176,7 +175,7 @@ namespace TFTDisplayEditor_7_inches
             if ( prependMainOptions )
             {
                 m_Mode = new DisplayMode();
-                m_Mode.LCDRotation = StandardRotations.Normal;
+                m_Mode.LCDRotation = StandardRotations._0deg;
 
                 m_Mode.ID_Style = LAYOUT_STYLE.Style0;
 
@@ -267,7 +266,7 @@ namespace TFTDisplayEditor_7_inches
         {
             List<TargetDisplayParameter> subParams = new List<TargetDisplayParameter>( 6 );
 
-            if ( type == DisplayItem.DefaultUserBackgroundImage )
+            if ( type == DisplayItem.DefaultUserBackground )
             {
                 // parameters[0] and parameters[1] must exist, otherwise an
                 // IndexOutOfRangeException is thrown before any row is built.
@@ -278,7 +277,7 @@ namespace TFTDisplayEditor_7_inches
                 m_DefaultUserBkGndImage.DisplayRect = rect;
                 m_DefaultUserBkGndImage.MinIdx = 0;
                 m_DefaultUserBkGndImage.MaxIdx = 0;
-                m_DefaultUserBkGndImage.SetImagePath( 0, image );
+                m_DefaultUserBkGndImage.set_Image( 0, image );
 
                 subParams.Add( new TargetDisplayParameter(
                    -1/*HidLift*/, "Width", true, false,
@@ -332,7 +331,7 @@ namespace TFTDisplayEditor_7_inches
             string sectionPrefix = "";
             switch ( type )
             {
-            case DisplayItem.UserBackgroundImage:
+            case DisplayItem.UserBackground:
                 m_BackGround = new BackgroundDisplayRect( type,
                     IDX.Background_Used,
                     false, true );
@@ -344,7 +343,7 @@ namespace TFTDisplayEditor_7_inches
                 sectionPrefix = "UserBackgrounds";
                 break;
 
-            case DisplayItem.SplashScreenImage:
+            case DisplayItem.SplashScreen:
                 m_SplashScreen = new SplashScreenImage( type,
                     IDX.SplashScreen_Used,
                     false, true );
@@ -352,7 +351,7 @@ namespace TFTDisplayEditor_7_inches
                 m_SplashScreen.DisplayRect = rect;
                 m_SplashScreen.MinIdx = 0;
                 m_SplashScreen.MaxIdx = 0;
-                m_SplashScreen.SetImagePath( 0, image );
+                m_SplashScreen.set_Image( 0, image );
 
                 subParams.Add( new TargetDisplayParameter(
                    -1/*HidLift*/, "Width", true, false,
@@ -404,7 +403,7 @@ namespace TFTDisplayEditor_7_inches
                 m_ScreenSaver.DisplayRect = rect;
                 m_ScreenSaver.MinIdx = 0;
                 m_ScreenSaver.MaxIdx = 0;
-                m_ScreenSaver.SetImagePath( 0, image );
+                m_ScreenSaver.set_Image( 0, image );
 
                 subParams.Add( new TargetDisplayParameter(
                    -1/*HidLift*/, "Width", true, false,
@@ -479,7 +478,7 @@ namespace TFTDisplayEditor_7_inches
                 }
                 else
                 {
-                    m_BackGround.SetImagePath( 0, image );
+                    m_BackGround.set_Image( 0, image );
                 }
             }
 
@@ -495,7 +494,7 @@ namespace TFTDisplayEditor_7_inches
                 TargetDisplayParameter.PropertyTypes.Text,
                 true, m_BackGround ) );
 
-            if ( type == DisplayItem.UserBackgroundImage )
+            if ( type == DisplayItem.UserBackground )
             {
                 // On TFT28P the background is chosen as a single colour, with no image list.
                 if ( Properties.Settings.Default.Resolution == "TFT28P" )

@@ -12,16 +12,10 @@ using Brushes = System.Windows.Media.Brushes;
 using Microsoft.Win32;
 using SD = System.Drawing;
 using System.Windows.Threading;
-using Xceed.Wpf.Toolkit.PropertyGrid.Attributes;
 
 using LordaLia.Drawing.DisplayRects;
-using LordaLia.Audio.UI.WPF;
 
-using TFTDisplayEditor_7_inches.AudioSources;
 using TFTDisplayEditor_7_inches.DisplayRects.Image;
-using TFTDisplayEditor_7_inches.DisplayRects.VectorGraphics;
-using TFTDisplayEditor_7_inches.DisplayRects.VUMeters;
-using TFTDisplayEditor_7_inches.Utilities;
 
 
 
@@ -91,9 +85,9 @@ namespace TFTDisplayEditor_7_inches
                                                      
 
             // Are we for a lift direction?
-            if (type == DisplayItem.LiftUpDownArrow)
+            if (type == DisplayItem.LiftDir)
             {
-                aRect = new LiftDir(DisplayItem.LiftUpDownArrow, m_fileSectionPrefix, IDX.LiftUpDownArrow_Used, false, isUsed, ScreenName);
+                aRect = new LiftDir(DisplayItem.LiftDir, m_fileSectionPrefix, IDX.LiftUpDownArrow_Used, false, isUsed, ScreenName);
             }
             else if (type == DisplayItem.LiftState)
             {
@@ -122,7 +116,7 @@ namespace TFTDisplayEditor_7_inches
                     break;
 
                 case "TFT28P":
-                    if (type == DisplayItem.LiftUpDownArrow)
+                    if (type == DisplayItem.LiftDir)
                     {
                         aRect.AnimationType                               = AnimatedImageDisplayRect.AnimationTypes.Fluid;
                     }
@@ -133,7 +127,7 @@ namespace TFTDisplayEditor_7_inches
                     break;
 
                 case "TFT43P":
-                    if (type == DisplayItem.LiftUpDownArrow)
+                    if (type == DisplayItem.LiftDir)
                     {
                         aRect.AnimationType                               = AnimatedImageDisplayRect.AnimationTypes.Frames;
                     }
@@ -167,7 +161,7 @@ namespace TFTDisplayEditor_7_inches
                 aRect.FriendlyName          = friendlyName;
             }
 
-            if (type == DisplayItem.LiftUpDownArrow)
+            if (type == DisplayItem.LiftDir)
             {
                 // Only one direction arrow is kept per screen. Each call with LiftUpDownArrow
                 // replaces m_LiftDir, so the last one added wins.
@@ -190,7 +184,7 @@ namespace TFTDisplayEditor_7_inches
             
             // Add extra fields
 
-            if (type == DisplayItem.LiftUpDownArrow)
+            if (type == DisplayItem.LiftDir)
             {
                 // The AnimationMode choices depend on the resolution. Only TFT28P offers the fluid
                 // and blinking modes ("Fluida", "Lampeggiante"), matching the Fluid type set above
@@ -261,7 +255,7 @@ namespace TFTDisplayEditor_7_inches
                 }
             }
 
-            if (type == DisplayItem.LiftUpDownArrow)
+            if (type == DisplayItem.LiftDir)
             {
                 #region Lift Up/Down Arrow
                 // For an unlisted resolution these defaults stand: three static images, with the

@@ -471,7 +471,7 @@ namespace TFTDisplayEditor_7_inches
                 ImageDisplayRect img = selectedParameter.RelatedDisplayRect as ImageDisplayRect;
                 if (img != null)
                 {
-                    if (img.ImageAutoSizeMode == ImageDisplayRect.ImageResizeModes.Inner)
+                    if (img.ImageAutoSizeMode == ImageDisplayRect.ImageResizeModes.None)
                     {
                         this.btnLockImageAutoSize.IsChecked = true;
                         (this.btnLockImageAutoSize.Content as System.Windows.Controls.Image).Source = new BitmapImage(new Uri("Images/image-locked.png", UriKind.Relative));
@@ -766,7 +766,7 @@ namespace TFTDisplayEditor_7_inches
 
             try
             {
-                ((this.btnLockImageAutoSize.Tag as TargetDisplayParameter).RelatedDisplayRect as ImageDisplayRect).ImageAutoSizeMode = ImageDisplayRect.ImageResizeModes.Inner;
+                ((this.btnLockImageAutoSize.Tag as TargetDisplayParameter).RelatedDisplayRect as ImageDisplayRect).ImageAutoSizeMode = ImageDisplayRect.ImageResizeModes.None;
                 if (this.m_SelectedScreen != null)
                 {
                     this.m_SelectedScreen.SelectedRect = (this.btnLockImageAutoSize.Tag as TargetDisplayParameter).RelatedDisplayRect;
@@ -800,7 +800,7 @@ namespace TFTDisplayEditor_7_inches
 
             try
             {
-                ((this.btnLockImageAutoSize.Tag as TargetDisplayParameter).RelatedDisplayRect as ImageDisplayRect).ImageAutoSizeMode = ImageDisplayRect.ImageResizeModes.FitSize;
+                ((this.btnLockImageAutoSize.Tag as TargetDisplayParameter).RelatedDisplayRect as ImageDisplayRect).ImageAutoSizeMode = ImageDisplayRect.ImageResizeModes.StretchAll;
                 if (this.m_SelectedScreen != null)
                 {
                     this.m_SelectedScreen.SelectedRect = (this.btnLockImageAutoSize.Tag as TargetDisplayParameter).RelatedDisplayRect;

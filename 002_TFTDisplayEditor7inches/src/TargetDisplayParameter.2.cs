@@ -255,10 +255,10 @@ namespace TFTDisplayEditor_7_inches
                     MainWindow wnd = Global.AppMainWindow;
                     switch ((StandardRotations)m_BackuppedValue)
                     {
-                        case StandardRotations.NoRotation: wnd.btnRotate0Deg_Click(wnd.btnRotate0Deg, null); break;
-                        case StandardRotations.RotateClockwise90Deg: wnd.btnRotate90Deg_Click(wnd.btnRotate90Deg, null); break;
-                        case StandardRotations.RotateClockwise180Deg: wnd.btnRotate180Deg_Click(wnd.btnRotate180Deg, null); break;
-                        case StandardRotations.RotateClockwise270Deg: wnd.btnRotate270Deg_Click(wnd.btnRotate270Deg, null); break;
+                        case StandardRotations._0deg: wnd.btnRotate0Deg_Click(wnd.btnRotate0Deg, null); break;
+                        case StandardRotations._90deg: wnd.btnRotate90Deg_Click(wnd.btnRotate90Deg, null); break;
+                        case StandardRotations._180deg: wnd.btnRotate180Deg_Click(wnd.btnRotate180Deg, null); break;
+                        case StandardRotations._270deg: wnd.btnRotate270Deg_Click(wnd.btnRotate270Deg, null); break;
                     }
                     Global.AppMainWindow.IsRestoringAction = false;
                 }
@@ -324,12 +324,12 @@ namespace TFTDisplayEditor_7_inches
                         // The parent's PropertyName decides which string array PreviewTextIndex
                         // points into: weekdays, months, or the field's own PreviewText.
                         if (ParameterAffected.Parent != null && (ParameterAffected.Parent as TargetDisplayParameter).PropertyName == TargetDisplayParameter.PropertyNames.WeekdaysText)
-                            (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).WeekdayStrings[((PreviewTextAndRect)m_BackuppedValue).PreviewTextIndex] = ((PreviewTextAndRect)m_BackuppedValue).PreviewText;
+                            (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).set_WeekdayStrings(((PreviewTextAndRect)m_BackuppedValue).PreviewTextIndex, ((PreviewTextAndRect)m_BackuppedValue).PreviewText);
                         else if (ParameterAffected.Parent != null && (ParameterAffected.Parent as TargetDisplayParameter).PropertyName == TargetDisplayParameter.PropertyNames.MonthsText)
-                            (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).MonthStrings[((PreviewTextAndRect)m_BackuppedValue).PreviewTextIndex] = ((PreviewTextAndRect)m_BackuppedValue).PreviewText;
+                            (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).set_MonthStrings(((PreviewTextAndRect)m_BackuppedValue).PreviewTextIndex, ((PreviewTextAndRect)m_BackuppedValue).PreviewText);
                         else
                         {
-                            (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.GenericText).PreviewText[((PreviewTextAndRect)m_BackuppedValue).PreviewTextIndex] = ((PreviewTextAndRect)m_BackuppedValue).PreviewText;
+                            (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.GenericText).set_PreviewText(((PreviewTextAndRect)m_BackuppedValue).PreviewTextIndex, ((PreviewTextAndRect)m_BackuppedValue).PreviewText);
                             // Lift state message texts are also mirrored in the screen's friendly
                             // names and on other screens, so those copies are updated too.
                             // Failures there are ignored so the rect restore below still happens.
@@ -363,7 +363,7 @@ namespace TFTDisplayEditor_7_inches
                         // old floor text.
                         string oldText = "";
 
-                        if (FloorTableItemProperty == DisplayItem.FriendlyDescription)
+                        if (FloorTableItemProperty == DisplayItem.FloorMessage)
                         {
                             oldText = FloorTableItemAffected.FloorText;
                             FloorTableItemAffected.SetValues(oldValues.PreviewText, FloorTableItemAffected.FloorDescription, FloorTableItemAffected.FloorImageIndex);
@@ -404,12 +404,12 @@ namespace TFTDisplayEditor_7_inches
                                 // replaced, so a preview edited separately keeps its own text.
                                 // This assumes the rect is a GenericText with at least one preview
                                 // entry.
-                                if (oldText == (rect as DisplayRects.Text.GenericText).PreviewText[0])
+                                if (oldText == (rect as DisplayRects.Text.GenericText).get_PreviewText(0))
                                 {
-                                    if (FloorTableItemProperty == DisplayItem.FriendlyDescription)
-                                        (rect as DisplayRects.Text.GenericText).PreviewText[0] = FloorTableItemAffected.FloorText;
+                                    if (FloorTableItemProperty == DisplayItem.FloorMessage)
+                                        (rect as DisplayRects.Text.GenericText).set_PreviewText(0, FloorTableItemAffected.FloorText);
                                     else
-                                        (rect as DisplayRects.Text.GenericText).PreviewText[0] = FloorTableItemAffected.FloorDescription;
+                                        (rect as DisplayRects.Text.GenericText).set_PreviewText(0, FloorTableItemAffected.FloorDescription);
                                 }
                             }
                         }
@@ -525,11 +525,11 @@ namespace TFTDisplayEditor_7_inches
                 if (ParameterAffected != null)
                 {
                     if (ParameterAffected.Parent != null && (ParameterAffected.Parent as TargetDisplayParameter).PropertyName == TargetDisplayParameter.PropertyNames.WeekdaysText)
-                        return new PreviewTextAndRect(index, (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).WeekdayStrings[index], ParameterAffected.RelatedDisplayRect.DisplayRect);
+                        return new PreviewTextAndRect(index, (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).get_WeekdayStrings(index), ParameterAffected.RelatedDisplayRect.DisplayRect);
                     else if (ParameterAffected.Parent != null && (ParameterAffected.Parent as TargetDisplayParameter).PropertyName == TargetDisplayParameter.PropertyNames.MonthsText)
-                        return new PreviewTextAndRect(index, (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).MonthStrings[index], ParameterAffected.RelatedDisplayRect.DisplayRect);
+                        return new PreviewTextAndRect(index, (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.DateMsg).get_MonthStrings(index), ParameterAffected.RelatedDisplayRect.DisplayRect);
 
-                    return new PreviewTextAndRect(index, (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.GenericText).PreviewText[index], ParameterAffected.RelatedDisplayRect.DisplayRect);
+                    return new PreviewTextAndRect(index, (ParameterAffected.RelatedDisplayRect as DisplayRects.Text.GenericText).get_PreviewText(index), ParameterAffected.RelatedDisplayRect.DisplayRect);
                 }
                 else if (FloorTableItemAffected != null)
                 {
@@ -549,7 +549,7 @@ namespace TFTDisplayEditor_7_inches
                         r = System.Drawing.Rectangle.Empty;
                     }
 
-                    if (FloorTableItemProperty == DisplayItem.FriendlyDescription)
+                    if (FloorTableItemProperty == DisplayItem.FloorMessage)
                         return new PreviewTextAndRect(index, FloorTableItemAffected.FloorText, r);
                     return new PreviewTextAndRect(index, FloorTableItemAffected.FloorDescription, r);
                 }

@@ -12,7 +12,6 @@ using System.Windows.Media.Imaging;
 
 using LordaLia.Drawing.DisplayRects;
 
-using Microsoft.Windows.Controls;
 
 using TFTDisplayEditor_7_inches;
 using TFTDisplayEditor_7_inches.DisplayRects;
@@ -166,7 +165,7 @@ namespace TFTDisplayEditor_7_inches
             SpanOnTwoRows, 
             MenuLanguage, SynthLanguage,
             Coordinates, AnalogueClockFormat, VideoFormat, AnalogueClockStyle, TwoStateEnabled,
-            FieldsGroup
+            FieldsGroup, Remove
         };
         public PropertyNames PropertyName { get; set; }
 
@@ -730,9 +729,9 @@ namespace TFTDisplayEditor_7_inches
                 return ((DateMsg)m_RelatedDisplayRect).get_WeekdayStrings(Index);
             else if (Parent != null && Parent.PropertyName == PropertyNames.MonthsText)
                 return ((DateMsg)m_RelatedDisplayRect).get_MonthStrings(Index);
-            else if (m_RelatedDisplayRect != null && m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorText)
+            else if (m_RelatedDisplayRect != null && m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorMessage)
                 return Global.FloorTable.Items[((GenericText)m_RelatedDisplayRect).Tag].FloorText;
-            else if (m_RelatedDisplayRect != null && m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorDescription)
+            else if (m_RelatedDisplayRect != null && m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorDecriptionMessage)
                 return Global.FloorTable.Items[((GenericText)m_RelatedDisplayRect).Tag].FloorDescription;
             else
                 return ((TextDisplayRect)m_RelatedDisplayRect).get_PreviewText(Index);
@@ -1254,8 +1253,8 @@ namespace TFTDisplayEditor_7_inches
                     // For floor rows the value is "++" or "--", which steps Tag, the floor table
                     // index. The shown text then comes from the floor table, not from the typed
                     // value.
-                    if (m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorText ||
-                        m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorDescription)
+                    if (m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorMessage ||
+                        m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.FloorDecriptionMessage)
                     {
                         // A null correctedValue marks the floor path, so the rectangle is not
                         // refitted to text at the end.
@@ -1271,16 +1270,16 @@ namespace TFTDisplayEditor_7_inches
                         // set preview text
                         LordaLia.Drawing.DisplayRects.DisplayItem relatedMessage;
                         string floorFriendlyName = "";
-                        if (rect.ItemName == DisplayItem.FloorText)
+                        if (rect.ItemName == DisplayItem.FloorMessage)
                         {
                             rect.set_PreviewText(Index, Global.FloorTable.Items[rect.Tag].FloorText);
-                            relatedMessage = DisplayItem.FloorDescription;
+                            relatedMessage = DisplayItem.FloorDecriptionMessage;
                             floorFriendlyName = Global.FloorTable.Items[rect.Tag].FloorDescription;
                         }
-                        else // DisplayItem.FloorDescription
+                        else // DisplayItem.FloorDecriptionMessage
                         {
                             rect.set_PreviewText(Index, Global.FloorTable.Items[rect.Tag].FloorDescription);
-                            relatedMessage = DisplayItem.FloorText;
+                            relatedMessage = DisplayItem.FloorMessage;
                             floorFriendlyName = Global.FloorTable.Items[rect.Tag].FloorText;
                         }
 
@@ -1303,7 +1302,7 @@ namespace TFTDisplayEditor_7_inches
                             }
                         }
                     }
-                    else if (RelatedDisplayRect != null && RelatedDisplayRect.ItemName == DisplayItem.UpcomingLiftState)
+                    else if (RelatedDisplayRect != null && RelatedDisplayRect.ItemName == DisplayItem.LiftStateMessage)
                     {
                         ((TextDisplayRect)m_RelatedDisplayRect).set_PreviewText(Index, correctedValue);
                         // Lift state texts also update the screen's friendly name and are mirrored
@@ -1363,7 +1362,7 @@ namespace TFTDisplayEditor_7_inches
                 ((ImageDisplayRect)m_RelatedDisplayRect).set_Image((short)m_Index, value);
                 // A new floor image changes what the floor table combos can offer, so they are
                 // rebuilt. Failures there are swallowed so the image itself stays set.
-                if (this.m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.Floor)
+                if (this.m_RelatedDisplayRect.ItemName == LordaLia.Drawing.DisplayRects.DisplayItem.UserBackground)
                 {
                     try
                     {
@@ -1423,8 +1422,8 @@ namespace TFTDisplayEditor_7_inches
         public DisplayOptions RelatedOptionsGroup {  get { return m_RelatedOptionsGroup; } }
 
 
-        public Microsoft.Windows.Controls.DataGrid RelatedGrid { get; set; }
-        public Microsoft.Windows.Controls.DataGridRow RelatedGridRow { get; set; }
+        public System.Windows.Controls.DataGrid RelatedGrid { get; set; }
+        public System.Windows.Controls.DataGridRow RelatedGridRow { get; set; }
 
 
         public TargetDisplayParameter(int index, string key, bool isHidden, bool appendIndexToDescription, 
@@ -1436,6 +1435,27 @@ namespace TFTDisplayEditor_7_inches
                    relatedRect, details, false, parentFieldsGroup,
                    new ParameterFontStyle(Global.GridEnabledRowForeBrush, FontWeights.Normal),
                    parameters)
+        {
+        }
+
+
+        // Child rows belong to no fields group.
+        public TargetDisplayParameter(int index, string key, bool isHidden, bool appendIndexToDescription, 
+                                      PropertyNames propertyName, PropertyTypes propertyType, bool isReadOnly, 
+                                      IExportableGroup relatedRect, List<TargetDisplayParameter> details = null)
+            : this(index, key, isHidden, appendIndexToDescription, propertyName, propertyType, isReadOnly, 
+                   relatedRect, details, (TargetDisplayFieldsGroup)null)
+        {
+        }
+
+
+        public TargetDisplayParameter(int IDScreen, string PropertyName, bool IsParentGroup, bool IsMsg, 
+                                      PropertyNames PropName, PropertyTypes PropType, bool IsHeader, 
+                                      DisplayRect DispRect, List<TargetDisplayParameter> FilledMultiFields,
+                                      TargetDisplayFieldsGroup FillFieldsGroup,
+                                      params string[] MemberValues)
+            : this(IDScreen, PropertyName, IsParentGroup, IsMsg, PropName, PropType, IsHeader, 
+                   (IExportableGroup)DispRect, FilledMultiFields, FillFieldsGroup, MemberValues)
         {
         }
 

@@ -1,11 +1,16 @@
+using System;
+using System.Globalization;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
+using System.Windows.Data;
+using System.Windows.Media;
+using System.Windows.Media.Imaging;
 
 using LordaLia.Wpf.Controls;
 
 using Forms = System.Windows.Forms;
-using Wtk = Microsoft.Windows.Controls;
+using Wtk = System.Windows.Controls;
 using Xtk = Xceed.Wpf.Toolkit;
 
 namespace TFTDisplayEditor_7_inches
@@ -32,12 +37,12 @@ namespace TFTDisplayEditor_7_inches
         private MenuItem mnuItemFileExit;
         private MenuItem mnuItemOptions;
         private MenuItem mnuItemOptionsLanguage;
-        private MenuItem mnuItemOptionsConsolleFont;
+        internal MenuItem mnuItemOptionsConsolleFont;
         private MenuItem mnuItemOptionsViewHiddenProps;
         private MenuItem mnuItemOptionsResolution;
-        private MenuItem mnuItemOptionsResolution28;
-        private MenuItem mnuItemOptionsResolution43;
-        private MenuItem mnuItemOptionsResolution7;
+        internal MenuItem mnuItemOptionsResolution28;
+        internal MenuItem mnuItemOptionsResolution43;
+        internal MenuItem mnuItemOptionsResolution7;
 
         private ToolBar toolBarMain;
         private Button btnNewProject;
@@ -48,37 +53,37 @@ namespace TFTDisplayEditor_7_inches
         private Xtk.DropDownButton btnChangeDisplayRotation;
         private Image imgChangeDisplayRotation;
         private TextBlock txbChangeDisplayRotation;
-        private MenuItem btnRotate0Deg;
+        internal MenuItem btnRotate0Deg;
         private Image imgDeg0Style0;
-        private MenuItem btnRotate90Deg;
+        internal MenuItem btnRotate90Deg;
         private Image imgDeg90Style0;
-        private MenuItem btnRotate180Deg;
+        internal MenuItem btnRotate180Deg;
         private Image imgDeg180Style0;
-        private MenuItem btnRotate270Deg;
+        internal MenuItem btnRotate270Deg;
         private Image imgDeg270Style0;
         private ToggleButton btnToggleEnableRulers;
         private Xtk.DropDownButton btnChooseVoicerLangColumns;
         private TextBlock txbChooseVoicerLangColumns;
-        private MenuItem btnToggleVoicerEn;
-        private MenuItem btnToggleVoicerIt;
-        private MenuItem btnToggleVoicerFr;
-        private MenuItem btnToggleVoicerDe;
-        private MenuItem btnToggleVoicerRu;
-        private MenuItem btnToggleVoicerEs;
-        private MenuItem btnToggleVoicerPt;
-        private MenuItem btnToggleVoicerCz;
-        private Button btnStartAnimation;
+        internal MenuItem btnToggleVoicerEn;
+        internal MenuItem btnToggleVoicerIt;
+        internal MenuItem btnToggleVoicerFr;
+        internal MenuItem btnToggleVoicerDe;
+        internal MenuItem btnToggleVoicerRu;
+        internal MenuItem btnToggleVoicerEs;
+        internal MenuItem btnToggleVoicerPt;
+        internal MenuItem btnToggleVoicerCz;
+        internal Button btnStartAnimation;
         private Button btnStopAnimation;
-        private Button btnStartPlayList;
+        internal Button btnStartPlayList;
         private Button btnStopPlayList;
         private Button btnStartAudio;
         private Button btnStopAudio;
 
-        private TabControl tabMain;
-        private TabItem tabMainEditor;
-        private Grid tabMainEditorLayoutGrid;
+        internal TabControl tabMain;
+        internal TabItem tabMainEditor;
+        internal Grid tabMainEditorLayoutGrid;
         private ScrollableWindowsFormsHost picImageHost;
-        private Forms.PictureBox picImage;
+        internal Forms.PictureBox picImage;
         private Forms.ContextMenu mnuPictureContext;
         private Forms.MenuItem mnuItemPicCtxUsed;
         private Forms.MenuItem mnuItemPicCtxDateStyle;
@@ -107,13 +112,13 @@ namespace TFTDisplayEditor_7_inches
         private GridSplitter gridSplitterMain;
 
         private WrapPanel toolBarProps;
-        private Xtk.DropDownButton btnAddRect;
+        internal Xtk.DropDownButton btnAddRect;
         private MenuItem btnAddNewAnimationRect;
         private MenuItem btnAddNewImageRect;
         private MenuItem btnAddNewTextRect;
-        private MenuItem mnuRestoreHiddenStates;
-        private Button btnRemoveRect;
-        private Button btnRenameRect;
+        internal MenuItem mnuRestoreHiddenStates;
+        internal Button btnRemoveRect;
+        internal Button btnRenameRect;
         private Button btnMoveFieldUp;
         private Button btnMoveFieldDown;
         private Button btnResetValue;
@@ -126,14 +131,14 @@ namespace TFTDisplayEditor_7_inches
         private Button btnCollapseAll;
 
         private TabControl tabParamsGroups;
-        private TabItem tabGroupMainScreen;
-        private ParametersGroup groupMainScreen;
-        private TabItem tabGroupEmergencyScreen;
-        private ParametersGroup groupEmergencyScreen;
+        internal TabItem tabGroupMainScreen;
+        internal ParametersGroup groupMainScreen;
+        internal TabItem tabGroupEmergencyScreen;
+        internal ParametersGroup groupEmergencyScreen;
 
-        private TabItem tabFloorTable;
-        private Grid tabFloorTableLayoutGrid;
-        private GroupBox groupBoxFloorTable;
+        internal TabItem tabFloorTable;
+        internal Grid tabFloorTableLayoutGrid;
+        internal GroupBox groupBoxFloorTable;
         private Grid tabFloorTableGrid;
         private Grid gridFloorTableColumnHeaders;
         private TextBlock txbFloorTableMessageHeader;
@@ -162,7 +167,7 @@ namespace TFTDisplayEditor_7_inches
         private TextBlock txbFirstFloor;
         private Xtk.ButtonSpinner spinFirstFloor;
         private ScrollViewer scrollGridFloorTable;
-        private Wtk.DataGrid gridFloorTable;
+        internal Wtk.DataGrid gridFloorTable;
         private Wtk.DataGridTemplateColumn gridFloorMessageColumn;
         private Wtk.DataGridTemplateColumn gridFloorImageIndex;
         private Wtk.DataGridTemplateColumn gridFloorDescription;
@@ -174,9 +179,9 @@ namespace TFTDisplayEditor_7_inches
         private Wtk.DataGridTemplateColumn gridFloorSynthWav5;
         private Wtk.DataGridTemplateColumn gridFloorSynthWav6;
         private Wtk.DataGridTemplateColumn gridFloorSynthWav7;
-        private GridSplitter gsFloorTableServicesSplitter;
+        internal GridSplitter gsFloorTableServicesSplitter;
 
-        private GroupBox groupBoxServiceMessages;
+        internal GroupBox groupBoxServiceMessages;
         private Grid tabFloorTableServiceMessagesGrid;
         private Grid gridServiceMessagesColumnHeaders;
         private TextBlock txbServMsgDescHeader;
@@ -211,17 +216,17 @@ namespace TFTDisplayEditor_7_inches
 
         private TabItem tabImportExport;
         private Grid tabExportProjectLayoutGrid;
-        private TextBox txtExportInfo;
+        internal TextBox txtExportInfo;
         private ComboBox cboDrives;
         private Button btnBrowse;
         private TextBlock lblExpProjNum;
-        private ComboBox cboExpProjNum;
+        internal ComboBox cboExpProjNum;
         private Button btnExport;
         private Button btnImport;
 
         private StatusBar statusBarMain;
-        private TextBlock statusLabel;
-        private ProgressBar statusProgressBar;
+        internal TextBlock statusLabel;
+        internal ProgressBar statusProgressBar;
 
         #endregion Layout
 
@@ -487,11 +492,16 @@ namespace TFTDisplayEditor_7_inches
             tabParamsGroups.SelectionChanged += tabParamsGroups_SelectionChanged;
             tabGroupMainScreen = new TabItem();
             groupMainScreen = new ParametersGroup();
+            groupMainScreen.SomeValueChanged += groupOfParams_SomeValueChanged;
+            groupMainScreen.BackgroundImagesChanged += groupMainParams_BackgroundImagesChanged;
+            groupMainScreen.ToolbarButtonsSynchNeeded += groupOfParams_ToolbarButtonsSynchNeeded;
             tabGroupEmergencyScreen = new TabItem();
             // GotFocus is a routed event that bubbles. This handler also runs when a child inside
             // the tab receives focus.
             tabGroupEmergencyScreen.GotFocus += tabGroupEmergencyScreen_GotFocus;
             groupEmergencyScreen = new ParametersGroup();
+            groupEmergencyScreen.SomeValueChanged += groupOfParams_SomeValueChanged;
+            groupEmergencyScreen.ToolbarButtonsSynchNeeded += groupOfParams_ToolbarButtonsSynchNeeded;
 
             // Floor table
             tabFloorTable = new TabItem();
@@ -697,6 +707,321 @@ namespace TFTDisplayEditor_7_inches
             // bar.
             statusBarMain.Items.Add(statusLabel);
             statusBarMain.Items.Add(statusProgressBar);
+
+            // Window: menu, toolbar, tabs and status bar, one row each
+            Width = 1280;
+            Height = 860;
+            WindowStartupLocation = WindowStartupLocation.CenterScreen;
+            Content = LayoutRoot;
+            _AddRows(LayoutRoot, GridLength.Auto, GridLength.Auto, new GridLength(1, GridUnitType.Star), GridLength.Auto);
+            _Place(LayoutRoot, mnuMain, 0, 0);
+            _Place(LayoutRoot, toolBarMain, 1, 0);
+            _Place(LayoutRoot, tabMain, 2, 0);
+            _Place(LayoutRoot, statusBarMain, 3, 0);
+            statusProgressBar.Width = 200;
+            statusProgressBar.Height = 14;
+
+            // Menu (the texts come from UpdateStrings, but for the file menu and the device models)
+            mnuItemFile.Header = "File";
+            mnuItemOptionsViewHiddenProps.IsCheckable = true;
+            mnuItemOptionsResolution28.Header = "TFT 2.8\"";
+            mnuItemOptionsResolution28.IsCheckable = true;
+            mnuItemOptionsResolution43.Header = "TFT 4.3\"";
+            mnuItemOptionsResolution43.IsCheckable = true;
+            mnuItemOptionsResolution7.Header = "TFT 7\"";
+            mnuItemOptionsResolution7.IsCheckable = true;
+
+            // Main toolbar; the drop-down buttons hold the rotations and the voice languages
+            btnNewProject.Content = "\U0001F4C4";
+            btnOpenProject.Content = "\U0001F4C2";
+            btnSaveProject.Content = "\U0001F4BE";
+            btnUndo.Content = "\u21B6";
+            btnUndo.IsEnabled = false;
+            btnRedo.Content = "\u21B7";
+            btnRedo.IsEnabled = false;
+            imgDeg0Style0.Source = new BitmapImage(new Uri("Images/rotate_0.png", UriKind.Relative));
+            imgDeg90Style0.Source = new BitmapImage(new Uri("Images/rotate_90.png", UriKind.Relative));
+            imgDeg180Style0.Source = new BitmapImage(new Uri("Images/rotate_180.png", UriKind.Relative));
+            imgDeg270Style0.Source = new BitmapImage(new Uri("Images/rotate_270.png", UriKind.Relative));
+            btnRotate0Deg.Header = "0\u00B0";
+            btnRotate0Deg.Icon = imgDeg0Style0;
+            btnRotate90Deg.Header = "90\u00B0";
+            btnRotate90Deg.Icon = imgDeg90Style0;
+            btnRotate180Deg.Header = "180\u00B0";
+            btnRotate180Deg.Icon = imgDeg180Style0;
+            btnRotate270Deg.Header = "270\u00B0";
+            btnRotate270Deg.Icon = imgDeg270Style0;
+            imgChangeDisplayRotation.Width = 16;
+            imgChangeDisplayRotation.Height = 16;
+            txbChangeDisplayRotation.Margin = new Thickness(4, 0, 0, 0);
+            btnChangeDisplayRotation.Content = _Panel(Orientation.Horizontal, imgChangeDisplayRotation, txbChangeDisplayRotation);
+            btnChangeDisplayRotation.DropDownContent = _Panel(Orientation.Vertical, btnRotate0Deg, btnRotate90Deg, btnRotate180Deg, btnRotate270Deg);
+            btnToggleEnableRulers.Content = "\U0001F4CF";
+            btnChooseVoicerLangColumns.Content = txbChooseVoicerLangColumns;
+            btnChooseVoicerLangColumns.DropDownContent = _Panel(Orientation.Vertical, btnToggleVoicerEn, btnToggleVoicerIt, btnToggleVoicerFr,
+                btnToggleVoicerDe, btnToggleVoicerRu, btnToggleVoicerEs, btnToggleVoicerPt, btnToggleVoicerCz);
+            btnStartAnimation.Content = "\u25B6";
+            btnStopAnimation.Content = "\u25A0";
+            btnStopAnimation.IsEnabled = false;
+            btnStartPlayList.Content = "\u25B7";
+            btnStopPlayList.Content = "\u25A1";
+            btnStopPlayList.IsEnabled = false;
+            btnStartAudio.Content = "\u266B\u25B6";
+            btnStopAudio.Content = "\u266B\u25A0";
+            btnStopAudio.IsEnabled = false;
+            foreach (UIElement item in new UIElement[] { btnNewProject, btnOpenProject, btnSaveProject, new Separator(), btnUndo, btnRedo, new Separator(),
+                btnChangeDisplayRotation, btnToggleEnableRulers, btnChooseVoicerLangColumns, new Separator(),
+                btnStartAnimation, btnStopAnimation, btnStartPlayList, btnStopPlayList, btnStartAudio, btnStopAudio })
+                toolBarMain.Items.Add(item);
+
+            // The voice languages: a toggle each, and a column in both tables whose header is the
+            // language's code, which the tables' handlers test
+            string[] voicerLanguages = { "EN", "IT", "FR", "DE", "RU", "ES", "PT", "CZ" };
+            MenuItem[] voicerToggles = { btnToggleVoicerEn, btnToggleVoicerIt, btnToggleVoicerFr, btnToggleVoicerDe,
+                btnToggleVoicerRu, btnToggleVoicerEs, btnToggleVoicerPt, btnToggleVoicerCz };
+            Wtk.DataGridTemplateColumn[] floorVoiceColumns = { gridFloorSynthWav0, gridFloorSynthWav1, gridFloorSynthWav2, gridFloorSynthWav3,
+                gridFloorSynthWav4, gridFloorSynthWav5, gridFloorSynthWav6, gridFloorSynthWav7 };
+            Wtk.DataGridTemplateColumn[] serviceVoiceColumns = { gridServiceSynthWav0, gridServiceSynthWav1, gridServiceSynthWav2, gridServiceSynthWav3,
+                gridServiceSynthWav4, gridServiceSynthWav5, gridServiceSynthWav6, gridServiceSynthWav7 };
+            for (int i = 0; i < voicerLanguages.Length; i++)
+            {
+                voicerToggles[i].Header = voicerLanguages[i];
+                voicerToggles[i].IsCheckable = true;
+                voicerToggles[i].StaysOpenOnClick = true;
+                floorVoiceColumns[i].Header = voicerLanguages[i];
+                floorVoiceColumns[i].CellTemplate = _TextCellTemplate(typeof(TextBlock), TextBlock.TextProperty, new Binding(string.Format("VoiceMessages[{0}]", i)) { Converter = new FileNameConverter() });
+                serviceVoiceColumns[i].Header = voicerLanguages[i];
+                serviceVoiceColumns[i].CellTemplate = floorVoiceColumns[i].CellTemplate;
+            }
+
+            // Editor tab: the picture, a splitter and the properties of the selected screen's fields
+            tabMain.Items.Add(tabMainEditor);
+            tabMain.Items.Add(tabFloorTable);
+            tabMain.Items.Add(tabImportExport);
+            tabMainEditor.Content = tabMainEditorLayoutGrid;
+            tabMainEditorLayoutGrid.ColumnDefinitions.Add(new ColumnDefinition() { Width = new GridLength(1, GridUnitType.Star) });
+            tabMainEditorLayoutGrid.ColumnDefinitions.Add(new ColumnDefinition() { Width = GridLength.Auto });
+            tabMainEditorLayoutGrid.ColumnDefinitions.Add(new ColumnDefinition() { Width = new GridLength(440), MinWidth = 300 });
+            _Place(tabMainEditorLayoutGrid, new ScrollViewer() { Content = picImageHost, HorizontalScrollBarVisibility = ScrollBarVisibility.Auto, VerticalScrollBarVisibility = ScrollBarVisibility.Auto }, 0, 0);
+            gridSplitterMain.Width = 5;
+            gridSplitterMain.ResizeDirection = GridResizeDirection.Columns;
+            gridSplitterMain.ResizeBehavior = GridResizeBehavior.PreviousAndNext;
+            _Place(tabMainEditorLayoutGrid, gridSplitterMain, 0, 1);
+            Grid propertiesGrid = new Grid();
+            _AddRows(propertiesGrid, GridLength.Auto, new GridLength(1, GridUnitType.Star));
+            _Place(propertiesGrid, toolBarProps, 0, 0);
+            _Place(propertiesGrid, tabParamsGroups, 1, 0);
+            _Place(tabMainEditorLayoutGrid, propertiesGrid, 0, 2);
+            picImageHost.HorizontalAlignment = HorizontalAlignment.Left;
+            picImageHost.VerticalAlignment = VerticalAlignment.Top;
+            picImage.ContextMenu = mnuPictureContext;
+            mnuItemPicCtxSeparator1.Text = "-";
+            mnuPictureContext.MenuItems.AddRange(new Forms.MenuItem[] { mnuItemPicCtxUsed, mnuItemPicCtxFont, mnuItemPicCtxFontColor,
+                mnuItemPicCtxPreviewText, mnuItemPicCtxAltPreviewText, mnuItemPicCtxImageAnimationSpeed, mnuItemPicCtxStaticImages,
+                mnuItemPicCtxBackColor, mnuItemPicCtxSeparator1, mnuItemPicCtxAnalogClockStyle, mnuItemPicCtxMultimediaFiles, mnuItemPicCtxSendBackward });
+            tabGroupMainScreen.Content = groupMainScreen;
+            tabGroupEmergencyScreen.Content = groupEmergencyScreen;
+            tabParamsGroups.Items.Add(tabGroupMainScreen);
+            tabParamsGroups.Items.Add(tabGroupEmergencyScreen);
+            // The first tabs are selected here, before any screen is loaded, rather than amid a layout
+            tabMain.SelectedIndex = 0;
+            tabParamsGroups.SelectedIndex = 0;
+
+            // Properties toolbar; the restore menu lists the screen's deleted lift states
+            Style hiddenStateStyle = new Style(typeof(MenuItem));
+            hiddenStateStyle.Setters.Add(new Setter(MenuItem.HeaderProperty, new Binding("Description")));
+            hiddenStateStyle.Setters.Add(new EventSetter(MenuItem.ClickEvent, new RoutedEventHandler(menuItemHiddenState_Click)));
+            mnuRestoreHiddenStates.ItemContainerStyle = hiddenStateStyle;
+            Menu addRectMenu = new Menu() { ItemsPanel = new ItemsPanelTemplate(new FrameworkElementFactory(typeof(StackPanel))) };
+            foreach (MenuItem item in new MenuItem[] { btnAddNewAnimationRect, btnAddNewImageRect, btnAddNewTextRect, mnuRestoreHiddenStates })
+                addRectMenu.Items.Add(item);
+            btnAddRect.Content = "+";
+            btnAddRect.DropDownContent = addRectMenu;
+            btnRemoveRect.Content = "\u2715";
+            btnRenameRect.Content = "\u270E";
+            btnMoveFieldUp.Content = "\u25B2";
+            btnMoveFieldDown.Content = "\u25BC";
+            btnResetValue.Content = "\u21BA";
+            btnAlignObjectLeft.Content = "\u21E4";
+            btnAlignObjectCenter.Content = "\u2194";
+            btnAlignObjectRight.Content = "\u21E5";
+            btnCopyFieldPropertiesFrom.Content = "\u2398";
+            btnCopyFieldPropertiesFrom.DropDownContent = new ScrollViewer() { Content = new StackPanel(), MaxHeight = 400, VerticalScrollBarVisibility = ScrollBarVisibility.Auto };
+            btnLockRectAutoSize.Content = new Image() { Width = 16, Height = 16, Source = new BitmapImage(new Uri("Images/unlocked.png", UriKind.Relative)) };
+            btnLockImageAutoSize.Content = new Image() { Width = 16, Height = 16, Source = new BitmapImage(new Uri("Images/image-unlocked.png", UriKind.Relative)) };
+            btnCollapseAll.Content = "\u229F";
+            foreach (UIElement button in new UIElement[] { btnAddRect, btnRemoveRect, btnRenameRect, btnMoveFieldUp, btnMoveFieldDown, btnResetValue,
+                btnAlignObjectLeft, btnAlignObjectCenter, btnAlignObjectRight, btnCopyFieldPropertiesFrom, btnLockRectAutoSize, btnLockImageAutoSize, btnCollapseAll })
+            {
+                ((FrameworkElement)button).Margin = new Thickness(1);
+                ((FrameworkElement)button).MinWidth = 24;
+                toolBarProps.Children.Add(button);
+            }
+
+            // Floor table tab: the floor table over the service messages. Above each table a grid of
+            // headers sizes its columns: a text then its splitter for each column (the floor table
+            // ends with the first floor spinner), the tables show no headers of their own
+            tabFloorTable.Content = tabFloorTableLayoutGrid;
+            _AddRows(tabFloorTableLayoutGrid, new GridLength(1, GridUnitType.Star), new GridLength(1), new GridLength(0.4, GridUnitType.Star));
+            _Place(tabFloorTableLayoutGrid, groupBoxFloorTable, 0, 0);
+            // The splitter's row is 1 px high (Global.SwitchDisplayResolution): it overlaps the tables by 2 px
+            gsFloorTableServicesSplitter.Height = 5;
+            gsFloorTableServicesSplitter.Margin = new Thickness(0, -2, 0, -2);
+            gsFloorTableServicesSplitter.HorizontalAlignment = HorizontalAlignment.Stretch;
+            gsFloorTableServicesSplitter.ResizeDirection = GridResizeDirection.Rows;
+            gsFloorTableServicesSplitter.ResizeBehavior = GridResizeBehavior.PreviousAndNext;
+            _Place(tabFloorTableLayoutGrid, gsFloorTableServicesSplitter, 1, 0);
+            _Place(tabFloorTableLayoutGrid, groupBoxServiceMessages, 2, 0);
+
+            groupBoxFloorTable.Content = tabFloorTableGrid;
+            _AddRows(tabFloorTableGrid, GridLength.Auto, new GridLength(1, GridUnitType.Star));
+            spFirstFloor.Orientation = Orientation.Horizontal;
+            spFirstFloor.Children.Add(txbFirstFloor);
+            spFirstFloor.Children.Add(spinFirstFloor);
+            txbFirstFloor.VerticalAlignment = VerticalAlignment.Center;
+            TextBlock firstFloor = new TextBlock() { MinWidth = 20, TextAlignment = TextAlignment.Right };
+            firstFloor.SetBinding(TextBlock.TextProperty, new Binding("FirstFloor"));
+            spinFirstFloor.Content = firstFloor;
+            _AddHeaderColumns(gridFloorTableColumnHeaders, new UIElement[] { txbFloorTableMessageHeader, gsFloorDescColumn, txbFloorTableImageHeader,
+                gsFloorImageIndexColumn, txbFloorTableDescriptionHeader, gsFirstFloor, txbFloorTableSynthLang0, gsSynthMsg0, txbFloorTableSynthLang1, gsSynthMsg1,
+                txbFloorTableSynthLang2, gsSynthMsg2, txbFloorTableSynthLang3, gsSynthMsg3, txbFloorTableSynthLang4, gsSynthMsg4, txbFloorTableSynthLang5,
+                gsSynthMsg5, txbFloorTableSynthLang6, gsSynthMsg6, txbFloorTableSynthLang7, gsSynthMsg7, spFirstFloor });
+            _Place(tabFloorTableGrid, gridFloorTableColumnHeaders, 0, 0);
+            scrollGridFloorTable.Content = gridFloorTable;
+            _Place(tabFloorTableGrid, scrollGridFloorTable, 1, 0);
+            _SetTableLook(gridFloorTable);
+            gridFloorMessageColumn.CellTemplate = _TextCellTemplate(typeof(TextBlock), TextBlock.TextProperty, new Binding("FloorText"));
+            gridFloorMessageColumn.CellEditingTemplate = _TextCellTemplate(typeof(TextBox), TextBox.TextProperty, new Binding("FloorText"));
+            gridFloorDescription.CellTemplate = _TextCellTemplate(typeof(TextBlock), TextBlock.TextProperty, new Binding("FloorDescription"));
+            gridFloorDescription.CellEditingTemplate = _TextCellTemplate(typeof(TextBox), TextBox.TextProperty, new Binding("FloorDescription"));
+            FrameworkElementFactory imageCombo = new FrameworkElementFactory(typeof(ComboBox));
+            imageCombo.SetBinding(ComboBox.ItemsSourceProperty, new Binding("ImageIndexes"));
+            imageCombo.SetBinding(ComboBox.SelectedItemProperty, new Binding("FloorImageIndexDesc") { Mode = BindingMode.OneWay });
+            imageCombo.AddHandler(ComboBox.SelectionChangedEvent, new SelectionChangedEventHandler(gridFloorTableCombo_SelectionChanged));
+            imageCombo.AddHandler(UIElement.MouseMoveEvent, new System.Windows.Input.MouseEventHandler(gridFloorTableCombo_MouseMove));
+            // DropDownClosed is no routed event: each combo gets it as it loads
+            imageCombo.AddHandler(FrameworkElement.LoadedEvent, new RoutedEventHandler((combo, args) =>
+            {
+                ((ComboBox)combo).DropDownClosed -= gridFloorTableCombo_DropDownClosed;
+                ((ComboBox)combo).DropDownClosed += gridFloorTableCombo_DropDownClosed;
+            }));
+            gridFloorImageIndex.CellTemplate = new DataTemplate() { VisualTree = imageCombo };
+
+            groupBoxServiceMessages.Content = tabFloorTableServiceMessagesGrid;
+            _AddRows(tabFloorTableServiceMessagesGrid, GridLength.Auto, new GridLength(1, GridUnitType.Star));
+            _AddHeaderColumns(gridServiceMessagesColumnHeaders, new UIElement[] { txbServMsgDescHeader, gsServMsgDescColumn, txbServMsgSynthLang0, gsSynthServMsg0,
+                txbServMsgSynthLang1, gsSynthServMsg1, txbServMsgSynthLang2, gsSynthServMsg2, txbServMsgSynthLang3, gsSynthServMsg3, txbServMsgSynthLang4,
+                gsSynthServMsg4, txbServMsgSynthLang5, gsSynthServMsg5, txbServMsgSynthLang6, gsSynthServMsg6, txbServMsgSynthLang7, gsSynthServMsg7 });
+            _Place(tabFloorTableServiceMessagesGrid, gridServiceMessagesColumnHeaders, 0, 0);
+            scrollGridServiceMessages.Content = gridServiceMessages;
+            _Place(tabFloorTableServiceMessagesGrid, scrollGridServiceMessages, 1, 0);
+            _SetTableLook(gridServiceMessages);
+            gridServiceMessagesDescColumn.CellTemplate = _TextCellTemplate(typeof(TextBlock), TextBlock.TextProperty, new Binding("Description"));
+
+            // Import / export tab: the export target and the project number, then the export's log
+            tabImportExport.Content = tabExportProjectLayoutGrid;
+            _AddRows(tabExportProjectLayoutGrid, GridLength.Auto, new GridLength(1, GridUnitType.Star));
+            cboDrives.Width = 260;
+            lblExpProjNum.VerticalAlignment = VerticalAlignment.Center;
+            cboExpProjNum.Width = 50;
+            foreach (FrameworkElement element in new FrameworkElement[] { cboDrives, btnBrowse, lblExpProjNum, cboExpProjNum, btnExport, btnImport })
+                element.Margin = new Thickness(5, 0, 5, 0);
+            _Place(tabExportProjectLayoutGrid, _Panel(Orientation.Horizontal, cboDrives, btnBrowse, lblExpProjNum, cboExpProjNum, btnExport, btnImport), 0, 0);
+            txtExportInfo.IsReadOnly = true;
+            txtExportInfo.AcceptsReturn = true;
+            txtExportInfo.VerticalScrollBarVisibility = ScrollBarVisibility.Auto;
+            txtExportInfo.HorizontalScrollBarVisibility = ScrollBarVisibility.Auto;
+            txtExportInfo.FontFamily = new FontFamily("Consolas");
+            txtExportInfo.Margin = new Thickness(5);
+            _Place(tabExportProjectLayoutGrid, txtExportInfo, 1, 0);
+        }
+
+        private static void _AddRows(Grid grid, params GridLength[] heights)
+        {
+            foreach (GridLength height in heights)
+                grid.RowDefinitions.Add(new RowDefinition() { Height = height });
+        }
+
+        private static void _Place(Grid grid, UIElement element, int row, int column)
+        {
+            Grid.SetRow(element, row);
+            Grid.SetColumn(element, column);
+            grid.Children.Add(element);
+        }
+
+        private static StackPanel _Panel(Orientation orientation, params UIElement[] children)
+        {
+            StackPanel panel = new StackPanel() { Orientation = orientation };
+            foreach (UIElement child in children)
+                panel.Children.Add(child);
+            return panel;
+        }
+
+        /// <summary>
+        /// Lays out the headers of a table in one row, a column each: texts of 80 px at least,
+        /// splitters of 3 px that resize the columns around them, and any other last element.
+        /// </summary>
+        private static void _AddHeaderColumns(Grid headers, UIElement[] elements)
+        {
+            for (int i = 0; i < elements.Length; i++)
+            {
+                ColumnDefinition column = new ColumnDefinition() { Width = GridLength.Auto };
+                GridSplitter splitter = elements[i] as GridSplitter;
+                if (splitter != null)
+                {
+                    column.Width = new GridLength(3);
+                    splitter.HorizontalAlignment = HorizontalAlignment.Stretch;
+                    splitter.ResizeDirection = GridResizeDirection.Columns;
+                    splitter.ResizeBehavior = GridResizeBehavior.PreviousAndNext;
+                    splitter.Background = Brushes.Gray;
+                }
+                else if (elements[i] is TextBlock)
+                {
+                    column.Width = new GridLength(1, GridUnitType.Star);
+                    column.MinWidth = 80;
+                    ((TextBlock)elements[i]).TextTrimming = TextTrimming.CharacterEllipsis;
+                    ((TextBlock)elements[i]).Margin = new Thickness(3, 2, 3, 2);
+                }
+                headers.ColumnDefinitions.Add(column);
+                _Place(headers, elements[i], 0, i);
+            }
+        }
+
+        private static void _SetTableLook(Wtk.DataGrid grid)
+        {
+            grid.AutoGenerateColumns = false;
+            grid.HeadersVisibility = Wtk.DataGridHeadersVisibility.None;
+            grid.RowHeight = 25;
+            grid.CanUserAddRows = false;
+            grid.CanUserDeleteRows = false;
+            grid.CanUserSortColumns = false;
+            grid.CanUserReorderColumns = false;
+            grid.CanUserResizeColumns = false;
+            grid.SelectionMode = Wtk.DataGridSelectionMode.Single;
+        }
+
+        private static DataTemplate _TextCellTemplate(Type elementType, DependencyProperty textProperty, Binding binding)
+        {
+            FrameworkElementFactory element = new FrameworkElementFactory(elementType);
+            element.SetBinding(textProperty, binding);
+            element.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center);
+            return new DataTemplate() { VisualTree = element };
+        }
+
+        /// <summary>
+        /// Shows a voice file by its name.
+        /// </summary>
+        private class FileNameConverter : IValueConverter
+        {
+            public object Convert(object value, Type targetType, object parameter, CultureInfo culture)
+            {
+                return System.IO.Path.GetFileName(value as string ?? "");
+            }
+
+            public object ConvertBack(object value, Type targetType, object parameter, CultureInfo culture)
+            {
+                throw new NotSupportedException();
+            }
         }
 
         #endregion

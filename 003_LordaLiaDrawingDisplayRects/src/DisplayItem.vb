@@ -39,4 +39,24 @@ Public Enum DisplayItem
     AnalogueClock
     PlayList
 
+    ComfortText
+    DefinedRect
+    Title
+    Labels
+    User
+    Gear
+    Alarm
+    DateMsg
+    TimeMsg
+    VocJam
+    SelFloor
+    KeyFloor
+    DoorState
+    JamFloor
+    Weigth
+    Load
+    DrawLines
+    PhasingState
+    TrainName
+
 End Enum

@@ -886,11 +886,11 @@ Public MustInherit Class DisplayRect
         Get
             Select Case g_EffectiveDisplayRotation
                 Case StandardRotations._90deg
-                    Return New Rectangle(m_DisplayRect.Top, DisplayResolutionX - m_DisplayRect.Right, m_DisplayRect.Height, m_DisplayRect.Width)
+                    Return New Rectangle(DisplayResolutionY - m_DisplayRect.Bottom, m_DisplayRect.Left, m_DisplayRect.Height, m_DisplayRect.Width)
                 Case StandardRotations._180deg
                     Return New Rectangle(DisplayResolutionX - m_DisplayRect.Right, DisplayResolutionY - m_DisplayRect.Bottom, m_DisplayRect.Width, m_DisplayRect.Height)
                 Case StandardRotations._270deg
-                    Return New Rectangle(DisplayResolutionY - m_DisplayRect.Bottom, m_DisplayRect.Left, m_DisplayRect.Height, m_DisplayRect.Width)
+                    Return New Rectangle(m_DisplayRect.Top, DisplayResolutionX - m_DisplayRect.Right, m_DisplayRect.Height, m_DisplayRect.Width)
                 Case Else
                     Return m_DisplayRect
             End Select

@@ -1101,6 +1101,57 @@ Public MustInherit Class ImageDisplayRect
         Catch e As Exception
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Reads this rect's section of the default project into the defaults of one orientation (0
+    ''' horizontal, 1 vertical): used state, rect and default images, each image named in the
+    ''' startup image folder. Returns the section's values, or Nothing when the section is absent.
+    ''' </summary>
+    Public Overrides Function LoadDefaultValues(ByVal defaultPrjContent As System.Text.StringBuilder, _
+                                                ByVal forWichOrientation As Integer) As Collections.Specialized.NameValueCollection
+        Dim params As Collections.Specialized.NameValueCollection = _
+            Utilities.Utilities.ReadProjectFileSection(defaultPrjContent, m_strFileSection)
+        If params Is Nothing Then Return Nothing
+
+        Try
+            If m_bExportUsed Then m_bUsedAsDefault(forWichOrientation) = CBool(params("Used"))
+
+            If m_bExportDisplayRect Then
+                Dim x As Integer = CInt(params("DisplayRect.Left")), y As Integer = CInt(params("DisplayRect.Top"))
+                m_DefaultRects(forWichOrientation) = New Rectangle(x, y, CInt(params("DisplayRect.Right")) - x, CInt(params("DisplayRect.Bottom")) - y)
+            End If
+
+            If m_bExportImages Then
+                Dim n As Integer = m_nImagesNum
+                If m_bExportIdxs Then n = CInt(params(m_strMaxIdxDescriptor)) + 1
+                Dim defImages(n - 1) As String
+
+                For idx As Integer = 0 To n - 1
+                    ' Same key scheme as Save and ApplyLoadedParams.
+                    Dim key As String = ""
+                    If Not (m_strImageDescriptorPrefix = "") And m_strImageDescriptors(0) = "" Then
+                        key = m_strImageDescriptorPrefix & idx.ToString
+                    ElseIf m_strImageDescriptorPrefix = "" And Not m_strImageDescriptors(0) = "" Then
+                        key = m_strImageDescriptors(idx)
+                    End If
+
+                    defImages(idx) = ""
+                    If params(key) IsNot Nothing Then
+                        defImages(idx) = GlobalData.StartupImgPath & Utilities.Utilities.GetFileNameFromPath(params(key), "/"c)
+                    End If
+                Next
+
+                If forWichOrientation = 0 Then
+                    m_DefaultImagesH = defImages
+                Else
+                    m_DefaultImagesV = defImages
+                End If
+            End If
+        Catch e As Exception
+        End Try
+
+        Return params
+    End Function
 #End Region
 
 #Region "Save Code"

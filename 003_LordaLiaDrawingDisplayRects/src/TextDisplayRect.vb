@@ -1100,6 +1100,49 @@ Partial Public MustInherit Class TextDisplayRect
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Reads this rect's section of the default project, with the keys Save writes, into the
+    ''' defaults of one orientation (0 horizontal, 1 vertical). A key that fails to read ends the
+    ''' reading, and the defaults already read stay. Returns the section's values, or Nothing when
+    ''' the section is absent.
+    ''' </summary>
+    Public Overrides Function LoadDefaultValues(ByVal defaultPrjContent As StringBuilder, ByVal forWichOrientation As Integer) As System.Collections.Specialized.NameValueCollection
+        Dim params As System.Collections.Specialized.NameValueCollection = Utilities.Utilities.ReadProjectFileSection(defaultPrjContent, m_strFileSection)
+
+        If params Is Nothing Then Return Nothing
+
+        Try
+            If m_bExportUsed Then m_bUsedAsDefault(forWichOrientation) = CBool(params("Used"))
+
+            If m_bExportDisplayRect Then
+                Dim l As Integer = CInt(params("DisplayRect.Left")), t As Integer = CInt(params("DisplayRect.Top"))
+                m_DefaultRects(forWichOrientation) = New Rectangle(l, t, CInt(params("DisplayRect.Right")) - l, CInt(params("DisplayRect.Bottom")) - t)
+            End If
+
+            m_DefaultFontStyle(forWichOrientation) = Utilities.Utilities.MakeFont(params("FontStyle"), params("FontStyleExt"))
+            m_DefaultFontColor(forWichOrientation) = New SolidBrush(Color.FromArgb(CInt(params("FontColor"))))
+            m_DefaultTextAlignments(forWichOrientation) = CType([Enum].Parse(GetType(TextAlignments), params("TextAlign")), TextAlignments)
+            m_DefaultUseGradient(forWichOrientation) = CBool(params("Gradient"))
+            m_DefaultUseShadow(forWichOrientation) = CBool(params("Shadow"))
+            m_DefaultScrolling(forWichOrientation) = CType([Enum].Parse(GetType(ScrollingTypes), params("Scrolling")), ScrollingTypes)
+
+            If m_bExportPreviewText Then
+                Dim texts(Me.PreviewTextCount - 1) As String
+                For i As Integer = 0 To Math.Min(Me.PreviewTextCount, m_strImageDescriptors.Length) - 1
+                    If params(m_strImageDescriptors(i)) IsNot Nothing Then texts(i) = params(m_strImageDescriptors(i)).Replace("{CrLf}", vbCrLf)
+                Next
+                If forWichOrientation = 0 Then
+                    m_DefaultPreviewTextH = texts
+                Else
+                    m_DefaultPreviewTextV = texts
+                End If
+            End If
+        Catch
+        End Try
+
+        Return params
+    End Function
+
     Public ReadOnly Property DefaultFontStyle(ByVal forWichOrientation As Integer) As Font
         Get
             Return m_DefaultFontStyle(forWichOrientation)

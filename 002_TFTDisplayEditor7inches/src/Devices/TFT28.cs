@@ -29,8 +29,8 @@ namespace TFTDisplayEditor_7_inches.Devices
             // INIT
             // --------------------------------------------------------------------------
 
-            // create new rect of type DisplayItem.BACKGROUND_RECT
-            grp.AddBackGroundRect(DisplayItem.BACKGROUND_RECT, new Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height), 0, string.Format("COLOR:{0},{1},{2}", Color.AntiqueWhite.R, Color.AntiqueWhite.G, Color.AntiqueWhite.B), new string[] { "true", "0" });
+            // create new rect of type DisplayItem.UserBackground
+            grp.AddBackGroundRect(DisplayItem.UserBackground, new Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height), 0, string.Format("COLOR:{0},{1},{2}", Color.AntiqueWhite.R, Color.AntiqueWhite.G, Color.AntiqueWhite.B), new string[] { "true", "0" });
 
             // --------------------------------------------------------------------------
             // ANIMATION LIFT_DIR
@@ -44,7 +44,7 @@ namespace TFTDisplayEditor_7_inches.Devices
             for (int i = 0; i < frames_dir.Length; i++)
                 frames_dir[i] = string.Format("{0}{1}", Global.StartupDirImgPath, frames_dir[i]);
 
-            grp.AddAnimatedImageRect(DisplayItem.LIFT_DIR_ANIM, -1, Global.DefaultValues.Def0DegStyle0Values.LiftDirRect, 2, 1, 1, 1, 300, frames_dir, true, true, "", "", "LiftUpDownArrow", null);
+            grp.AddAnimatedImageRect(DisplayItem.LiftDir, -1, new Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.X, Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Y, Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Width, Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Height), 2, 1, 1, 1, 300, frames_dir, true, true, "", "", "LiftUpDownArrow", null, null);
 
             // --------------------------------------------------------------------------
             // ANIMATION LIFT_STATE
@@ -69,19 +69,19 @@ namespace TFTDisplayEditor_7_inches.Devices
             // even when the display names are localized.
             string[] fss_code = frames_state_friendly_keys;
 
-            grp.AddAnimatedImageRect(DisplayItem.LIFT_STATE_ANIM, 0, Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[0], 7, 8, 0, 0, 1200, frames_state, true, true, "", "", "LiftState", null, null, fss_code);  
+            grp.AddAnimatedImageRect(DisplayItem.LiftState, 0, new Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[0].X, Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[0].Y, Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[0].Width, Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[0].Height), 7, 8, 0, 0, 1200, frames_state, true, true, "", "", "LiftState", null, null, fss_code);  
 
             // --------------------------------------------------------------------------
             // CUSTOMER LOGO
             // --------------------------------------------------------------------------
 
-            grp.AddImageRect(DisplayItem.CUSTOMER_LOGO, Global.DefaultValues.Def0DegStyle0Values.LogoImageRect, string.Format("{0}{1}", Global.StartupLogosImgPath, "logo.png"), false, true, "[RGB565.CustomerLogo]", "ID_Logo_Image", "CustomerLogo");
+            grp.AddImageRect(DisplayItem.CustomerLogo, new Rectangle(Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.X, Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Y, Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Width, Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Height), string.Format("{0}{1}", Global.StartupLogosImgPath, "logo.png"), false, true, "[RGB565.CustomerLogo]", "ID_Logo_Image", "CustomerLogo");
 
             // --------------------------------------------------------------------------
             // FLOOR MSG
             // --------------------------------------------------------------------------
 
-            grp.AddTextRect(DisplayItem.FLOOR_MSG, Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect, Global.DefaultValues.DefaultFloorFont, Global.DefaultValues.DefaultFloorFontColor("main"), Global.DefaultValues.DefaultFloorTextAlignment, new string[] { Global.DefaultValues.DefaultFloorText }, true, true, true, "[RGB565.FloorMsg]", "PreviewText", "ID_FloorMsg_", "FloorText", null);
+            grp.AddTextRect(DisplayItem.FloorMessage, new Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.X, Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Y, Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Width, Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Height), Global.DefaultValues.DefaultFloorFont, Global.DefaultValues.DefaultFloorFontColor("main"), Global.DefaultValues.DefaultFloorTextAlignment, new string[] { Global.DefaultValues.DefaultFloorText }, true, true, true, "[RGB565.FloorMsg]", "PreviewText", "ID_FloorMsg_", "FloorText", null);
         }
 
         public static void ExportProject(string strExportedProjectNum, MainWindow mainWindow)

@@ -7,10 +7,8 @@ using System.Windows.Shapes;
 using System.Media;
 using TFTDisplayEditor_7_inches.DisplayRects.Image;
 using System.Diagnostics;
-using TFTDisplayEditor_7_inches.DisplayRects.Preview;
 using TFTDisplayEditor_7_inches.DisplayRects.Text;
 using TFTDisplayEditor_7_inches.DisplayRects;
-using TFTDisplayEditor_7_inches.Controls;
 using LordaLia.Wpf.Controls;
 using LordaLia.Drawing.DisplayRects;
 using LordaLia.Drawing.DisplayRects.Utilities;
@@ -39,19 +37,19 @@ namespace TFTDisplayEditor_7_inches.Devices
             // All three backgrounds cover the full target resolution from (0,0). They are added
             // before the other rects, and every later rect takes its position from
             // Def0DegStyle0Values.
-            groupMainScreen.AddBackGroundRect(DisplayItem.FirstBackGround,
+            groupMainScreen.AddBackGroundRect(DisplayItem.SplashScreen,
                 new Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
                 0, $"{Global.StartupBkImgPath}{Global.DEFAULT_SPLASH_SCREEN_IMAGE}");
 
             groupMainScreen.AddBackGroundRect(
-                DisplayItem.UserBackGround,
+                DisplayItem.DefaultUserBackground,
                 new Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
                 0,
                 $"{Global.StartupBkImgPath}{Global.DEFAULT_DEFAULT_USER_BK_IMAGE}",
                 "[RGB565.DefaultUserBkGndImage]", "ID_DefaultUserBkGnd_Image", "0", "5");
 
             var strDefaultBkImage = $"{Global.StartupBkImgPath}{Global.DEFAULT_BACKGROUND_IMAGE}";
-            groupMainScreen.AddBackGroundRect(DisplayItem.BackGround,
+            groupMainScreen.AddBackGroundRect(DisplayItem.UserBackground,
                 new Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
                     (short)(Global.MAX_USER_BK_IMAGES - 1),
                     strDefaultBkImage,
@@ -65,14 +63,14 @@ namespace TFTDisplayEditor_7_inches.Devices
             for (i = 0; i < frames.Length; i++)
                 frames[i] = $"{Global.StartupDirImgPath}{frames[i]}";
             groupMainScreen.AddAnimatedImageRect(
-                DisplayItem.LiftDirection, -1, new Rectangle(
+                DisplayItem.LiftDir, -1, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Width,
                     Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Height
-                ), 12, 5, 5, 3, 500, frames, true, true, "", "", "LiftUpDownArrow");
+                ), 12, 5, 5, 3, 500, frames, true, true, "", "", "LiftUpDownArrow", null, null);
 
-            groupMainScreen.AddTextRect(DisplayItem.FloorMsg, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.FloorMessage, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Width,
@@ -84,7 +82,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 new[] { Global.DefaultValues.DefaultFloorText }, true, true, true,
                 "[RGB565.FloorMsg]", "PreviewText", "ID_FloorMsg_", "FloorText");
 
-            groupMainScreen.AddTextRect(DisplayItem.DateMsg, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.DateMessage, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.DateMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.DateMsgRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.DateMsgRect.Width,
@@ -95,7 +93,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 Global.DefaultValues.DefaultDateTextAlignment,
                 null, false, true, false, "[RGB565.DateMsg]", "PreviewText", "ID_DateMsg_", "DateText");
 
-            groupMainScreen.AddTextRect(DisplayItem.TimeMsg, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.TimeMessage, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.TimeMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.TimeMsgRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.TimeMsgRect.Width,
@@ -129,7 +127,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                     Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[0].Height
                 ), 10, 11, 0, 0, 200, strParam, true, true, "", "", "LiftState", null, null, strMessages);
 
-            groupMainScreen.AddTextRect(DisplayItem.LiftStateMsg,
+            groupMainScreen.AddTextRect(DisplayItem.LiftStateMessage,
                 new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.LiftStateMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.LiftStateMsgRect.Y,
@@ -141,7 +139,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 states, true, true, false, "[RGB565.LiftStateMsg]", "ID_LiftStateMsg_Text0", "ID_LiftStateMsg_", "LiftStateMsg", strMessages);
 
 
-            groupMainScreen.AddImageRect(DisplayItem.CeImage,
+            groupMainScreen.AddImageRect(DisplayItem.CELogo,
                 new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.CeImageRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Y,
@@ -150,7 +148,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 $"{Global.StartupLogosImgPath}{"CE.png"}",
                 false, true, "[RGB565.CELogo]", "ID_CE_Image", "CELogo");
 
-            groupMainScreen.AddImageRect(DisplayItem.LogoImage,
+            groupMainScreen.AddImageRect(DisplayItem.CustomerLogo,
                 new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Y,
@@ -193,7 +191,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 new[] { Global.DefaultValues.DefaultPersonsText },
                 false, true, true, "[RGB565.PersonsMsg]", "PreviewText", "ID_PersonsMsg_", "Persons");
 
-            groupMainScreen.AddTextRect(DisplayItem.CEText, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.CeMessage, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.CeTextRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Width,
@@ -204,7 +202,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 new[] { Global.DefaultValues.DefaultCeMessageText },
                 false, true, true, "[RGB565.CeMsg]", "PreviewText", "ID_CeMsg_", "CEText");
 
-            groupMainScreen.AddTextRect(DisplayItem.BuildYearText, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.BuildYear, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Width,
@@ -215,7 +213,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 new[] { Global.DefaultValues.DefaultBuildYearMessageText },
                 false, true, true, "[RGB565.BuildYearMsg]", "PreviewText", "ID_BuildYearMsg_", "BuildYearText");
 
-            groupMainScreen.AddTextRect(DisplayItem.BrandText, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.Brand, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Width,
@@ -237,7 +235,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 new[] { Global.DefaultValues.DefaultTempText },
                 false, true, true, "[RGB565.TemperatureMsg]", "PreviewText", "ID_TemperatureMsg_", "Temperature");
 
-            groupMainScreen.AddTextRect(DisplayItem.JollyText, new Rectangle(
+            groupMainScreen.AddTextRect(DisplayItem.JollyMessage, new Rectangle(
                     Global.DefaultValues.Def0DegStyle0Values.JollyMsgRect.X,
                     Global.DefaultValues.Def0DegStyle0Values.JollyMsgRect.Y,
                     Global.DefaultValues.Def0DegStyle0Values.JollyMsgRect.Width,
@@ -250,7 +248,7 @@ namespace TFTDisplayEditor_7_inches.Devices
 
             // The console text is built after all main screen rects exist. It uses the JollyText
             // item with IDX.Unused and is not added to the group.
-            Global.ConsolleText = new GenericText(DisplayItem.JollyText, IDX.Unused, false, "", "", "", -1, true);
+            Global.ConsolleText = new GenericText(DisplayItem.JollyMessage, IDX.Unused, false, "", "", "", -1, true);
             // Math.Round(18.0) is just 18, so the console font is Arial at 18 pixels.
             Global.ConsolleText.SetFont(new System.Drawing.Font("Arial", (float)Math.Round(18.0), System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Pixel));
         }
@@ -258,7 +256,7 @@ namespace TFTDisplayEditor_7_inches.Devices
         public static void ExportProject(string strExportedProjectNum, MainWindow mainWindow)
         {
             mainWindow._SetWaitCursor(true);
-            var installedFontsCount = Utilities.InstalledFontsCount;
+            var installedFontsCount = LordaLia.Drawing.DisplayRects.Utilities.Utilities.InstalledFontsCount;
             var log = new TextLogger();
             log.SetLogTextBox(mainWindow.txtExportInfo);
             log.SetLogProgressBar(mainWindow.statusProgressBar);

@@ -19,7 +19,6 @@ using System.Xml.Schema;
 using ICSharpCode.SharpZipLib.Zip;
 using ICSharpCode.SharpZipLib.Tar;
 using ICSharpCode.SharpZipLib.BZip2;
-using ICSharpCode.SharpZipLib.Checksums;
 using ICSharpCode.SharpZipLib.Core;
 
 using LordaLia.Wpf.Controls;
@@ -47,21 +46,21 @@ namespace TFTDisplayEditor_7_inches.Devices
             groupMainScreen.Init70(mainWnd, mainWnd.picImage, true, "");
 
             // The background spans the whole target resolution, starting at the top-left corner.
-            groupMainScreen.AddBackGroundRect(DisplayItem.BkGndImage, new System.Drawing.Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
+            groupMainScreen.AddBackGroundRect(DisplayItem.DefaultUserBackground, new System.Drawing.Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
                 (Int16)0, string.Format("{0}{1}", Global.StartupBkImgPath, Global.DEFAULT_DEFAULT_USER_BK_IMAGE), new string[] { "[RGB565.DefaultUserBkGndImage]", "ID_DefaultUserBkGnd_Image" });
 
             // The index is the last slot of the user background images. For example, a limit of 8
             // gives index 7.
-            groupMainScreen.AddBackGroundRect(DisplayItem.BkGndSlideShowImage, new System.Drawing.Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
+            groupMainScreen.AddBackGroundRect(DisplayItem.UserBackground, new System.Drawing.Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
                 (Int16)(Global.MAX_USER_BK_IMAGES - 1), null, new string[] { "true", "4" });
 
-            groupMainScreen.AddImageRect(DisplayItem.LiftCEImage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeImageRect.X,
+            groupMainScreen.AddImageRect(DisplayItem.CELogo, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeImageRect.X,
                                                                                                         Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Y,
                                                                                                         Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Width,
                                                                                                         Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Height),
                                                 string.Format("{0}{1}", Global.StartupLogosImgPath, "CE.png"), true, true, "[RGB565.CELogo]", "ID_CE_Image", "CELogo");
 
-            groupMainScreen.AddImageRect(DisplayItem.LiftProducerImage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.X,
+            groupMainScreen.AddImageRect(DisplayItem.CustomerLogo, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.X,
                                                                                                               Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Y,
                                                                                                               Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Width,
                                                                                                               Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Height),
@@ -79,12 +78,12 @@ namespace TFTDisplayEditor_7_inches.Devices
 
             // Index -1 is passed for the direction arrow, while state icons pass their own state
             // index starting at 0.
-            groupMainScreen.AddAnimatedImageRect(DisplayItem.LiftDirImage, -1, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.X,
+            groupMainScreen.AddAnimatedImageRect(DisplayItem.LiftDir, -1, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.X,
                                                                                                                       Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Y,
                                                                                                                       Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Width,
                                                                                                                       Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Height),
                 8, 3, 3, 3, 200,
-                liftDirFrames, true, true, "", "", "LiftUpDownArrow");
+                liftDirFrames, true, true, "", "", "LiftUpDownArrow", null, null);
 
             // All state icons are added to this group. It is collapsed only after the last icon is
             // added (see the end of the method).
@@ -126,7 +125,7 @@ namespace TFTDisplayEditor_7_inches.Devices
             // 21 entries.
             for (int i = 0; i < Global.LiftStatesCount; i++)
             {
-                groupMainScreen.AddAnimatedImageRect(DisplayItem.LiftStateImage, i,
+                groupMainScreen.AddAnimatedImageRect(DisplayItem.LiftState, i,
                                                      new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[i].X,
                                                                                   Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[i].Y,
                                                                                   Global.DefaultValues.Def0DegStyle0Values.LiftStateRects[i].Width,
@@ -167,7 +166,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 keys[i] = Global.Strings(friendlyWeekdayKeys[i]);
             }
 
-            groupMainScreen.AddTextRect(DisplayItem.DayWeekMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.WeekMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.X,
                                                                                                            Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.Y,
                                                                                                            Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.Width,
                                                                                                            Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.Height),
@@ -187,7 +186,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                 Global.DefaultValues.DefaultTimeTextAlignment,
                                                                 new string[] { String.Format("{0:HH:mm}", DateTime.Now) }, false, true, true, "[RGB565.TimeMsg]", "PreviewText", "ID_TimeMsg_", "TimeText");
 
-            groupMainScreen.AddTextRect(DisplayItem.LiftFloorMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.FloorMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.X,
                                                                                                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Y,
                                                                                                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Width,
                                                                                                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Height),
@@ -196,7 +195,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                 Global.DefaultValues.DefaultFloorTextAlignment,
                                                                 new string[] { Global.DefaultValues.DefaultFloorText }, true, true, true, "[RGB565.FloorMsg]", "PreviewText", "ID_FloorMsg_", "FloorText");
 
-            groupMainScreen.AddTextRect(DisplayItem.LiftFloorDescriptionMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.FloorDecriptionMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.X,
                                                                                                                Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.Y,
                                                                                                                Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.Width,
                                                                                                                Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.Height),
@@ -205,7 +204,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultFloorDescriptionTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultFloorDescriptionText }, true, true, true, "[RGB565.FloorDesc]", "PreviewText", "ID_FloorDescMsg_", "FloorDescription");
 
-            groupMainScreen.AddTextRect(DisplayItem.SerialNumberMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.SerialNumber, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.X,
                                                                                                        Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.Y,
                                                                                                        Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.Width,
                                                                                                        Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.Height),
@@ -214,7 +213,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultSerialNumTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultSerialNumText }, true, true, false, "[RGB565.SerialNumberMsg]", "PreviewText", "ID_SerialNumberMsg_", "SerialNumber");
 
-            groupMainScreen.AddTextRect(DisplayItem.CapacityMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.Capacity, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.X,
                                                                                                   Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.Y,
                                                                                                   Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.Width,
                                                                                                   Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.Height),
@@ -223,7 +222,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                   Global.DefaultValues.DefaultCapacityTextAlignment,
                                                                   new string[] { Global.DefaultValues.DefaultCapacityText }, true, true, true, "[RGB565.CapacityMsg]", "PreviewText", "ID_CapacityMsg_", "Capacity");
 
-            groupMainScreen.AddTextRect(DisplayItem.LiftedPersonsMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.Persons, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.X,
                                                                                                        Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.Y,
                                                                                                        Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.Width,
                                                                                                        Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.Height),
@@ -232,7 +231,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultPersonsTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultPersonsText }, false, true, true, "[RGB565.PersonsMsg]", "PreviewText", "ID_PersonsMsg_", "Persons");
 
-            groupMainScreen.AddTextRect(DisplayItem.CEMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeTextRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.CeMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeTextRect.X,
                                                                                             Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Y,
                                                                                             Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Width,
                                                                                             Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Height),
@@ -241,7 +240,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                             Global.DefaultValues.DefaultCeMessageTextAlignment,
                                                             new string[] { Global.DefaultValues.DefaultCeMessageText }, true, true, true, "[RGB565.CeMsg]", "PreviewText", "ID_CeMsg_", "CEText");
 
-            groupMainScreen.AddTextRect(DisplayItem.BuildYearMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.BuildYear, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.X,
                                                                                                    Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Y,
                                                                                                    Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Width,
                                                                                                    Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Height),
@@ -250,7 +249,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultBuildYearMessageTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultBuildYearMessageText }, false, true, true, "[RGB565.BuildYearMsg]", "PreviewText", "ID_BuildYearMsg_", "BuildYearText");
 
-            groupMainScreen.AddTextRect(DisplayItem.BrandMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.X,
+            groupMainScreen.AddTextRect(DisplayItem.Brand, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.X,
                                                                                                Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Y,
                                                                                                Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Width,
                                                                                                Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Height),
@@ -291,16 +290,16 @@ namespace TFTDisplayEditor_7_inches.Devices
 
             // The emergency background covers the full resolution with white.png, and uses its own
             // export identifiers.
-            groupEmergencyScreen.AddBackGroundRect(DisplayItem.BkGndImage, new System.Drawing.Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
+            groupEmergencyScreen.AddBackGroundRect(DisplayItem.DefaultUserBackground, new System.Drawing.Rectangle(0, 0, Global.TargetDisplayResolution.Width, Global.TargetDisplayResolution.Height),
                 0, string.Format("{0}{1}", Global.StartupBkImgPath, "white.png"), new string[] { "[RGB565.EmergencyBkGndImage]", "ID_EmergencyBkGnd_Image" });
 
-            groupEmergencyScreen.AddImageRect(DisplayItem.LiftCEImage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeImageRect.X,
+            groupEmergencyScreen.AddImageRect(DisplayItem.CELogo, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeImageRect.X,
                                                                                                               Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Y,
                                                                                                               Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Width,
                                                                                                               Global.DefaultValues.Def0DegStyle0Values.CeImageRect.Height),
                                                     string.Format("{0}{1}", Global.StartupLogosImgPath, "CE.png"), false, true, "[RGB565.EmergCELogo]", "ID_EmergCE_Image", "CELogo");
 
-            groupEmergencyScreen.AddImageRect(DisplayItem.LiftProducerImage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.X,
+            groupEmergencyScreen.AddImageRect(DisplayItem.CustomerLogo, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.X,
                                                                                                                       Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Y,
                                                                                                                       Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Width,
                                                                                                                       Global.DefaultValues.Def0DegStyle0Values.LogoImageRect.Height),
@@ -318,12 +317,12 @@ namespace TFTDisplayEditor_7_inches.Devices
 
             // Same animation parameters as the main-screen arrow. Only the intensity flag differs
             // (false here).
-            groupEmergencyScreen.AddAnimatedImageRect(DisplayItem.LiftDirImage, -1, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.X,
+            groupEmergencyScreen.AddAnimatedImageRect(DisplayItem.LiftDir, -1, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.X,
                                                                                                                             Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Y,
                                                                                                                             Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Width,
                                                                                                                             Global.DefaultValues.Def0DegStyle0Values.LiftDirRect.Height),
                 8, 3, 3, 3, 200,
-                liftDirFrames, false, true, "", "", "LiftUpDownArrow");
+                liftDirFrames, false, true, "", "", "LiftUpDownArrow", null, null);
 
             // Holds every emergency state icon. It is collapsed after all items are in place.
             TargetDisplayFieldsGroup fieldsGroup = groupEmergencyScreen.AddFieldsGroup(Global.LiftStatesCount, "STATUS_ICONS");
@@ -360,7 +359,7 @@ namespace TFTDisplayEditor_7_inches.Devices
             // intensityAdjustmentArray must each have at least Global.LiftStatesCount entries.
             for (int i = 0; i < Global.LiftStatesCount; i++)
             {
-                groupEmergencyScreen.AddAnimatedImageRect(DisplayItem.LiftStateImage, i,
+                groupEmergencyScreen.AddAnimatedImageRect(DisplayItem.LiftState, i,
                                                      new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.EmergLiftStateRects[i].X,
                                                                                   Global.DefaultValues.Def0DegStyle0Values.EmergLiftStateRects[i].Y,
                                                                                   Global.DefaultValues.Def0DegStyle0Values.EmergLiftStateRects[i].Width,
@@ -397,7 +396,7 @@ namespace TFTDisplayEditor_7_inches.Devices
             for (int i = 0; i < friendlyWeekdayKeys.Length; i++)
                 keys[i] = Global.Strings(friendlyWeekdayKeys[i]);
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.DayWeekMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.WeekMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.X,
                                                                                                                    Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.Y,
                                                                                                                    Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.Width,
                                                                                                                    Global.DefaultValues.Def0DegStyle0Values.WeekdayMsgRect.Height),
@@ -416,7 +415,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                 Global.DefaultValues.DefaultTimeTextAlignment,
                                                                 new string[] { String.Format("{0:HH:mm}", DateTime.Now) }, false, true, true, "[RGB565.EmergTimeMsg]", "PreviewText", "ID_EmergTimeMsg_", "TimeText");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.LiftFloorMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.FloorMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.X,
                                                                                                                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Y,
                                                                                                                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Width,
                                                                                                                     Global.DefaultValues.Def0DegStyle0Values.FloorMsgRect.Height),
@@ -425,7 +424,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                 Global.DefaultValues.DefaultFloorTextAlignment,
                                                                 new string[] { Global.DefaultValues.DefaultFloorText }, false, true, true, "[RGB565.EmergFloorMsg]", "PreviewText", "ID_EmergFloorMsg_", "FloorText");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.LiftFloorDescriptionMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.FloorDecriptionMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.X,
                                                                                                                                Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.Y,
                                                                                                                                Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.Width,
                                                                                                                                Global.DefaultValues.Def0DegStyle0Values.FloorDescMsgRect.Height),
@@ -434,7 +433,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultFloorDescriptionTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultFloorDescriptionText }, false, true, true, "[RGB565.EmergFloorDesc]", "PreviewText", "ID_EmergFloorDescMsg_", "FloorDescription");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.SerialNumberMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.SerialNumber, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.X,
                                                                                                                        Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.Y,
                                                                                                                        Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.Width,
                                                                                                                        Global.DefaultValues.Def0DegStyle0Values.SerialNumberRect.Height),
@@ -443,7 +442,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultSerialNumTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultSerialNumText }, false, true, false, "[RGB565.EmergSerialNumberMsg]", "PreviewText", "ID_EmergSerialNumberMsg_", "SerialNumber");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.CapacityMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.Capacity, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.X,
                                                                                                                   Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.Y,
                                                                                                                   Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.Width,
                                                                                                                   Global.DefaultValues.Def0DegStyle0Values.CapacityMsgRect.Height),
@@ -452,7 +451,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                   Global.DefaultValues.DefaultCapacityTextAlignment,
                                                                   new string[] { Global.DefaultValues.DefaultCapacityText }, false, true, true, "[RGB565.EmergCapacityMsg]", "PreviewText", "ID_EmergCapacityMsg_", "Capacity");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.LiftedPersonsMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.Persons, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.X,
                                                                                                                        Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.Y,
                                                                                                                        Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.Width,
                                                                                                                        Global.DefaultValues.Def0DegStyle0Values.PersonsMsgRect.Height),
@@ -461,7 +460,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultPersonsTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultPersonsText }, false, true, true, "[RGB565.EmergPersonsMsg]", "PreviewText", "ID_EmergPersonsMsg_", "Persons");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.CEMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeTextRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.CeMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.CeTextRect.X,
                                                                                                             Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Y,
                                                                                                             Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Width,
                                                                                                             Global.DefaultValues.Def0DegStyle0Values.CeTextRect.Height),
@@ -470,7 +469,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                             Global.DefaultValues.DefaultCeMessageTextAlignment,
                                                             new string[] { Global.DefaultValues.DefaultCeMessageText }, false, true, true, "[RGB565.EmergCeMsg]", "PreviewText", "ID_EmergCeMsg_", "CEText");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.BuildYearMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.BuildYear, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.X,
                                                                                                                    Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Y,
                                                                                                                    Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Width,
                                                                                                                    Global.DefaultValues.Def0DegStyle0Values.BuildYearMsgRect.Height),
@@ -479,7 +478,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                                                                     Global.DefaultValues.DefaultBuildYearMessageTextAlignment,
                                                                     new string[] { Global.DefaultValues.DefaultBuildYearMessageText }, false, true, true, "[RGB565.EmergBuildYearMsg]", "PreviewText", "ID_EmergBuildYearMsg_", "BuildYearText");
 
-            groupEmergencyScreen.AddTextRect(DisplayItem.BrandMessage, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.X,
+            groupEmergencyScreen.AddTextRect(DisplayItem.Brand, new System.Drawing.Rectangle(Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.X,
                                                                                                                 Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Y,
                                                                                                                 Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Width,
                                                                                                                 Global.DefaultValues.Def0DegStyle0Values.BrandMsgRect.Height),

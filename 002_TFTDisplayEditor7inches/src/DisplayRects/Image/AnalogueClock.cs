@@ -95,7 +95,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
         public AnalogueClock(bool testForIntersect, bool usedAsDefault, string parentScreenName, string fileSectionPrefix, bool testForProximity,
             string styleName,
             AnalogueClock.Formats format
-            ) : base(DisplayItem.AnalogClock,
+            ) : base(DisplayItem.AnalogueClock,
             IDX.Unused, testForIntersect, fileSectionPrefix, "", "", 0, usedAsDefault, parentScreenName)
 		{
 			m_Index = -1;
@@ -130,7 +130,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             if (m_LastUsedGraphics == null) return;
             // This redraws onto the last Graphics passed to DrawFor43Inches, always with no
             // rotation. It does nothing until a draw has happened and animation is enabled.
-            DrawFor43Inches(ref m_LastUsedGraphics, StandardRotations.NoRotation);
+            DrawFor43Inches(ref m_LastUsedGraphics, StandardRotations._0deg);
         }
 
         public override void DrawFor43Inches(ref System.Drawing.Graphics gr, StandardRotations rotation, bool forceTranspColorToFirstPixel = false)
@@ -200,7 +200,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             if (res == null)
             {
                 Used = false;
-                (m_WrappingDisplayParameter as TFTDisplayEditor_7_inches.DisplayRects.TargetDisplayParameter).BaseParameter.Value = "{REFRESH}";
+                (m_WrappingDisplayParameter as TFTDisplayEditor_7_inches.TargetDisplayParameter).BaseParameter.Value = "{REFRESH}";
                 return;
             }
             string clockStyle = "";

@@ -456,8 +456,8 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             // Setting the DPI to 96 / zoom makes the bitmap's physical size match the zoomed view.
             bmpFrame.SetResolution((float)(96.0 / Global.ViewZoom), (float)(96.0 / Global.ViewZoom));
 
-            if(rotation == StandardRotations.RotateLandscapeFlipX ||
-               rotation == StandardRotations.RotatePortraitFlipX)
+            if(rotation == StandardRotations._270deg ||
+               rotation == StandardRotations._90deg)
             {
                 bmpFrame = new Bitmap(bmpFrame);
                 bmpFrame.RotateFlip(System.Drawing.RotateFlipType.Rotate90FlipNone);
@@ -469,7 +469,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             float offsetY = (float)(((float)(ViewHeight - imageZoomedHeight)) * 0.5);
             System.Drawing.Rectangle clipRect;
             float clippedOffX, clippedOffY;
-            if (m_ImageAutoSizeMode == ImageResizeModes.NoAction)
+            if (m_ImageAutoSizeMode == ImageResizeModes.None)
             {
                 if (imageZoomedWidth > ViewWidth || imageZoomedHeight > ViewHeight)
                 {
@@ -551,7 +551,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             }
             base.DrawMillimeteredRulers(gr, true);
 
-            if (m_ImageAutoSizeMode == ImageResizeModes.NoAction)
+            if (m_ImageAutoSizeMode == ImageResizeModes.None)
                 gr.DrawImage(bmpFrame, displayRect, imageRect, GraphicsUnit.Pixel);
             else
                 gr.DrawImage(bmpFrame, ViewLeft, ViewTop, ViewWidth, ViewHeight);

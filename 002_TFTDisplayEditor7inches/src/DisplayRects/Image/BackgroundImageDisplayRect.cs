@@ -32,7 +32,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             if (bmp == null)
                 return;
             bmp.SetResolution(96, 96);
-            if (rotation == StandardRotations.Rotate90 || rotation == StandardRotations.Rotate270)
+            if (rotation == StandardRotations._90deg || rotation == StandardRotations._270deg)
             {
                 // The stored bitmap is copied before RotateFlip, which rotates in place, so
                 // m_Bitmaps keeps its unrotated orientation. The copy is disposed after drawing,
@@ -65,7 +65,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
                 {
                     outW = DisplayRect.Width;
                     outH = DisplayRect.Height;
-                    if (rotation == StandardRotations.Rotate90 || rotation == StandardRotations.Rotate270)
+                    if (rotation == StandardRotations._90deg || rotation == StandardRotations._270deg)
                     {
                         outW = DisplayRect.Height;
                         outH = DisplayRect.Width;
@@ -88,7 +88,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
                             continue;
                         }
                     }
-                    if (rotation != StandardRotations.None)
+                    if (rotation != StandardRotations._0deg)
                     {
                         // The in-memory bitmap is copied before rotation for the same reason as in
                         // Draw. A bitmap loaded from disk is already a private copy and is rotated
@@ -97,15 +97,15 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
                         {
                             origBmp = new Bitmap(origBmp);
                         }
-                        if (rotation == StandardRotations.Rotate90)
+                        if (rotation == StandardRotations._90deg)
                         {
                             origBmp.RotateFlip(RotateFlipType.Rotate90FlipNone);
                         }
-                        else if (rotation == StandardRotations.Rotate180)
+                        else if (rotation == StandardRotations._180deg)
                         {
                             origBmp.RotateFlip(RotateFlipType.Rotate180FlipNone);
                         }
-                        else if (rotation == StandardRotations.Rotate270)
+                        else if (rotation == StandardRotations._270deg)
                         {
                             origBmp.RotateFlip(RotateFlipType.Rotate270FlipNone);
                         }

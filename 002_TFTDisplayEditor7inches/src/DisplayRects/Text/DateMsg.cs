@@ -423,7 +423,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 		{
 			// The copy gets empty prefixes, so its file section and key prefix are those of the
 			// plain "DateMsg" section, whatever this object's prefix was.
-			DateMsg aux = new DateMsg(ItemName, (IDX)AssociatedRowIndex, false, ((DefaultCapability)this).get_UsedAsDefault((int)(Global.IsDisplayVertical ? DisplayOrientations.Vertical : DisplayOrientations.Horizontal)), "", "");
+			DateMsg aux = new DateMsg(ItemName, (IDX)AssociatedRowIndex, false, this.get_UsedAsDefault((int)(Global.IsDisplayVertical ? DisplayOrientations.Vertical : DisplayOrientations.Horizontal)), "", "");
 
 			aux.DisplayRect = new Rectangle(m_DisplayRect.Left, m_DisplayRect.Top, m_DisplayRect.Width, m_DisplayRect.Height);
 			aux.Used = Used;

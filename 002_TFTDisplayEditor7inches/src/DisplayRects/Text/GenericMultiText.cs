@@ -25,7 +25,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
             //sub image section prefix
             m_Prefix = String.Format("ID_{0}{1}_", sectionPrefix, sectionDescriptor);
 
-            if (itemName == DisplayItem.CarDoorStateMsg)
+            if (itemName == DisplayItem.LiftStateMessage)
             {
                 if (Properties.Settings.Default.Resolution == "TFT43P")
                 {
@@ -73,7 +73,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
             // Empty prefix and descriptor are passed, so the copy's descriptors are rebuilt as
             // "ID__Text0" and so on.
             var retObject = new GenericMultiText(ItemName, m_strFileSection, m_strImageDescriptors[0], "", "",
-                (IDX)AssociatedRowIndex, false, this.PreviewTextCount, this.UsedAsDefault(Global.IsDisplayVertical ? 1 : 0), "");
+                (IDX)AssociatedRowIndex, false, this.PreviewTextCount, this.get_UsedAsDefault(Global.IsDisplayVertical ? 1 : 0), "");
 
             retObject.DisplayRect = new Rectangle(
                 m_DisplayRect.Left,
@@ -88,14 +88,14 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
             retObject.FontColor = new SolidBrush(this.FontColor.Color);
             // The field is copied before the loop so that both objects use the same preview count.
             retObject.m_PreviewTextCount = this.m_PreviewTextCount;
-            for (var i = 0; i < PreviewTextCount; i++) retObject.PreviewText[i] = this.PreviewText[i];
+            for (var i = 0; i < PreviewTextCount; i++) retObject.set_PreviewText(i, this.get_PreviewText(i));
 
             return retObject;
         }
 
         public override void WriteConfig(ref TextWriter f, string strRelativePath)
         {
-            if (ItemName == DisplayItem.CarDoorStateMsg && Properties.Settings.Default.Resolution == "TFT43P")
+            if (ItemName == DisplayItem.LiftStateMessage && Properties.Settings.Default.Resolution == "TFT43P")
             {
                 // Holds the 11 small-screen door-state descriptors so they can be put back once
                 // the lift-state identifiers have been written.

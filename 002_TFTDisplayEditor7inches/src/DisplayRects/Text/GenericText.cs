@@ -24,7 +24,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 
         #region Constructor
         public GenericText(DisplayItem itemName, IDX associatedRowIndex, bool testForIntersect, string fileSectionHeader, string imageDescriptor,
-            string exportPrefix, int customMessageIndex, bool usedAsDefault, string parentScreenName)
+            string exportPrefix, int customMessageIndex, bool usedAsDefault, string parentScreenName = null)
             : base(testForIntersect, parentScreenName, true)
         {
             m_Index = customMessageIndex;
@@ -96,7 +96,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
                 if (m_Index > -1)
                     m_AdditionalEsportableInfo.Add(string.Format("FriendlyName"));
             }
-            if (this.ItemName == DisplayItem.Floor && TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P")
+            if (this.ItemName == DisplayItem.FloorMessage && TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution == "TFT43P")
                 m_bExportUsed = false;
             else
                 m_bExportUsed = true;
@@ -159,7 +159,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 
             // Except for floor labels at TFT43P resolution, every item writes a Used entry; Load
             // sets m_bExportUsed false for that same case, so the two stay in step.
-            if (this.ItemName != DisplayItem.Floor || TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution != "TFT43P")
+            if (this.ItemName != DisplayItem.FloorMessage || TFTDisplayEditor_7_inches.Properties.Settings.Default.Resolution != "TFT43P")
                 f.WriteLine(String.Format("Used={0}", Used));
 
             f.WriteLine(String.Format("DisplayRect.Left={0}", m_DisplayRect.Left));
@@ -196,7 +196,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 
             // Floor labels write their text only at TFT70P; every other item always writes its
             // preview text.
-            if (this.ItemName != DisplayItem.Floor || Properties.Settings.Default.Resolution == "TFT70P")
+            if (this.ItemName != DisplayItem.FloorMessage || Properties.Settings.Default.Resolution == "TFT70P")
             {
                 // With fewer than two preview texts a single prefixed Text entry is written;
                 // otherwise each language goes under its own image descriptor key.
@@ -245,7 +245,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
         {
             // Only TrainName and Floor items are sized from the floor table; any other item uses
             // the base measurement.
-            if (m_ItemName != DisplayItem.TrainName && m_ItemName != DisplayItem.Floor)
+            if (m_ItemName != DisplayItem.TrainName && m_ItemName != DisplayItem.FloorMessage)
                 return base.MeasureFor43Inches(ref gr, rotation);
 
             // The font is scaled by the view zoom, so the result is in screen pixels at the
@@ -254,7 +254,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
             string text = "";
             float tempWidth = 0, tempHeight = 0;
 
-            if (m_ItemName == DisplayItem.Floor)
+            if (m_ItemName == DisplayItem.FloorMessage)
                 text = "0";
             else
             {
@@ -268,7 +268,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
             SizeF size = Utilities.MeasureString(gr, text, font, ref tempWidth, ref tempHeight);
 
             // Defines the lenght of the missing char in the floor names
-            if (m_ItemName == DisplayItem.Floor)
+            if (m_ItemName == DisplayItem.FloorMessage)
             {
                 // Floor items take the widest non-empty FloorText from the table; later entries
                 // replace the current one only when strictly wider.

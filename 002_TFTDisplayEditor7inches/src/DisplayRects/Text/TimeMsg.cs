@@ -29,7 +29,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 		{
 			// m_strFileSection, which already holds "[RGB565.…TimeMsg]", is passed as the section
 			// prefix, so the copy's section and prefix nest it a second time.
-			TimeMsg aux = new TimeMsg(ItemName, m_strFileSection, (IDX)AssociatedRowIndex, false, ((DefaultCapability)this).get_UsedAsDefault((int)(Global.IsDisplayVertical ? DisplayOrientations.Vertical : DisplayOrientations.Horizontal)), "");
+			TimeMsg aux = new TimeMsg(ItemName, m_strFileSection, (IDX)AssociatedRowIndex, false, this.get_UsedAsDefault((int)(Global.IsDisplayVertical ? DisplayOrientations.Vertical : DisplayOrientations.Horizontal)), "");
 
 			aux.DisplayRect = new Rectangle(m_DisplayRect.Left, m_DisplayRect.Top, m_DisplayRect.Width, m_DisplayRect.Height);
 			aux.Used = Used;
