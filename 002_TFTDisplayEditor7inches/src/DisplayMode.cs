@@ -25,7 +25,8 @@ namespace TFTDisplayEditor_7_inches
 
         /// <summary>
         /// The working mode of a 2.8" or 4.3" device. It is copied from the main options just before
-        /// the export, since those devices take it from this section and not from [MainOption].
+        /// the export and the save, and back on load, since those devices keep it in this section
+        /// and not in [MainOption].
         /// </summary>
         public WorkingModes WorkingMode43;
 

@@ -530,7 +530,7 @@ namespace TFTDisplayEditor_7_inches
 	        string resFilename = "graphics.tar.bz2";
 	        string imgFilename = "srcimg.tar.bz2";
 	        string votFilename = "voicer.tar.bz2";
-	        string vidFolder   = "srcvideo";
+	        string vidFolder   = "video";
 
 	        string strExpProjectNum;
 	        if (cboExpProjNum.SelectedIndex > 0)
@@ -540,7 +540,7 @@ namespace TFTDisplayEditor_7_inches
 		        resFilename = string.Format("graphics{0}.tar.bz2", strExpProjectNum);
 		        imgFilename = string.Format("srcimg{0}.tar.bz2", strExpProjectNum);
 		        votFilename = string.Format("voicer{0}.tar.bz2", strExpProjectNum);
-		        vidFolder   = string.Format("srcvideo{0}", strExpProjectNum);
+		        vidFolder   = string.Format("video{0}", strExpProjectNum);
 	        }
 
             // The project file is read from the application repository after extraction, not from

@@ -365,6 +365,7 @@ namespace TFTDisplayEditor_7_inches
 				mnuItemPicCtxAltPreviewText.Text = Global.Strings("PreviewText2");
 				mnuItemPicCtxImageAnimationMode.Text = Global.Strings("AnimationMode");
 				mnuItemPicCtxImageAnimationSpeed.Text = Global.Strings("AnimationSpeed");
+				mnuItemPicCtxStaticImages.Text = Global.Strings("LiftArrow.Images");
 				mnuItemPicCtxAnalogClockStyle.Text = Global.Strings("ClockFaceStyle");
 				mnuItemPicCtxAnalogClockFormat.Text = Global.Strings("AnalogueClockFormat");
 				mnuItemPicCtxVideoFormat.Text = Global.Strings("VideoFormat");

@@ -159,6 +159,8 @@ namespace TFTDisplayEditor_7_inches
                     rect.LoadDefaultValues(content, orientation);
                 if (group.MainOptions != null)
                     group.MainOptions.LoadDefaultValues(content, orientation);
+                if (group.Mode != null)
+                    group.Mode.LoadDefaultValues(content, orientation);
             }
         }
 

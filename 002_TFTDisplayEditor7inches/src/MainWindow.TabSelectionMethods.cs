@@ -414,7 +414,7 @@ namespace TFTDisplayEditor_7_inches
 
 		public void picImage_Click( object sender, EventArgs e )
 		{
-			if ( m_SelectedScreen == null && m_SelectedScreen.SelectedRect == null ) return;
+			if ( m_SelectedScreen == null || m_SelectedScreen.SelectedRect == null ) return;
 
 			UpdateTextFromView ();
 			m_SelectedScreen.ResetToolBarIsSynched();

@@ -153,7 +153,7 @@ namespace TFTDisplayEditor_7_inches
             // The picture shows the screen as drawn by the screen: unrotated
             if (m_Timer != null && m_SelectedScreen.AnimatingRect is AnimatedImageDisplayRect)
                 (m_SelectedScreen.AnimatingRect as AnimatedImageDisplayRect).Draw(e.Graphics, StandardRotations._0deg, m_SelectedScreen.BackGroundRect);
-            else if (m_Timer != null && m_SelectedScreen.AnimatingRect is TextDisplayRect)
+            else if (m_Timer != null && m_SelectedScreen.AnimatingRect != null)
             {
                 System.Drawing.Graphics g = e.Graphics;
                 m_SelectedScreen.AnimatingRect.DrawFor43Inches(ref g, StandardRotations._0deg, Settings.Default.Resolution == "TFT28P");
@@ -183,8 +183,8 @@ namespace TFTDisplayEditor_7_inches
             mnuItemPicCtxPreviewText.Visible = rect is TextDisplayRect;
             mnuItemPicCtxAltPreviewText.Visible = rect is GenericTwoStateText;
             mnuItemPicCtxImageAnimationSpeed.Visible = rect is AnimatedImageDisplayRect;
-            mnuItemPicCtxStaticImages.Visible = rect is AnimatedImageDisplayRect;
-            mnuItemPicCtxBackColor.Visible = rect is BackgroundDisplayRect;
+            mnuItemPicCtxStaticImages.Visible = rect is AnimatedImageDisplayRect && rect.ItemName == DisplayItem.LiftDir;
+            mnuItemPicCtxBackColor.Visible = rect is BackgroundDisplayRect && Settings.Default.Resolution == "TFT28P";
             mnuItemPicCtxAnalogClockStyle.Visible = rect is AnalogueClock;
             mnuItemPicCtxMultimediaFiles.Visible = rect is PlayListDisplayRect;
             mnuItemPicCtxSendBackward.Visible = rect != null;

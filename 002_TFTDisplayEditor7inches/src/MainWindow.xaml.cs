@@ -143,7 +143,9 @@ namespace TFTDisplayEditor_7_inches {
             f.Close();
 
             if (!tempFile) {
-                m_ProjectFullPath = strPath;
+                // The copy written into an export ('%' path) leaves the project where it was
+                if (!strPath.StartsWith("%"))
+                    m_ProjectFullPath = strPath;
                 _SetWaitCursor(false);
             }
         }
@@ -282,7 +284,7 @@ namespace TFTDisplayEditor_7_inches {
             }
             // Lift states saved as hidden are pushed through HideParameter so they appear in the
             // restore context menu, which is bound only to the main screen's list.
-            if (Settings.Default.Resolution == "TFT70P") {
+            if (!tempFile && Settings.Default.Resolution == "TFT70P") {
                 // Prepare the stack of hidden lifts to be used for context-menu
                 var htp  = from p in groupMainScreen.TargetDisplayParameters where p.RelatedDisplayRect is DisplayRects.Image.LiftState && p.IsHidden select p;
                 foreach (var tp in htp)

@@ -37,15 +37,16 @@ namespace TFTDisplayEditor_7_inches
             {
                 case TargetDisplayParameter.PropertyNames.Image:
                     // An empty name means no image. A name that does not exist on disk is first
-                    // copied from the "sys" image folder next to the default project file for the
-                    // current resolution and rotation. A failed copy is ignored, and set_Image is
-                    // still attempted with the same name.
+                    // copied from the image folder the default projects of the current resolution
+                    // and rotation share (default_h_images for default_h_en.ssd, as the project
+                    // loader names it). A failed copy is ignored, and set_Image is still attempted
+                    // with the same name.
                     if (imageName != "" && !File.Exists(imageName))
                     {
                         try
                         {
                             string      bkPath = Global.DefaultProjectPath(Properties.Settings.Default.Resolution, Global.CurrentDisplayRotation);
-                            string      tmpPath = string.Format(@"{0}\{1}_images\sys\{2}", Path.GetDirectoryName(bkPath), Path.GetFileNameWithoutExtension(bkPath), Path.GetFileName(imageName));
+                            string      tmpPath = string.Format(@"{0}\{1}_images\{2}", Path.GetDirectoryName(bkPath), Path.GetFileNameWithoutExtension(bkPath).Substring(0, Path.GetFileNameWithoutExtension(bkPath).Length - 3), Path.GetFileName(imageName));
                             File.Copy(tmpPath, imageName);
                         }
                         catch   { }
@@ -454,6 +455,7 @@ namespace TFTDisplayEditor_7_inches
             par.IsEditingFromDataGrid = false;
             par.Value = "{REFRESH}";
             DrawDisplay();
+            Global.AppMainWindow.IsRestoringAction = false;
             if (previousValue != null)
             {
                 av(par);

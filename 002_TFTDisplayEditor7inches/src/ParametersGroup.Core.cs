@@ -578,6 +578,8 @@ namespace TFTDisplayEditor_7_inches
         {
             if (!tempFile)
             {
+                if (m_Mode != null && m_MainOptions != null && Properties.Settings.Default.Resolution != "TFT70P")
+                    m_Mode.WorkingMode43 = m_MainOptions.WorkingMode;
                 if (m_Mode != null)
                     m_Mode.Save(ref f, strPath);
                 if (m_MainOptions != null)
@@ -605,6 +607,8 @@ namespace TFTDisplayEditor_7_inches
                     m_Mode.Load(sb, strPath);
                 if (m_MainOptions != null)
                     m_MainOptions.Load(sb, strPath);
+                if (m_Mode != null && m_MainOptions != null && Properties.Settings.Default.Resolution != "TFT70P")
+                    m_MainOptions.WorkingMode = m_Mode.WorkingMode43;
 
                 for (int i = 0; i < 10; i++)
                 {

@@ -244,6 +244,7 @@ namespace TFTDisplayEditor_7_inches
             // chosen language.
             Global.ReloadStrings();
             this.UpdateStrings();
+            this.UpdateContextMenuDescriptions();
         }
 
         private void btnChangeConsolleFont_Click(object sender, RoutedEventArgs e)

@@ -34,8 +34,9 @@ namespace TFTDisplayEditor_7_inches.Audio
         }
 
         /// <summary>
-        /// Starts the wave and a timer of the given length, kept in the button's Tag; when it
-        /// fires, onStop is called with the button as sender, as if playback had been stopped.
+        /// Starts the wave and a timer of the given length, kept in the button's Tag, that shows
+        /// the time elapsed each second; when the length is over, onStop is called with the button
+        /// as sender, as if playback had been stopped.
         /// </summary>
         public static void PlayWave(Button button, RoutedEventHandler onStop, int milliseconds, object wave)
         {
@@ -44,11 +45,19 @@ namespace TFTDisplayEditor_7_inches.Audio
                 return;
 
             player.Play();
+            Global.AppMainWindow.AppendTimeElapsedToStatusLabel(0);
 
+            int secondsElapsed = 0;
             DispatcherTimer timer = new DispatcherTimer();
-            timer.Interval = TimeSpan.FromMilliseconds(milliseconds);
+            timer.Interval = TimeSpan.FromSeconds(1);
             timer.Tick += delegate(object sender, EventArgs e)
             {
+                secondsElapsed++;
+                if (secondsElapsed * 1000 < milliseconds)
+                {
+                    Global.AppMainWindow.AppendTimeElapsedToStatusLabel(secondsElapsed);
+                    return;
+                }
                 timer.Stop();
                 if (onStop != null)
                     onStop(button, new RoutedEventArgs());

@@ -200,8 +200,10 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 				using (System.Drawing.Graphics gr = System.Drawing.Graphics.FromImage(m_ShowPicture.Image))
 				{
 					System.Drawing.Graphics g = gr;
+					if (LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers)
+						g.TranslateTransform(20, 20);
 					g.FillRectangle(System.Drawing.Brushes.Black, ViewRect);
-					DrawFor43Inches(ref g, Global.CurrentDisplayRotation);
+					DrawFor43Inches(ref g, StandardRotations._0deg);
 				}
 			}
 			m_ShowPicture.Invalidate();
