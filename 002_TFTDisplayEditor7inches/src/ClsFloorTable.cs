@@ -239,11 +239,7 @@ namespace TFTDisplayEditor_7_inches
         private void _OnFirstFloorChanged()
         {
             if (PropertyChanged != null)
-            {
                 PropertyChanged(this, new PropertyChangedEventArgs("FirstFloor"));
-                PropertyChanged(this, new PropertyChangedEventArgs("IsIncreasable"));
-                PropertyChanged(this, new PropertyChangedEventArgs("IsDecreasable"));
-            }
         }
     }
 }

@@ -537,7 +537,7 @@ namespace TFTDisplayEditor_7_inches
                 {
                     Global.AppMainWindow.groupMainScreen.DisplayRects.ForEach(obj =>
                     {
-                        // On "TFT28P", only the LG_TEXTCAB item on the main screen gets the
+                        // On "TFT28P", only the LiftDir item on the main screen gets the
                         // device's own lift direction limits. Every other item, and the whole
                         // emergency screen, gets the general limits.
                         if (Properties.Settings.Default.Resolution == "TFT28P")

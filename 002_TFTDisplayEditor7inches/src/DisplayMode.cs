@@ -137,7 +137,6 @@ namespace TFTDisplayEditor_7_inches
             }
             catch
             {
-                defaultMode = WorkingModes.PROTOCOL_SERIAL_V;
             }
 
             if (Properties.Settings.Default.Resolution == "TFT28P")

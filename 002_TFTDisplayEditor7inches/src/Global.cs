@@ -115,7 +115,7 @@ namespace TFTDisplayEditor_7_inches
         }//TargetLanguage2
 
         /// <summary>
-        /// Falls back to Rotate0 while the main window or its mode object is not built yet, so this
+        /// Falls back to _0deg while the main window or its mode object is not built yet, so this
         /// is safe to call during startup.
         /// </summary>
         public static StandardRotations CurrentDisplayRotation
@@ -339,7 +339,7 @@ namespace TFTDisplayEditor_7_inches
                 switch (device)
                 {
                     // The three panels are 240x320, 480x272 and 800x480. Note that the 2.8" panel
-                    // is taller than it is wide at Rotate0.
+                    // is taller than it is wide at _0deg.
                     case "TFT28P": return 240;
                     case "TFT43P": return 480;
                     case "TFT70P": return 800;

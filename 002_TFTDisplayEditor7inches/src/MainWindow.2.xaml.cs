@@ -90,14 +90,6 @@ namespace TFTDisplayEditor_7_inches
 
         int FillComboDrives()
         {
-            // The project numbers of the export: index 0 is the unnumbered project (sys, Project.ssd),
-            // index N gives sysN, ProjectN.ssd, ...
-            if (cboExpProjNum.Items.Count == 0)
-            {
-                for (int i = 0; i < 10; i++) cboExpProjNum.Items.Add(i.ToString());
-                cboExpProjNum.SelectedIndex = 0;
-            }
-
             if (!cboDrives.IsEnabled) return cboDrives.SelectedIndex; // allora non riempo la combo Drives e ritorno subito...
 
             DriveInfo[] drivesList = DriveInfo.GetDrives();

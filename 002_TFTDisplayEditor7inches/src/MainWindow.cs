@@ -151,13 +151,8 @@ namespace TFTDisplayEditor_7_inches
                 e.Graphics.TranslateTransform(20, 20);
 
             // The picture shows the screen as drawn by the screen: unrotated
-            if (m_Timer != null && m_SelectedScreen.AnimatingRect is AnimatedImageDisplayRect)
-                (m_SelectedScreen.AnimatingRect as AnimatedImageDisplayRect).Draw(e.Graphics, StandardRotations._0deg, m_SelectedScreen.BackGroundRect);
-            else if (m_Timer != null && m_SelectedScreen.AnimatingRect != null)
-            {
-                System.Drawing.Graphics g = e.Graphics;
-                m_SelectedScreen.AnimatingRect.DrawFor43Inches(ref g, StandardRotations._0deg, Settings.Default.Resolution == "TFT28P");
-            }
+            if (m_Timer != null && m_SelectedScreen.AnimatingRect != null)
+                m_SelectedScreen.DrawRect(e.Graphics, m_SelectedScreen.AnimatingRect, m_SelectedScreen.BackGroundRect);
 
             if (m_SelectedScreen.SelectedRect == null)
                 return;

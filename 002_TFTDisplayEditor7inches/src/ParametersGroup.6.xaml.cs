@@ -518,6 +518,14 @@ namespace TFTDisplayEditor_7_inches
 
 		private void gridProperties_LoadingRowDetails(object sender, DataGridRowDetailsEventArgs e)
 		{
+			// A nested grid is made by the row details template when a row is first expanded: its
+			// columns and handlers are set here, before it binds to the Details of its row.
+			DataGrid details = e.DetailsElement as DataGrid;
+			if (details == null || details.Columns.Count > 0)
+				return;
+
+			InitializePropertiesGrid(details, sender == gridProperties ? 1 : 2);
+			details.SetBinding(ItemsControl.ItemsSourceProperty, new System.Windows.Data.Binding("Details"));
 		}
 
 		private void gridProperties_RowDetailsVisibilityChanged(object sender, DataGridRowDetailsEventArgs e)

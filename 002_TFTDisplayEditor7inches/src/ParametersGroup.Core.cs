@@ -283,24 +283,7 @@ namespace TFTDisplayEditor_7_inches
             }
 
             if (level < 2)
-            {
                 grid.RowDetailsTemplate = m_DetailsTemplate;
-                grid.LoadingRowDetails += gridProperties_LoadingDetailsGrid;
-            }
-        }
-
-        /// <summary>
-        /// A nested grid is made by the row details template when a row is first expanded: its
-        /// columns and handlers are set here, before it binds to the Details of its row.
-        /// </summary>
-        private void gridProperties_LoadingDetailsGrid(object sender, DataGridRowDetailsEventArgs e)
-        {
-            DataGrid details = e.DetailsElement as DataGrid;
-            if (details == null || details.Columns.Count > 0)
-                return;
-
-            InitializePropertiesGrid(details, sender == gridProperties ? 1 : 2);
-            details.SetBinding(ItemsControl.ItemsSourceProperty, new Binding("Details"));
         }
 
         private void gridPropsSpinner_Loaded(object sender, RoutedEventArgs e)
@@ -408,7 +391,7 @@ namespace TFTDisplayEditor_7_inches
                 ButtonSpinnerTemplate = spinnerTemplate
             };
 
-            // Nested grid of the rows of a row's Details (set up in gridProperties_LoadingDetailsGrid)
+            // Nested grid of the rows of a row's Details (set up in gridProperties_LoadingRowDetails)
             FrameworkElementFactory details = new FrameworkElementFactory(typeof(DataGrid));
             details.SetValue(FrameworkElement.MarginProperty, new Thickness(12, 0, 0, 0));
             details.SetValue(FrameworkElement.HorizontalAlignmentProperty, HorizontalAlignment.Left);
@@ -1021,7 +1004,7 @@ namespace TFTDisplayEditor_7_inches
             gr.ResetTransform();
         }
 
-        private void DrawRect(System.Drawing.Graphics gr, DisplayRect rect, BackgroundImageDisplayRect bg)
+        public void DrawRect(System.Drawing.Graphics gr, DisplayRect rect, BackgroundImageDisplayRect bg)
         {
             AnimatedImageDisplayRect animated = rect as AnimatedImageDisplayRect;
             if (animated != null)

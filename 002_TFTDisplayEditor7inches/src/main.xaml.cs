@@ -776,15 +776,21 @@ namespace TFTDisplayEditor_7_inches
 
             // The voice languages: a toggle each, and a column in both tables whose header is the
             // language's code, which the tables' handlers test
-            string[] voicerLanguages = { "EN", "IT", "FR", "DE", "RU", "ES", "PT", "CZ" };
+            string[] voicerLanguages = Global.Languages;
             MenuItem[] voicerToggles = { btnToggleVoicerEn, btnToggleVoicerIt, btnToggleVoicerFr, btnToggleVoicerDe,
                 btnToggleVoicerRu, btnToggleVoicerEs, btnToggleVoicerPt, btnToggleVoicerCz };
             Wtk.DataGridTemplateColumn[] floorVoiceColumns = { gridFloorSynthWav0, gridFloorSynthWav1, gridFloorSynthWav2, gridFloorSynthWav3,
                 gridFloorSynthWav4, gridFloorSynthWav5, gridFloorSynthWav6, gridFloorSynthWav7 };
             Wtk.DataGridTemplateColumn[] serviceVoiceColumns = { gridServiceSynthWav0, gridServiceSynthWav1, gridServiceSynthWav2, gridServiceSynthWav3,
                 gridServiceSynthWav4, gridServiceSynthWav5, gridServiceSynthWav6, gridServiceSynthWav7 };
+            TextBlock[] voiceHeaders = { txbFloorTableSynthLang0, txbFloorTableSynthLang1, txbFloorTableSynthLang2, txbFloorTableSynthLang3,
+                txbFloorTableSynthLang4, txbFloorTableSynthLang5, txbFloorTableSynthLang6, txbFloorTableSynthLang7,
+                txbServMsgSynthLang0, txbServMsgSynthLang1, txbServMsgSynthLang2, txbServMsgSynthLang3,
+                txbServMsgSynthLang4, txbServMsgSynthLang5, txbServMsgSynthLang6, txbServMsgSynthLang7 };
             for (int i = 0; i < voicerLanguages.Length; i++)
             {
+                voiceHeaders[i].Text = voicerLanguages[i];
+                voiceHeaders[i + voicerLanguages.Length].Text = voicerLanguages[i];
                 voicerToggles[i].Header = voicerLanguages[i];
                 voicerToggles[i].IsCheckable = true;
                 voicerToggles[i].StaysOpenOnClick = true;
@@ -924,6 +930,11 @@ namespace TFTDisplayEditor_7_inches
             cboDrives.Width = 260;
             lblExpProjNum.VerticalAlignment = VerticalAlignment.Center;
             cboExpProjNum.Width = 50;
+            // The project numbers of the export: index 0 is the unnumbered project (sys, Project.ssd),
+            // index N gives sysN, ProjectN.ssd, ...
+            for (int i = 0; i < 10; i++)
+                cboExpProjNum.Items.Add(i.ToString());
+            cboExpProjNum.SelectedIndex = 0;
             foreach (FrameworkElement element in new FrameworkElement[] { cboDrives, btnBrowse, lblExpProjNum, cboExpProjNum, btnExport, btnImport })
                 element.Margin = new Thickness(5, 0, 5, 0);
             _Place(tabExportProjectLayoutGrid, _Panel(Orientation.Horizontal, cboDrives, btnBrowse, lblExpProjNum, cboExpProjNum, btnExport, btnImport), 0, 0);

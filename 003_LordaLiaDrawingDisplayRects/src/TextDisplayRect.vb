@@ -1096,7 +1096,6 @@ Partial Public MustInherit Class TextDisplayRect
                 Next
             End If
         Catch
-            Exit Sub
         End Try
     End Sub
 

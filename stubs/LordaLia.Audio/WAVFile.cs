@@ -1,6 +1,5 @@
 // Stand-in for the maker's separate audio library (LordaLia.Audio), which does not ship: only the
 // WAV file reader the editor uses to learn the length of a voice file (its RIFF header).
-using System;
 using System.IO;
 using System.Text;
 
@@ -8,32 +7,20 @@ namespace LordaLia.Audio.WaveLib.WavFile
 {
     public class WAVFile
     {
-        public enum WAVFileMode { READ, WRITE }
+        public enum WAVFileMode { READ }
 
         private FileStream m_Stream = null;
 
-        public string FileName { get; private set; }
-        public WAVFileMode Mode { get; private set; }
-        public short AudioFormat { get; private set; }
-        public short NumChannels { get; private set; }
-        public int SampleRateHz { get; private set; }
         public int BytesPerSec { get; private set; }
-        public short BytesPerSample { get; private set; }
-        public short BitsPerSample { get; private set; }
         public uint DataSizeBytes { get; private set; }
 
         /// <summary>
-        /// Opens a RIFF/WAVE file and reads its "fmt " and "data" chunk headers. Only READ is
-        /// supported; a file that is not a WAV file throws and is left closed.
+        /// Opens a RIFF/WAVE file and reads its "fmt " and "data" chunk headers; a file that is
+        /// not a WAV file throws and is left closed.
         /// </summary>
         public void Open(string fileName, WAVFileMode mode)
         {
             Close();
-            if (mode != WAVFileMode.READ)
-                throw new NotSupportedException("Only WAVFileMode.READ is supported");
-
-            FileName = fileName;
-            Mode = mode;
             m_Stream = new FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read);
             try
             {
@@ -51,13 +38,10 @@ namespace LordaLia.Audio.WaveLib.WavFile
                     uint chunkSize = reader.ReadUInt32();
                     if (chunkId == "fmt ")
                     {
-                        AudioFormat = reader.ReadInt16();
-                        NumChannels = reader.ReadInt16();
-                        SampleRateHz = reader.ReadInt32();
+                        // Format, channels and sample rate come before the byte rate.
+                        m_Stream.Seek(8, SeekOrigin.Current);
                         BytesPerSec = reader.ReadInt32();
-                        BytesPerSample = reader.ReadInt16();
-                        BitsPerSample = reader.ReadInt16();
-                        m_Stream.Seek(chunkSize - 16 + (chunkSize & 1), SeekOrigin.Current);
+                        m_Stream.Seek(chunkSize - 12 + (chunkSize & 1), SeekOrigin.Current);
                         fmtFound = true;
                     }
                     else if (chunkId == "data")

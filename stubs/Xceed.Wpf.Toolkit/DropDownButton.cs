@@ -1,5 +1,5 @@
 // Stand-in for the Xceed WPF toolkit (Extended.Wpf.Toolkit), which no registry reached here serves:
-// only the DropDownButton members the program calls (Content, DropDownContent, IsOpen, Opened, Closed).
+// only the DropDownButton members the program calls (Content, DropDownContent, IsOpen, Opened).
 using System;
 using System.Globalization;
 using System.Windows;
@@ -23,9 +23,6 @@ namespace Xceed.Wpf.Toolkit
 
         public static readonly RoutedEvent OpenedEvent = EventManager.RegisterRoutedEvent(
             "Opened", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(DropDownButton));
-
-        public static readonly RoutedEvent ClosedEvent = EventManager.RegisterRoutedEvent(
-            "Closed", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(DropDownButton));
 
         public DropDownButton()
         {
@@ -80,16 +77,10 @@ namespace Xceed.Wpf.Toolkit
             remove { RemoveHandler(OpenedEvent, value); }
         }
 
-        public event RoutedEventHandler Closed
-        {
-            add { AddHandler(ClosedEvent, value); }
-            remove { RemoveHandler(ClosedEvent, value); }
-        }
-
         private static void OnIsOpenChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
-            DropDownButton button = (DropDownButton)d;
-            button.RaiseEvent(new RoutedEventArgs((bool)e.NewValue ? OpenedEvent : ClosedEvent, button));
+            if ((bool)e.NewValue)
+                ((DropDownButton)d).RaiseEvent(new RoutedEventArgs(OpenedEvent, d));
         }
 
         private class NotConverter : IValueConverter

@@ -8,7 +8,7 @@ Public Class FormsTests
         Dim icon As New Bitmap(16, 16)
         Graphics.FromImage(icon).Clear(Color.Red)
         combo.ImageList.Images.Add(icon)
-        combo.Items.AddRange(New Object() {New ComboBoxIconItem("Image", 0), New ComboBoxIconItem("Text"), "Plain"})
+        combo.Items.AddRange(New Object() {New ComboBoxIconItem With {.Text = "Image", .ImageIndex = 0}, New ComboBoxIconItem With {.Text = "Text"}, "Plain"})
 
         For i = 0 To 2
             Dim g As Graphics = Nothing, bmp = Canvas(100, 32, g)

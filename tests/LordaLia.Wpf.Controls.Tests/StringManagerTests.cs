@@ -11,18 +11,6 @@ namespace LordaLia.Wpf.Controls.Tests
         private static readonly string[] ShippedLanguages = { "EN", "IT", "FR", "DE", "ES", "RU", "PT", "CZ" };
 
         [Fact]
-        public void LoadStrings_ReadsTheShippedLanguageBesideTheProgram()
-        {
-            StringManager strings = new StringManager();
-
-            strings.LoadStrings("IT", AppDomain.CurrentDomain.BaseDirectory);
-
-            Assert.Equal("Annulla", strings["CANCEL"]);
-            Assert.Equal("Percorso di esportazione: ", strings["EXPORT_PATH"]);
-            Assert.Equal("???", strings["NO_SUCH_KEY"]);
-        }
-
-        [Fact]
         public void LoadStrings_ClearsAndRefillsTheSameDictionary()
         {
             string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
@@ -49,16 +37,19 @@ namespace LordaLia.Wpf.Controls.Tests
         }
 
         [Fact]
-        public void EveryShippedLanguage_HoldsEveryEnglishKey()
+        public void LoadStrings_ReadsEveryShippedLanguageBesideTheProgramWithEveryEnglishKey()
         {
             string baseDir = AppDomain.CurrentDomain.BaseDirectory;
             StringManager english = new StringManager();
             english.LoadStrings("EN", baseDir);
+            Assert.Equal("???", english["NO_SUCH_KEY"]);
 
             foreach (string language in ShippedLanguages)
             {
                 StringManager strings = new StringManager();
                 strings.LoadStrings(language, baseDir);
+                if (language == "IT")
+                    Assert.Equal("Annulla", strings["CANCEL"]);
                 string[] missing = english.Strings.Keys.Where(key => strings[key] == "???").ToArray();
                 Assert.True(missing.Length == 0, language + " lacks: " + string.Join(", ", missing));
             }

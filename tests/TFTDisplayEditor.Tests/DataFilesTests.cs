@@ -28,14 +28,6 @@ namespace TFTDisplayEditor.Tests
         private static readonly Size[] Panels = { new Size(240, 320), new Size(480, 272), new Size(800, 480) };
         private static readonly string[] Languages = { "en", "it", "fr", "de", "ru", "es", "pt", "cz" };
 
-        // Settings is internal to the program: the device is switched through reflection.
-        private static void SetResolution(string resolution)
-        {
-            Type settings = typeof(DisplayMode).Assembly.GetType("TFTDisplayEditor_7_inches.Properties.Settings");
-            object current = settings.GetProperty("Default").GetValue(null, null);
-            settings.GetProperty("Resolution").SetValue(current, resolution, null);
-        }
-
         private static void AssertOnPanel(DefaultValuesClass.DefaultValuesGroup group, Size panel, string device)
         {
             Assert.Equal(new System.Windows.Int32Rect(0, 0, panel.Width, panel.Height), group.BackgroundRect);
@@ -64,7 +56,7 @@ namespace TFTDisplayEditor.Tests
             {
                 for (int d = 0; d < Devices.Length; d++)
                 {
-                    SetResolution(Devices[d]);
+                    DisplayClassesTests.SetResolution(Devices[d]);
                     DefaultValuesClass values = new DefaultValuesClass();
 
                     values.LoadStyles(Devices[d]);
@@ -75,7 +67,7 @@ namespace TFTDisplayEditor.Tests
             }
             finally
             {
-                SetResolution("TFT70P");
+                DisplayClassesTests.SetResolution("TFT70P");
                 if (copied)
                     File.Delete(stylesPath);
             }
@@ -89,7 +81,7 @@ namespace TFTDisplayEditor.Tests
             {
                 for (int d = 0; d < Devices.Length; d++)
                 {
-                    SetResolution(Devices[d]);
+                    DisplayClassesTests.SetResolution(Devices[d]);
                     foreach (string orientation in new[] { "h", "v" })
                     {
                         Size panel = orientation == "h" ? Panels[d] : new Size(Panels[d].Height, Panels[d].Width);
@@ -137,7 +129,7 @@ namespace TFTDisplayEditor.Tests
             }
             finally
             {
-                SetResolution("TFT70P");
+                DisplayClassesTests.SetResolution("TFT70P");
             }
 
             foreach (string image in images)

@@ -16,7 +16,7 @@ namespace TFTDisplayEditor.Tests
     public class DisplayClassesTests
     {
         // Settings is internal to the program: the device is switched through reflection.
-        private static void SetResolution(string resolution)
+        internal static void SetResolution(string resolution)
         {
             Type settings = typeof(DisplayMode).Assembly.GetType("TFTDisplayEditor_7_inches.Properties.Settings");
             object current = settings.GetProperty("Default").GetValue(null, null);

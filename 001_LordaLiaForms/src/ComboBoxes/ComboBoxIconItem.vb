@@ -7,14 +7,6 @@ Namespace ComboBoxes
         Public Property Text As String = ""
         Public Property ImageIndex As Integer = -1
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(text As String, Optional imageIndex As Integer = -1)
-            Me.Text = text
-            Me.ImageIndex = imageIndex
-        End Sub
-
         Public Overrides Function ToString() As String
             Return Text
         End Function

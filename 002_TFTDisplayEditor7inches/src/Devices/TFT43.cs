@@ -246,7 +246,7 @@ namespace TFTDisplayEditor_7_inches.Devices
                 new[] { Global.DefaultValues.DefaultJollyMsgText },
                 false, true, true, "[RGB565.JollyMsg]", "PreviewText", "ID_JollyMsg_", "JollyText");
 
-            // The console text is built after all main screen rects exist. It uses the JollyText
+            // The console text is built after all main screen rects exist. It uses the JollyMessage
             // item with IDX.Unused and is not added to the group.
             Global.ConsolleText = new GenericText(DisplayItem.JollyMessage, IDX.Unused, false, "", "", "", -1, true);
             // Math.Round(18.0) is just 18, so the console font is Arial at 18 pixels.

@@ -49,7 +49,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 
         /// <summary>
         /// Writes each non-empty image as an RGB565 bitmap sized to DisplayRect, with width and
-        /// height swapped for 90 and 270 degrees. For example, a 480x272 rect exported at Rotate90
+        /// height swapped for 90 and 270 degrees. For example, a 480x272 rect exported at _90deg
         /// gives a 272x480 file. The index i follows m_Images, so file names keep their slot
         /// numbers even when slots are skipped.
         /// </summary>

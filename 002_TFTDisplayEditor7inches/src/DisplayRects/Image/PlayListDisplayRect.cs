@@ -307,9 +307,6 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 		/// </summary>
 		public void ExportPlayList(string strPath, ITextLogger logger)
 		{
-			m_ResampledWidth = m_DisplayRect.Width;
-			m_ResampledHeight = m_DisplayRect.Height;
-
 			for (int i = 0; i < MEDIA_FILES_COUNT; i++)
 			{
 				m_ExportedImagesNames[i] = "";
