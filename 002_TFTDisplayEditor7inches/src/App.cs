@@ -15,7 +15,9 @@ namespace TFTDisplayEditor_7_inches
             if (args.Length > 0)
                 Global.AppStartupProjectClickedName = args[0];
 
-            new App().Run(new MainWindow());
+            // The editor keeps a floor preview window that may never be shown: the program ends
+            // with the main window, not with the last window
+            new App() { ShutdownMode = ShutdownMode.OnMainWindowClose }.Run(new MainWindow());
         }
     }
 }

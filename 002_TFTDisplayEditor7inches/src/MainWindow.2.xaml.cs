@@ -818,6 +818,9 @@ namespace TFTDisplayEditor_7_inches
             // control itself are handled.
             if (!(e.OriginalSource is System.Windows.Controls.TabControl)) return;
 
+            // The playlist of the screen being left stops showing its files
+            btnStopPlayList_Click(null, null);
+
             if (e.AddedItems[0] == this.tabGroupMainScreen)
                 m_SelectedScreen = this.groupMainScreen;
             else if (e.AddedItems[0] == this.tabGroupEmergencyScreen)
@@ -829,6 +832,7 @@ namespace TFTDisplayEditor_7_inches
             if (m_SelectedScreen != null)
             {
                 this.mnuRestoreHiddenStates.ItemsSource = m_SelectedScreen.HiddenLiftStates;
+                SynchPlaylistControlButtons();
                 try { m_SelectedScreen.DrawDisplay(); }
                 catch (Exception)  { }
             }

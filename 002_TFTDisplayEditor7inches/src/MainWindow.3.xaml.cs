@@ -309,10 +309,10 @@ namespace TFTDisplayEditor_7_inches
 
 		private int _CalcFloorTableLangColumnIndex(TargetLanguages lang)
 		{
-			// The fixed columns before the first language pair number 2 for the "TFT43P"
-			// resolution and 4 otherwise. Each checked language adds two columns, its header and
-			// its splitter.
-			int tBaseIndex = Properties.Settings.Default.Resolution == "TFT43P" ? 2 : 4;
+			// The fixed columns before the first language pair number 2 for the "TFT43P" and
+			// "TFT28P" resolutions (no description column) and 4 otherwise. Each checked language
+			// adds two columns, its header and its splitter.
+			int tBaseIndex = (Properties.Settings.Default.Resolution == "TFT43P" || Properties.Settings.Default.Resolution == "TFT28P") ? 2 : 4;
 
 			if (btnToggleVoicerEn.IsChecked)
 			{

@@ -534,6 +534,9 @@ namespace TFTDisplayEditor_7_inches
             m_SplashScreen = null;
             m_ScreenSaver = null;
             m_LiftDir = null;
+            // A play list still showing would go on drawing on the picture
+            if (m_PlayList != null)
+                m_PlayList.Stop();
             m_PlayList = null;
 
             m_TargetDisplayParameters.Clear();
