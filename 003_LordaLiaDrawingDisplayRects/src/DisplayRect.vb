@@ -848,6 +848,45 @@ Public MustInherit Class DisplayRect
         Me.Used = m_bUsedAsDefault(forWichOrientation)
     End Sub
 
+    ''' <summary>
+    ''' The collection holds key names on entry. Each key's value is appended, then the first
+    ''' keys are removed, leaving only the values in key order. For example, [A,B] becomes
+    ''' [A,B,vA,vB] and then [vA,vB].
+    ''' </summary>
+    Protected Shared Sub ReplaceKeysWithValues(ByVal info As Collection, ByVal params As System.Collections.Specialized.NameValueCollection)
+        Dim nPar As Integer = info.Count
+        Dim i As Integer
+        For i = 1 To nPar
+            info.Add(params(CStr(info(i))))
+        Next i
+        For i = 1 To nPar
+            info.Remove(1)
+        Next i
+    End Sub
+
+    ''' <summary>
+    ''' Reads FieldPositionInGrid and PreventAutoSize of a loaded section. A missing or unparsable
+    ''' key gives no grid position and auto-size prevented.
+    ''' </summary>
+    Protected Sub ApplyGridPositionAndAutoSize(ByVal params As System.Collections.Specialized.NameValueCollection)
+        m_IndexOfWrappingDisplayParameter = -1
+        m_PreventAutoSize = True
+        Try
+            If (params("FieldPositionInGrid") IsNot Nothing) Then
+                m_IndexOfWrappingDisplayParameter = CInt(params("FieldPositionInGrid"))
+            End If
+        Catch ex As Exception
+            m_IndexOfWrappingDisplayParameter = -1
+        End Try
+        Try
+            If (params("PreventAutoSize") IsNot Nothing) Then
+                m_PreventAutoSize = CBool(params("PreventAutoSize"))
+            End If
+        Catch ex As Exception
+            m_PreventAutoSize = True
+        End Try
+    End Sub
+
     'Property for the current rect
     Public Property Rect() As Rectangle
         Set(ByVal value As Rectangle)

@@ -933,26 +933,16 @@ Public MustInherit Class ImageDisplayRect
         ' Any failure ends loading silently. Fields applied before the failing step keep their
         ' new values, and the rest stay as they were.
         Try
-            Dim nPar As Integer, i As Integer, key As String, x As Integer, y As Integer, w As Integer, h As Integer
+            Dim x As Integer, y As Integer, w As Integer, h As Integer
 
 
             If m_bExportUsed Then
                 Me.Used = CBool(params("Used"))
             End If
 
-            ' The collection holds key names on entry. Each key's value is appended, then the
-            ' first nPar items are removed, leaving only the values in key order. For example,
-            ' [A,B] becomes [A,B,vA,vB] and then [vA,vB]. After loading, the collection holds
-            ' values, not keys.
+            ' After loading, the collection holds values, not keys.
             If Me.m_AdditionalEsportableInfo IsNot Nothing Then
-                nPar = m_AdditionalEsportableInfo.Count
-                For i = 1 To nPar
-                    key = CStr(m_AdditionalEsportableInfo(i))
-                    m_AdditionalEsportableInfo.Add(params(key))
-                Next i
-                For i = 1 To nPar
-                    m_AdditionalEsportableInfo.Remove(1)
-                Next i
+                ReplaceKeysWithValues(m_AdditionalEsportableInfo, params)
             End If
 
             If m_bExportDisplayRect Then
@@ -972,25 +962,10 @@ Public MustInherit Class ImageDisplayRect
                 Me.MaxIdx = CShort(params(m_strMaxIdxDescriptor))
             End If
 
-            ' These defaults apply when a project file lacks the keys or holds values that
-            ' cannot be parsed: no grid position, auto-size prevented, no stretching.
-            m_IndexOfWrappingDisplayParameter = -1
-            m_PreventAutoSize = True
+            ' This default applies when a project file lacks the key or holds a value that
+            ' cannot be parsed: no stretching.
             m_ImageAutoSizeMode = ImageResizeModes.None
-            Try
-                If (params("FieldPositionInGrid") IsNot Nothing) Then
-                    m_IndexOfWrappingDisplayParameter = CInt(params("FieldPositionInGrid"))
-                End If
-            Catch ex As Exception
-                m_IndexOfWrappingDisplayParameter = -1
-            End Try
-            Try
-                If (params("PreventAutoSize") IsNot Nothing) Then
-                    m_PreventAutoSize = CBool(params("PreventAutoSize"))
-                End If
-            Catch ex As Exception
-                m_PreventAutoSize = True
-            End Try
+            ApplyGridPositionAndAutoSize(params)
 
             Try
                 If (params("ImageAutoSizeMode") IsNot Nothing) Then

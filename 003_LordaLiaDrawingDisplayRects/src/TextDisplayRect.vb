@@ -1036,42 +1036,19 @@ Partial Public MustInherit Class TextDisplayRect
     ''' </summary>
     Private Sub ApplyLoadedParams(ByVal params As System.Collections.Specialized.NameValueCollection)
         Try
-            Dim nPar As Integer, i As Integer, key As String
+            Dim i As Integer
             Dim l As Integer, t As Integer, r As Integer, b As Integer
 
             If m_bExportUsed Then
                 Me.Used = CBool(params("Used"))
             End If
 
-            ' As in ImageDisplayRect: the collection holds key names on entry and their values on
-            ' exit, in the same order.
+            ' After loading, the collection holds values, not keys.
             If Me.m_AdditionalEsportableInfo IsNot Nothing Then
-                nPar = m_AdditionalEsportableInfo.Count
-                For i = 1 To nPar
-                    key = CStr(m_AdditionalEsportableInfo(i))
-                    m_AdditionalEsportableInfo.Add(params(key))
-                Next i
-                For i = 1 To nPar
-                    m_AdditionalEsportableInfo.Remove(1)
-                Next i
+                ReplaceKeysWithValues(m_AdditionalEsportableInfo, params)
             End If
 
-            m_IndexOfWrappingDisplayParameter = -1
-            m_PreventAutoSize = True
-            Try
-                If (params("FieldPositionInGrid") IsNot Nothing) Then
-                    m_IndexOfWrappingDisplayParameter = CInt(params("FieldPositionInGrid"))
-                End If
-            Catch ex As Exception
-                m_IndexOfWrappingDisplayParameter = -1
-            End Try
-            Try
-                If (params("PreventAutoSize") IsNot Nothing) Then
-                    m_PreventAutoSize = CBool(params("PreventAutoSize"))
-                End If
-            Catch ex As Exception
-                m_PreventAutoSize = True
-            End Try
+            ApplyGridPositionAndAutoSize(params)
 
             Me.FontStyle = Utilities.Utilities.MakeFont(params("FontStyle"), params("FontStyleExt"))
             Me.FontColor = New SolidBrush(Color.FromArgb(CInt(params("FontColor"))))
