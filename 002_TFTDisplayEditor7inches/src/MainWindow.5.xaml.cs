@@ -136,6 +136,12 @@ namespace TFTDisplayEditor_7_inches
             // Clean Backup Files from Temp folder
             CleanBackupFiles();
 
+            // The undo history belongs to the project that is replaced
+            m_UndoableActions.Clear();
+            m_RedoableActions.Clear();
+            btnUndo.IsEnabled = false;
+            btnRedo.IsEnabled = false;
+
 			LordaLia.Drawing.DisplayRects.Initialization.ResetLibrary();
 
 			// The stored project version is reset before any defaults are loaded, so a new project

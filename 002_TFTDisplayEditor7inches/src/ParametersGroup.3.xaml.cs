@@ -35,14 +35,28 @@ namespace TFTDisplayEditor_7_inches
                 return;
             }
 
+            TargetDisplayParameter r = CreateCustomImageRect(currentCount);
+            // Every new image field opens with the same placeholder picture from the startup logos
+            // folder until the user picks another one.
+            ((TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage)r.RelatedDisplayRect).set_Image(0, $"{Global.StartupLogosImgPath}{"vietato.png"}");
+            r.IsJustAdded = true;
+            EndAddingCustomRect(r);
+        }
+
+        /// <summary>
+        /// Makes a custom image field with the given index and puts it on this screen: for a field
+        /// the user adds, and for one read from a project, whose section carries the index.
+        /// </summary>
+        private TargetDisplayParameter CreateCustomImageRect(int index)
+        {
             TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage rect = new TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage(
                                                             DisplayItem.JollyImage,
                                                             IDX.Unused,
                                                             false,
                                                             m_fileSectionPrefix,
-                                                            $"[RGB565.{m_fileSectionPrefix}CustomImage{currentCount}]",
-                                                            $"ID_{m_fileSectionPrefix}Custom_Image{currentCount}",
-                                                            currentCount,
+                                                            $"[RGB565.{m_fileSectionPrefix}CustomImage{index}]",
+                                                            $"ID_{m_fileSectionPrefix}Custom_Image{index}",
+                                                            index,
                                                             true,
                                                             ScreenName);
             
@@ -61,10 +75,7 @@ namespace TFTDisplayEditor_7_inches
             rect.MinIdx = 0;
             rect.MaxIdx = 0;
             rect.set_TransparentColor(0, "[0,0,0]");
-            // Every new image field opens with the same placeholder picture from the startup logos
-            // folder until the user picks another one.
-            rect.set_Image(0, $"{Global.StartupLogosImgPath}{"vietato.png"}");
-            // The display name uses rect.Index, which the constructor receives as currentCount, so
+            // The display name uses rect.Index, which the constructor receives as index, so
             // it reads as "<localised label> 0", "<localised label> 1" and so on.
             rect.FriendlyName = $"{Global.Strings("CUSTOM_IMAGE")} {rect.Index}";
             rect.SelectedImage = 0;
@@ -107,13 +118,32 @@ namespace TFTDisplayEditor_7_inches
             // The top-level parameter is the field's "Used" combo, and it owns every child row
             // built above. The undo entry records this object.
             TargetDisplayParameter r = new TargetDisplayParameter(rect.Index, "CUSTOM_IMAGE", false, true, TargetDisplayParameter.PropertyNames.Used, TargetDisplayParameter.PropertyTypes.Combo, false, rect, childDisplayParameters, true, null, new string[] { "True", "False" });
-            r.IsJustAdded = true;
+            AddCustomParameter(r);
+            return r;
+        }
+
+        /// <summary>
+        /// Registers the top-level parameter of a custom field on this screen.
+        /// </summary>
+        private void AddCustomParameter(TargetDisplayParameter r)
+        {
             // Any later edit to this parameter runs the same av handling that is applied straight
             // after the field is created.
             r.ValueChanged += (par) => { av(par); };
 
             m_TargetDisplayParameters.Add(r);
 
+            // ParentScreen is set before the undo backup, so the recorded action can find the
+            // screen it belongs to.
+            r.ParentScreen = this;
+        }
+
+        /// <summary>
+        /// Ends the adding of a custom field by the user: the field is shown, the add menu closed
+        /// and the addition recorded for undo.
+        /// </summary>
+        private void EndAddingCustomRect(TargetDisplayParameter r)
+        {
             // av runs once by hand because the ValueChanged hook only fires on later changes.
             av(r);
 
@@ -123,9 +153,6 @@ namespace TFTDisplayEditor_7_inches
             m_SelectedRect = null;
             DrawDisplay();
 
-            // ParentScreen is set before the undo backup, so the recorded action can find the
-            // screen it belongs to.
-            r.ParentScreen = this;
             // The "{ADDED}" marker is taken by AddCustomRect, which puts the same parameter and
             // rect back on this screen.
             Global.AppMainWindow.UndoRedoBackupAction(r, "{ADDED}");
@@ -147,15 +174,28 @@ namespace TFTDisplayEditor_7_inches
                 return;
             }
 
+            TargetDisplayParameter r = CreateCustomAnimatedImageRect(currentCount);
+            // Each new animation starts from a single placeholder frame, which matches the lower
+            // bound of the 1..16 "Frames" range offered below.
+            ((TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation)r.RelatedDisplayRect).set_Image(0, $"{Global.StartupStateImgPath}{"alarm.png"}");
+            r.IsJustAdded = true;
+            EndAddingCustomRect(r);
+        }
+
+        /// <summary>
+        /// Makes a custom animation field with the given index and puts it on this screen.
+        /// </summary>
+        private TargetDisplayParameter CreateCustomAnimatedImageRect(int index)
+        {
             // The section-name argument is empty here, unlike the image and text fields, which get
-            // "[RGB565.<prefix>Custom...<n>]" names built from the same count.
+            // "[RGB565.<prefix>Custom...<n>]" names built from the same index.
             TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation rect = new TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation(
                                                                 DisplayItem.JollyAnimation,
                                                                 IDX.Unused,
                                                                 false,
                                                                 m_fileSectionPrefix,
                                                                 "",
-                                                                currentCount,
+                                                                index,
                                                                 true,
                                                                 ScreenName);
             DefaultValuesClass.DefaultValuesGroup dv = Global.DefaultValues.Def0DegStyle0Values;
@@ -175,10 +215,7 @@ namespace TFTDisplayEditor_7_inches
             rect.AnimationSpeed = 200;
             rect.AnimationType = TFTDisplayEditor_7_inches.DisplayRects.Image.AnimatedImageDisplayRect.AnimationTypes.Frames;
             rect.SetFramesCount(1, 0, 0);
-            // Each new animation starts from a single placeholder frame, which matches the lower
-            // bound of the 1..16 "Frames" range offered below.
             rect.set_TransparentColor(0, "[0,0,0]");
-            rect.set_Image(0, $"{Global.StartupStateImgPath}{"alarm.png"}");
             rect.FriendlyName = $"{Global.Strings("CUSTOM_ANIMATION")} {rect.Index}";
             rect.SelectedImage = 0;
             rect.Limits = new System.Drawing.Rectangle(0, 0, Global.DISPLAY_WIDTH, Global.DISPLAY_HEIGHT);
@@ -213,19 +250,8 @@ namespace TFTDisplayEditor_7_inches
             childDisplayParameters.Add(new TargetDisplayParameter(-1, "Frames", false, false, TargetDisplayParameter.PropertyNames.NumFramesUp, TargetDisplayParameter.PropertyTypes.Text, false, rect, framesDisplayParameters, null, new string[] { "{ValidRange:}", "1", "16", "1" }));
 
             TargetDisplayParameter r = new TargetDisplayParameter(rect.Index, "CUSTOM_ANIMATION", false, true, TargetDisplayParameter.PropertyNames.Used, TargetDisplayParameter.PropertyTypes.Combo, false, rect, childDisplayParameters, true, null, new string[] { "True", "False" });
-            r.IsJustAdded = true;
-            r.ValueChanged += (par) => { av(par); };
-
-            m_TargetDisplayParameters.Add(r);
-
-            av(r);
-
-            m_Parent.btnAddRect.IsOpen = false;
-            m_SelectedRect = null;
-            DrawDisplay();
-
-            r.ParentScreen = this;
-            Global.AppMainWindow.UndoRedoBackupAction(r, "{ADDED}");
+            AddCustomParameter(r);
+            return r;
         }
 
         public void AddNewCustomTextRect()
@@ -244,14 +270,24 @@ namespace TFTDisplayEditor_7_inches
                 return;
             }
 
+            TargetDisplayParameter r = CreateCustomTextRect(currentCount);
+            r.IsJustAdded = true;
+            EndAddingCustomRect(r);
+        }
+
+        /// <summary>
+        /// Makes a custom text field with the given index and puts it on this screen.
+        /// </summary>
+        private TargetDisplayParameter CreateCustomTextRect(int index)
+        {
             TFTDisplayEditor_7_inches.DisplayRects.Text.GenericTwoStateText rect = new TFTDisplayEditor_7_inches.DisplayRects.Text.GenericTwoStateText(
                                                                     DisplayItem.JollyMessage,
                                                                     IDX.Unused,
                                                                     false,
-                                                                    $"[RGB565.{m_fileSectionPrefix}CustomMessage{currentCount}]",
-                                                                    $"ID_{m_fileSectionPrefix}CustomMessage{currentCount}",
-                                                                    $"ID_{m_fileSectionPrefix}CustomMsg{currentCount}_",
-                                                                    currentCount,
+                                                                    $"[RGB565.{m_fileSectionPrefix}CustomMessage{index}]",
+                                                                    $"ID_{m_fileSectionPrefix}CustomMessage{index}",
+                                                                    $"ID_{m_fileSectionPrefix}CustomMsg{index}_",
+                                                                    index,
                                                                     true,
                                                                     this.ScreenName);
             DefaultValuesClass.DefaultValuesGroup dv = Global.DefaultValues.Def0DegStyle0Values;
@@ -313,15 +349,8 @@ namespace TFTDisplayEditor_7_inches
             childDisplayParameters.Add(new TargetDisplayParameter(1, "PreviewText2", false, false, TargetDisplayParameter.PropertyNames.PreviewText, TargetDisplayParameter.PropertyTypes.TextMultiLine, !rect.IsTwoStateEnabled, rect, null, false, null, new ParameterFontStyle(fsEnabled, FontWeights.Normal), null));
 
             TargetDisplayParameter r = new TargetDisplayParameter(rect.Index, "CUSTOM_TEXT", false, true, TargetDisplayParameter.PropertyNames.Used, TargetDisplayParameter.PropertyTypes.Combo, false, rect, childDisplayParameters, true, null, new string[] { "True", "False" });
-            r.IsJustAdded = true;
-            r.ValueChanged += (par) => { av(par); };
-            m_TargetDisplayParameters.Add(r);
-            av(r);
-            m_Parent.btnAddRect.IsOpen = false;
-            m_SelectedRect = null;
-            DrawDisplay();
-            r.ParentScreen = this;
-            Global.AppMainWindow.UndoRedoBackupAction(r, "{ADDED}");
+            AddCustomParameter(r);
+            return r;
         }
 
         /// <summary>
