@@ -176,7 +176,7 @@ namespace TFTDisplayEditor_7_inches
 
             TargetDisplayParameter r = CreateCustomAnimatedImageRect(currentCount);
             // Each new animation starts from a single placeholder frame, which matches the lower
-            // bound of the 1..16 "Frames" range offered below.
+            // bound of the 1..16 "Frames" range of its Frames row.
             ((TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation)r.RelatedDisplayRect).set_Image(0, $"{Global.StartupStateImgPath}{"alarm.png"}");
             r.IsJustAdded = true;
             EndAddingCustomRect(r);
