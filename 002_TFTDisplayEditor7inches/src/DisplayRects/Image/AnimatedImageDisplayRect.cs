@@ -459,7 +459,9 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             if(rotation == StandardRotations._270deg ||
                rotation == StandardRotations._90deg)
             {
-                bmpFrame = new Bitmap(bmpFrame);
+                Bitmap oldFrame = bmpFrame;
+                bmpFrame = new Bitmap(oldFrame);
+                oldFrame.Dispose();
                 bmpFrame.RotateFlip(System.Drawing.RotateFlipType.Rotate90FlipNone);
             }
 
@@ -489,7 +491,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 
                     // When the zoomed image is larger than the view, it is cut to the part that
                     // fits, and the offsets are moved from the draw position into the clip.
-                    if (!object.ReferenceEquals(bmpFrame, m_Bitmaps[drawImageIdx]))
+                    if (drawImageIdx < 0 || !object.ReferenceEquals(bmpFrame, m_Bitmaps[drawImageIdx]))
                         LordaLia.Drawing.DisplayRects.Utilities.Utilities.ImgClipInPlace(ref bmpFrame, ref clipRect, clippedOffX, clippedOffY, Global.ViewZoom, false);
                     else
                         bmpFrame = LordaLia.Drawing.DisplayRects.Utilities.Utilities.ImgClip(ref bmpFrame, ref clipRect, clippedOffX, clippedOffY, Global.ViewZoom, false);
