@@ -168,10 +168,9 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 
             try
             {
-                // Unlike the StringBuilder overload, this one casts the stored object directly, so
-                // a string value throws and falls back to black. The same applies to
-                // SlideShowTime.
-                m_Color = Color.FromArgb((int)m_AdditionalEsportableInfo[1]);
+                // As in the StringBuilder overload, the stored value is parsed from its text form.
+                // The same applies to SlideShowTime.
+                m_Color = Color.FromArgb(int.Parse(m_AdditionalEsportableInfo[1].ToString()));
             }
             catch
             {
@@ -189,7 +188,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 
             try
             {
-                SlideShowTime = (int)m_AdditionalEsportableInfo[3];
+                SlideShowTime = int.Parse(m_AdditionalEsportableInfo[3].ToString());
             }
             catch
             {
