@@ -83,8 +83,9 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
                         catch
                         {
                             // An unreadable file is skipped without being logged. On this path i
-                            // is not incremented, so every later image gets the wrong index, and
+                            // is still incremented so later images keep their index, but
                             // gr and outBmp are not disposed.
+                            i++;
                             continue;
                         }
                     }
