@@ -68,10 +68,10 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             else if (Properties.Settings.Default.Resolution == "TFT70P")
             {
                 int left;
-                // Centred test: the rect counts as centred when its left and right margins on an
-                // 800-pixel-wide screen differ by at most one pixel, e.g. Left=300, Width=200
-                // gives 800-600-200=0.
-                if (Math.Abs(800 - 2*m_DisplayRect.Left - m_DisplayRect.Width) <= 1)
+                // Centred test: the rect counts as centred when its left and right margins on the
+                // target-width screen differ by at most one pixel, e.g. at width 800, Left=300,
+                // Width=200 gives 800-600-200=0.
+                if (Math.Abs(Global.TargetDisplayResolution.Width - 2*m_DisplayRect.Left - m_DisplayRect.Width) <= 1)
                 {//Check if the rect should be drawn on center
 
                     // The written rect is recentred on the resampled image rather than kept at the
@@ -84,7 +84,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
                     f.WriteLine(string.Format("DisplayRect.Right={0}", left + m_ResampledWidth - 1));
                     f.WriteLine(string.Format("DisplayRect.Bottom={0}", m_DisplayRect.Top + m_ResampledHeight - 1));
                 }
-                else if (m_DisplayRect.Left <= 400)
+                else if (m_DisplayRect.Left <= Global.TargetDisplayResolution.Width / 2)
                 {//Check if the rect is ancored to the left
 
                     f.WriteLine(string.Format("DisplayRect.Left={0}", m_DisplayRect.Left));
