@@ -66,9 +66,9 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 
         public override void Load(StringBuilder fileContent, string strPath = "")
         {
-            // This reads the fixed section [RGB565.LiftDir] without the section prefix, so every
-            // prefixed instance takes its frame counts from the same section.
-            NameValueCollection datos = Utilities.ReadProjectFileSection(fileContent, "[RGB565.LiftDir]");
+            // This reads this instance's own section, including the section prefix, so each
+            // prefixed instance takes its frame counts from its own section.
+            NameValueCollection datos = Utilities.ReadProjectFileSection(fileContent, m_strFileSection);
             if (datos != null && (base.WrappingDisplayParameter) != null)
             {
                 TargetDisplayParameter targetParams = base.WrappingDisplayParameter as TargetDisplayParameter;
