@@ -145,11 +145,10 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
             bool bUsedFound = true;
             NameValueCollection descriptors = null;
 
-            // Only TFT70P reads a per-state section; other resolutions read the shared
-            // "[RGB565.LiftState]" without the prefix, even though the constructor built a
-            // prefixed name.
+            // Only TFT70P reads a per-state section; other resolutions read the shared prefixed
+            // "[RGB565.{prefix}LiftState]" section without the state index.
             if (Settings.Default.Resolution == "TFT70P") descriptors = Utilities.ReadProjectFileSection(fileContent, string.Format("[RGB565.{0}LiftState{1}]", m_fileSectionPrefix, m_Index));
-            else descriptors = Utilities.ReadProjectFileSection(fileContent, "[RGB565.LiftState]");
+            else descriptors = Utilities.ReadProjectFileSection(fileContent, string.Format("[RGB565.{0}LiftState]", m_fileSectionPrefix));
 
             // A missing section marks the state as unused under TFT70P further down.
             if (descriptors == null) bUsedFound = false;
