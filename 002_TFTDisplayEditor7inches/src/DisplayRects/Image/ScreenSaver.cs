@@ -63,11 +63,11 @@ using System;
             //assign additional values from the custom fields
             try
             {
-                // A direct cast is used here rather than int.Parse. If the cast throws, the first
+                // The stored values are parsed from their text form. If a parse throws, the first
                 // failure skips every later assignment, so both fields may keep their previous
                 // values.
-                ActivationTimeSec = (int)m_AdditionalEsportableInfo[1];
-                DurationTimeSec = (int)m_AdditionalEsportableInfo[2];
+                ActivationTimeSec = int.Parse(m_AdditionalEsportableInfo[1].ToString());
+                DurationTimeSec = int.Parse(m_AdditionalEsportableInfo[2].ToString());
             }
             catch { }
             m_AdditionalEsportableInfo.Clear();
@@ -87,8 +87,8 @@ using System;
             //assign additional values from the custom fields
             try
             {
-                ActivationTimeSec = (int)m_AdditionalEsportableInfo[1];
-                DurationTimeSec = (int)m_AdditionalEsportableInfo[2];
+                ActivationTimeSec = int.Parse(m_AdditionalEsportableInfo[1].ToString());
+                DurationTimeSec = int.Parse(m_AdditionalEsportableInfo[2].ToString());
             }
             catch { }
             m_AdditionalEsportableInfo.Clear();
