@@ -315,8 +315,8 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 			float PaddingRight = 0;
 
 			// The measurement starts from January (month 0) and weekday 0. The loop below keeps
-			// the widest text over every month that has a name, so the field is sized for its
-			// longest month and not just the previewed one.
+			// the widest text over every month that has a name and every weekday, so the field is
+			// sized for its longest month and weekday and not just the previewed ones.
 			txt = BuildPreviewText(m_DateStyle, 0, 0);
 			// find the month with the maximum HORIZONTAL LENGTH
 			string tmpTxt = txt;
@@ -325,16 +325,19 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Text
 				SizeF sizeMax = LordaLia.Drawing.DisplayRects.Utilities.Utilities.MeasureString(gr, txt, font, ref PaddingLeft, ref PaddingRight);
 				// Months with a null or empty name are skipped, since measuring them would only
 				// give a text without a month.
-				for (var i = 1; i < m_pMonthStrings.Length; i++)
+				for (var i = 0; i < m_pMonthStrings.Length; i++)
 				{
 					if (m_pMonthStrings[i] != null && m_pMonthStrings[i].Length > 0)
 					{
-						tmpTxt = BuildPreviewText(m_DateStyle, i, 0);
-						SizeF sizeTmp = LordaLia.Drawing.DisplayRects.Utilities.Utilities.MeasureString(gr, tmpTxt, font, ref PaddingLeft, ref PaddingRight);
-						if (sizeTmp.Width > sizeMax.Width)
+						for (var w = 0; w < m_pWeekdayStrings.Length; w++)
 						{
-							txt = tmpTxt;
-							sizeMax = sizeTmp;
+							tmpTxt = BuildPreviewText(m_DateStyle, i, w);
+							SizeF sizeTmp = LordaLia.Drawing.DisplayRects.Utilities.Utilities.MeasureString(gr, tmpTxt, font, ref PaddingLeft, ref PaddingRight);
+							if (sizeTmp.Width > sizeMax.Width)
+							{
+								txt = tmpTxt;
+								sizeMax = sizeTmp;
+							}
 						}
 					}
 				}
