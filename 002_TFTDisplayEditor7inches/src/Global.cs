@@ -1456,7 +1456,7 @@ namespace TFTDisplayEditor_7_inches
 
 
         /// <summary>
-        /// Empties AppRepository at the top level, except for the Media, Audio, DefaultImage and
+        /// Empties AppRepository at the top level, except for the Media, Audio, DefaultImage* and
         /// Logs folders. Files or folders in use are left in place.
         /// </summary>
         static public void ClearWorkingDirectory()
@@ -1479,7 +1479,7 @@ namespace TFTDisplayEditor_7_inches
                 foreach (String path in direcories)
                 {
                     String dirName = Path.GetFileName(path);
-                    if (dirName == "Media" || dirName == "Audio" || dirName == "DefaultImage" || dirName == "Logs")
+                    if (dirName == "Media" || dirName == "Audio" || dirName.StartsWith("DefaultImage") || dirName == "Logs")
                         continue;
 
                     try { Directory.Delete(path, true); }
@@ -1760,7 +1760,7 @@ namespace TFTDisplayEditor_7_inches
                 // The floor table and service messages are rebuilt for the new device and rewired
                 // to the main window. Any error in this block is ignored, leaving the previous
                 // objects in place.
-                m_FloorTable = new ClsFloorTable(64, 0);
+                m_FloorTable = new ClsFloorTable(64, -9);
                 m_FloorTable.SomeValueChanged += new ClsFloorTable.SomeValueChangedDelegate((TargetDisplayParameter par) => { (Application.Current.MainWindow as MainWindow).SomeDocumentValueChanged(par); });
 
                 m_ServiceMessages = new ClsServiceMessages(ServiceMessagesCount);
