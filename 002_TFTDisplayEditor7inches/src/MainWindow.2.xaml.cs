@@ -616,9 +616,8 @@ namespace TFTDisplayEditor_7_inches
             {
                 Dictionary<string, string> prjHeader = Global.ReadProjectFileSection(new StringBuilder(txtR.ReadToEnd()), "[Head]");
                 if (prjHeader == null) return "TFT43P";
-                // This indexer throws KeyNotFoundException if the header has no Signature key, and
-                // the exception is not caught here.
-                if (prjHeader["Signature"] == null) return "TFT43P";
+                // A header without a Signature key is treated the same as an empty signature.
+                if (!prjHeader.ContainsKey("Signature") || prjHeader["Signature"] == null) return "TFT43P";
                 if (prjHeader["Signature"] == "TFT 2.8\"") return "TFT28P";
                 if (prjHeader["Signature"] == "SSD1906" || prjHeader["Signature"] == "TFT 4.3''") return "TFT43P";
                 return "TFT70P";

@@ -251,10 +251,11 @@ namespace TFTDisplayEditor_7_inches {
             if (!tempFile) {
                 // The resolution must be switched before _ResetProject and the group loads,
                 // because everything after reads Settings.Default.Resolution. Any unknown
-                // signature is taken as TFT70P.
-                if (items["Signature"] == "TFT 2.8\"")
+                // signature is taken as TFT70P, and a missing one as TFT43P, as the import does.
+                string signature = items.ContainsKey("Signature") ? items["Signature"] : "TFT 4.3''";
+                if (signature == "TFT 2.8\"")
                     Global.SwitchDisplayResolution("TFT28P");
-                else if (items["Signature"] == "SSD1906" || items["Signature"] == "TFT 4.3''")
+                else if (signature == "SSD1906" || signature == "TFT 4.3''")
                     Global.SwitchDisplayResolution("TFT43P");
                 else
                     Global.SwitchDisplayResolution("TFT70P");
