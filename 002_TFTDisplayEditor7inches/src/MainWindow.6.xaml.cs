@@ -45,9 +45,9 @@ namespace TFTDisplayEditor_7_inches
 
 		#region VIEW OVERRIDES
 		/// <summary>
-		/// AcceptsReturn is worked out again on every key. It is true only when the key itself is a
-		/// Shift key and the selected grid row is multi-line text; any other key, or no selected
-		/// row, clears it.
+		/// AcceptsReturn is worked out again on every key. It is true only when the key is a Shift
+		/// key or Shift is held, and the selected grid row is multi-line text; any other key, or no
+		/// selected row, clears it.
 		/// </summary>
 		private void BaseView_KeyDown(object tbox, System.Windows.Input.KeyEventArgs args)
 		{
@@ -55,7 +55,8 @@ namespace TFTDisplayEditor_7_inches
 
 			if ((p != null) && (p.PropertyType == TargetDisplayParameter.PropertyTypes.TextMultiLine))
 			{
-				if ((args.Key == Key.LeftShift) || (args.Key == Key.RightShift))
+				if ((args.Key == Key.LeftShift) || (args.Key == Key.RightShift) ||
+					((System.Windows.Input.Keyboard.Modifiers & System.Windows.Input.ModifierKeys.Shift) != 0))
 				{
 					textBox.AcceptsReturn = true;
 				}

@@ -315,12 +315,13 @@ namespace TFTDisplayEditor_7_inches
 
 			var param = ExtractWrappingTextParamFromRect ();
 			// Enter commits the edit. A new line is allowed only for multi-line fields while Shift
-			// is held. KeyUp clears AcceptsReturn again after any key is released.
+			// is held. KeyUp clears AcceptsReturn again once Shift is no longer held.
 			textBox.KeyDown += ( tbox, args ) =>
 			{
 				if ( param != null && param.PropertyType == TargetDisplayParameter.PropertyTypes.TextMultiLine )
 				{
-					if ( args.Key == Key.LeftShift || args.Key == System.Windows.Input.Key.RightShift )
+					if ( args.Key == Key.LeftShift || args.Key == System.Windows.Input.Key.RightShift ||
+					     ( Keyboard.Modifiers & ModifierKeys.Shift ) != 0 )
 						textBox.AcceptsReturn = true;
 					else
 						textBox.AcceptsReturn = false;
@@ -336,7 +337,7 @@ namespace TFTDisplayEditor_7_inches
 
 			textBox.KeyUp += ( tbox, args ) =>
 			{
-				textBox.AcceptsReturn = false;
+				textBox.AcceptsReturn = textBox.AcceptsReturn && ( Keyboard.Modifiers & ModifierKeys.Shift ) != 0;
 			};
 
 			// Each edit re-measures the text and resizes and re-aligns the box with the same rules
