@@ -161,7 +161,7 @@ namespace TFTDisplayEditor_7_inches
                 // RowHeight 25 a point at Y = 130 is row 5. Scrolling and variable row heights are
                 // not taken into account.
                 int rowIdx = (int)(gridPoint.Y / gridToUse.RowHeight);
-                if (rowIdx > -1)
+                if (rowIdx > -1 && rowIdx < Global.FloorTable.Items.Count)
                 {
                     FloorTableItem item = Global.FloorTable.Items[rowIdx];
                     if (item == null)
