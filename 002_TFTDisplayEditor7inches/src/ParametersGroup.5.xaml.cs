@@ -181,9 +181,9 @@ namespace TFTDisplayEditor_7_inches
                                     imgInd = ((LiftDir)par.RelatedDisplayRect).ImageIndexOfStaticImage(par.Index);
                             }
 
-                            // A negative imgInd from the mapping skips the lookup and goes to the
-                            // else branch, which indexes DEFAULT_LIFT_DIR_FRAMES with that same
-                            // value.
+                            // A negative imgInd from the mapping skips the lookup and leaves an
+                            // empty path. The built-in frame table is used only for a
+                            // non-negative index.
                             if (im != null && imgInd > -1)
                             {
                                 try
@@ -198,8 +198,10 @@ namespace TFTDisplayEditor_7_inches
                                     imgPath = String.Format("{0}{1}", Global.StartupDirImgPath, Global.DEFAULT_LIFT_DIR_FRAMES[imgInd]);
                                 }
                             }
-                            else
+                            else if (imgInd > -1)
                                 imgPath = String.Format("{0}{1}", Global.StartupDirImgPath, Global.DEFAULT_LIFT_DIR_FRAMES[imgInd]);
+                            else
+                                imgPath = "";
 
                             _ResetImageRectValue(par, defaultValues, imgInd, imgPath, forWichOrientation);
                         }
