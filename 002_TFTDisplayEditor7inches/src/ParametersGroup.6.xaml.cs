@@ -145,6 +145,7 @@ namespace TFTDisplayEditor_7_inches
 					}
 				}
 				catch { }
+				e.Row.Visibility = Visibility.Visible;
 				// Rows inside a field group follow the group's expanded state. Top-level rows with
 				// no parent are shifted 12 pixels left, and child rows keep a zero margin.
 				if (spinner.ParentFieldGroup != null)
