@@ -150,15 +150,22 @@ namespace TFTDisplayEditor_7_inches
                 BitmapImage bmp = new BitmapImage();
 
                 // Create source.
-                using (FileStream stream = new FileStream(selectedFile, FileMode.Open))
+                try
                 {
-                    bmp.BeginInit();
-                    // OnLoad decodes the whole picture during EndInit, so the stream can be closed
-                    // when the using block ends. Without it the image would try to read from a
-                    // closed stream later.
-                    bmp.CacheOption = BitmapCacheOption.OnLoad;
-                    bmp.StreamSource = stream;
-                    bmp.EndInit();
+                    using (FileStream stream = new FileStream(selectedFile, FileMode.Open, FileAccess.Read))
+                    {
+                        bmp.BeginInit();
+                        // OnLoad decodes the whole picture during EndInit, so the stream can be closed
+                        // when the using block ends. Without it the image would try to read from a
+                        // closed stream later.
+                        bmp.CacheOption = BitmapCacheOption.OnLoad;
+                        bmp.StreamSource = stream;
+                        bmp.EndInit();
+                    }
+                }
+                catch
+                {
+                    return;
                 }
 
                 imgBigFormat.Source = bmp;
@@ -175,12 +182,19 @@ namespace TFTDisplayEditor_7_inches
                 BitmapImage bmp = new BitmapImage();
 
                 // Create source.
-                using (FileStream stream = new FileStream(selectedFile, FileMode.Open))
+                try
                 {
-                    bmp.BeginInit();
-                    bmp.CacheOption = BitmapCacheOption.OnLoad;
-                    bmp.StreamSource = stream;
-                    bmp.EndInit();
+                    using (FileStream stream = new FileStream(selectedFile, FileMode.Open, FileAccess.Read))
+                    {
+                        bmp.BeginInit();
+                        bmp.CacheOption = BitmapCacheOption.OnLoad;
+                        bmp.StreamSource = stream;
+                        bmp.EndInit();
+                    }
+                }
+                catch
+                {
+                    return;
                 }
 
                 imgSmallFormat.Source = bmp;
@@ -203,6 +217,12 @@ namespace TFTDisplayEditor_7_inches
                 // Verify styleName use
                 if (Global.DefaultAnalogClockStyleNames.Contains(styleName.ToLower()))
                 {
+                    styleName = null;
+                }
+                // The style folder must sit directly inside the custom styles folder
+                else if (!String.Equals(Path.GetDirectoryName(Path.GetFullPath(styleFolderPath)), Path.GetFullPath(Global.CustomAnalogueClockPath).TrimEnd('\\'), StringComparison.OrdinalIgnoreCase))
+                {
+                    MessageBox.Show(Global.Strings("InvalidName"), Global.AppTitle, MessageBoxButton.OK, MessageBoxImage.Error);
                     styleName = null;
                 }
                 // Create directory if not exists
@@ -421,7 +441,7 @@ namespace TFTDisplayEditor_7_inches
             private void SetSourceImage(BitmapImage bmp, string imagePath)
             {
                 // Create source.
-                using (FileStream stream = new FileStream(imagePath, FileMode.Open))
+                using (FileStream stream = new FileStream(imagePath, FileMode.Open, FileAccess.Read))
                 {
                     bmp.BeginInit();
                     bmp.CacheOption = BitmapCacheOption.OnLoad;
