@@ -206,6 +206,10 @@ namespace LordaLia.Wpf.Controls.Localization
 
     private void lbOptions_SelectionChanged(object sender, SelectionChangedEventArgs e)
     {
+      if (!(lbOptions.SelectedItem is LanguageItem))
+      {
+        return;
+      }
       if (this.m_CurrentStrings != null)
       {
         // Builds the title from the localized "LANGUAGE" string, for example "Language: Deutsch".
