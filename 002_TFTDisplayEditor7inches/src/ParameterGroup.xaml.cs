@@ -21,19 +21,20 @@ namespace TFTDisplayEditor_7_inches
 
         #region SomeValueEvents
 
-        // The screen raises its events through av, au and at. They start as empty handlers, so a
-        // screen nobody listens to can raise them too.
-        private SomeValueChangedDelegate av = delegate { };
-        private BackgroundImagesChangedDelegate au = delegate { };
-        private ToolbarButtonsSynchNeededDelegate at = delegate { };
+        // The screen raises its events through m_SomeValueChanged, m_BackgroundImagesChanged and
+        // m_ToolbarButtonsSynchNeeded. They start as empty handlers, so a screen nobody listens to
+        // can raise them too.
+        private SomeValueChangedDelegate m_SomeValueChanged = delegate { };
+        private BackgroundImagesChangedDelegate m_BackgroundImagesChanged = delegate { };
+        private ToolbarButtonsSynchNeededDelegate m_ToolbarButtonsSynchNeeded = delegate { };
 
         /// <summary>
         /// Raised when a value of the screen changed.
         /// </summary>
         public event SomeValueChangedDelegate SomeValueChanged
         {
-            add { av += value; }
-            remove { av -= value; }
+            add { m_SomeValueChanged += value; }
+            remove { m_SomeValueChanged -= value; }
         }
 
         /// <summary>
@@ -41,8 +42,8 @@ namespace TFTDisplayEditor_7_inches
         /// </summary>
         public event BackgroundImagesChangedDelegate BackgroundImagesChanged
         {
-            add { au += value; }
-            remove { au -= value; }
+            add { m_BackgroundImagesChanged += value; }
+            remove { m_BackgroundImagesChanged -= value; }
         }
 
         /// <summary>
@@ -50,8 +51,8 @@ namespace TFTDisplayEditor_7_inches
         /// </summary>
         public event ToolbarButtonsSynchNeededDelegate ToolbarButtonsSynchNeeded
         {
-            add { at += value; }
-            remove { at -= value; }
+            add { m_ToolbarButtonsSynchNeeded += value; }
+            remove { m_ToolbarButtonsSynchNeeded -= value; }
         }
 
         #endregion SomeValueEvents

@@ -57,12 +57,13 @@ namespace TFTDisplayEditor_7_inches
                     }
                     catch { }
 
-                    // Only the background item triggers au() after its image is reset. Failures
-                    // there are swallowed so the reset of the other properties is not interrupted.
+                    // Only the background item triggers m_BackgroundImagesChanged() after its image
+                    // is reset. Failures there are swallowed so the reset of the other properties
+                    // is not interrupted.
                     if (par.RelatedDisplayRect.ItemName == DisplayItem.UserBackground)
                         try
                         {
-                            au();
+                            m_BackgroundImagesChanged();
                         }
                         catch   { }
 
@@ -458,7 +459,7 @@ namespace TFTDisplayEditor_7_inches
             Global.AppMainWindow.IsRestoringAction = false;
             if (previousValue != null)
             {
-                av(par);
+                m_SomeValueChanged(par);
                 Global.AppMainWindow.UndoRedoBackupAction(par, previousValue);
             }
         }

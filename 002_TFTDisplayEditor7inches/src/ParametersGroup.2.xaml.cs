@@ -20,8 +20,8 @@ namespace TFTDisplayEditor_7_inches
 
         /// <summary>
         /// Builds one text item for this screen, sets its geometry, font, previews and limits, then
-        /// attaches a settings tree whose root "Used" parameter reports every change through av.
-        /// The item is added to both m_StandardTextRects and m_DisplayRects.
+        /// attaches a settings tree whose root "Used" parameter reports every change through
+        /// m_SomeValueChanged. The item is added to both m_StandardTextRects and m_DisplayRects.
         /// </summary>
         public void AddTextRect(LordaLia.Drawing.DisplayRects.DisplayItem type, Rectangle rect, Font fontStyle, System.Drawing.Brush fontColor, LordaLia.Drawing.DisplayRects.TextDisplayRect.TextAlignments textAlignment, string[] texts, bool isUsed, bool transparentBkground, bool monospaceHeight, string fileSectionHeader, string imageDescriptor, string exportPrefix, string descKey, string[] msgCaptionKeys = null)
         {
@@ -261,9 +261,9 @@ namespace TFTDisplayEditor_7_inches
             TargetDisplayParameter targetParam = new TargetDisplayParameter(IDScreen: -1, PropertyName: descKey, IsParentGroup: false, IsMsg: false, PropName: TargetDisplayParameter.PropertyNames.Used, PropType: TargetDisplayParameter.PropertyTypes.Combo, IsHeader: isResolved, DispRect: genTxt, FilledMultiFields: group3Params, FillFieldsGroup: null, MemberValues: new string[] { "True", "False" });
 
             targetParam.ParentScreen = this;
-            // The handler forwards every change to av, so av must be set before the user edits any
-            // value.
-            targetParam.ValueChanged += new TargetDisplayParameter.ValueChangedDelegate((TargetDisplayParameter par) => { av.Invoke(par); });
+            // The handler forwards every change to m_SomeValueChanged, so m_SomeValueChanged must
+            // be set before the user edits any value.
+            targetParam.ValueChanged += new TargetDisplayParameter.ValueChangedDelegate((TargetDisplayParameter par) => { m_SomeValueChanged.Invoke(par); });
             m_TargetDisplayParameters.Add(targetParam);
             m_StandardTextRects.Add(genTxt);
 
@@ -296,7 +296,7 @@ namespace TFTDisplayEditor_7_inches
             TargetDisplayParameter targetParam = new TargetDisplayParameter(IDScreen: -1, PropertyName: descKey, IsParentGroup: false, IsMsg: false, PropName: TargetDisplayParameter.PropertyNames.Used, PropType: TargetDisplayParameter.PropertyTypes.Combo, IsHeader: false, DispRect: analClock, FilledMultiFields: group3Params, FillFieldsGroup: null, MemberValues: new string[] { "True", "False" });
 
             targetParam.ParentScreen = this;
-            targetParam.ValueChanged += new TargetDisplayParameter.ValueChangedDelegate((TargetDisplayParameter par) => { av.Invoke(par); });
+            targetParam.ValueChanged += new TargetDisplayParameter.ValueChangedDelegate((TargetDisplayParameter par) => { m_SomeValueChanged.Invoke(par); });
             m_TargetDisplayParameters.Add(targetParam);
             m_StandardImageRects.Add(analClock);
 
@@ -337,7 +337,7 @@ namespace TFTDisplayEditor_7_inches
             TargetDisplayParameter targetParam = new TargetDisplayParameter(IDScreen: -1, PropertyName: descKey, IsParentGroup: false, IsMsg: false, PropName: TargetDisplayParameter.PropertyNames.Used, PropType: TargetDisplayParameter.PropertyTypes.Combo, IsHeader: false, DispRect: playListItem, FilledMultiFields: group3Params, FillFieldsGroup: null, MemberValues: new string[] { "True", "False" });
 
             targetParam.ParentScreen = this;
-            targetParam.ValueChanged += new TargetDisplayParameter.ValueChangedDelegate((TargetDisplayParameter par) => { av.Invoke(par); });
+            targetParam.ValueChanged += new TargetDisplayParameter.ValueChangedDelegate((TargetDisplayParameter par) => { m_SomeValueChanged.Invoke(par); });
             m_TargetDisplayParameters.Add(targetParam);
             m_StandardImageRects.Add(playListItem);
             m_PlayList = playListItem;

@@ -127,9 +127,9 @@ namespace TFTDisplayEditor_7_inches
         /// </summary>
         private void AddCustomParameter(TargetDisplayParameter r)
         {
-            // Any later edit to this parameter runs the same av handling that is applied straight
-            // after the field is created.
-            r.ValueChanged += (par) => { av(par); };
+            // Any later edit to this parameter runs the same m_SomeValueChanged handling that is
+            // applied straight after the field is created.
+            r.ValueChanged += (par) => { m_SomeValueChanged(par); };
 
             m_TargetDisplayParameters.Add(r);
 
@@ -144,8 +144,9 @@ namespace TFTDisplayEditor_7_inches
         /// </summary>
         private void EndAddingCustomRect(TargetDisplayParameter r)
         {
-            // av runs once by hand because the ValueChanged hook only fires on later changes.
-            av(r);
+            // m_SomeValueChanged runs once by hand because the ValueChanged hook only fires on
+            // later changes.
+            m_SomeValueChanged(r);
 
             // The add-field popup is closed and the selection is cleared before the redraw, so no
             // stale rect stays highlighted.

@@ -101,12 +101,13 @@ namespace TFTDisplayEditor_7_inches
 				}
 			}
 			m_LastClickedRow = null; //so it deletes what we selected later...
-			// at and av run with the rect marked unused. Its previous used flag is put back
-			// afterwards, so a hidden state keeps the flag that HideParameter gave it.
+			// m_ToolbarButtonsSynchNeeded and m_SomeValueChanged run with the rect marked unused.
+			// Its previous used flag is put back afterwards, so a hidden state keeps the flag that
+			// HideParameter gave it.
 			bool old = par.RelatedDisplayRect.Used;
 			par.RelatedDisplayRect.Used = false;
-			at(par);
-			av(par);
+			m_ToolbarButtonsSynchNeeded(par);
+			m_SomeValueChanged(par);
 			par.RelatedDisplayRect.Used = old;
 
 			
@@ -435,7 +436,7 @@ namespace TFTDisplayEditor_7_inches
 					if (par.RelatedDisplayRect.ItemName == DisplayItem.UserBackground)
 					{
 						//update the display dropdown only if its a background image...
-						au();
+						m_BackgroundImagesChanged();
 					}
 				}
 				else

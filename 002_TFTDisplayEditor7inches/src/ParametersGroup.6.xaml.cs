@@ -306,7 +306,7 @@ namespace TFTDisplayEditor_7_inches
 								m_LastClickedRow = null;
 								try
 								{
-									at(selected);
+									m_ToolbarButtonsSynchNeeded(selected);
 								}
 								catch (Exception ex)
 								{

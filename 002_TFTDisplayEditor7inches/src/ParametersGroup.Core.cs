@@ -506,7 +506,7 @@ namespace TFTDisplayEditor_7_inches
                                                                                true,
                                                                                m_MainOptions, genralOptsGr, null, "True", "False");
 
-                optionsNid.ValueChanged += par => av(par);
+                optionsNid.ValueChanged += par => m_SomeValueChanged(par);
 
                 m_TargetDisplayParameters.Add(optionsNid);
             }
@@ -1103,9 +1103,9 @@ namespace TFTDisplayEditor_7_inches
 
             par.Value = "{REFRESH}";
             if (image == m_BackGround)
-                au();
+                m_BackgroundImagesChanged();
             Global.AppMainWindow.UndoRedoBackupAction(par, oldValue);
-            av(par);
+            m_SomeValueChanged(par);
         }
 
         private void ChangeMediaFile(TargetDisplayParameter par)
@@ -1141,7 +1141,7 @@ namespace TFTDisplayEditor_7_inches
             AdjustRectToTextAndFont(par);
             par.Value = "{REFRESH}";
             Global.AppMainWindow.UndoRedoBackupAction(par, oldValue);
-            av(par);
+            m_SomeValueChanged(par);
         }
 
         private void ChangeFontColor(TargetDisplayParameter par)
@@ -1157,7 +1157,7 @@ namespace TFTDisplayEditor_7_inches
 
             par.Value = "{REFRESH}";
             Global.AppMainWindow.UndoRedoBackupAction(par, oldValue);
-            av(par);
+            m_SomeValueChanged(par);
         }
 
         private void ChangeBackgroundColor(TargetDisplayParameter par)
@@ -1172,7 +1172,7 @@ namespace TFTDisplayEditor_7_inches
 
             par.Value = "{REFRESH}";
             Global.AppMainWindow.UndoRedoBackupAction(par, oldValue);
-            av(par);
+            m_SomeValueChanged(par);
         }
 
         /// <summary>

@@ -140,9 +140,9 @@ namespace TFTDisplayEditor_7_inches
                                                                                 true,
                                                                                 m_MainOptions, genralOptsGr, null, "True", "False" );
 
-                // Every node wires ValueChanged into av, so an edit anywhere in the tree goes
-                // through the same handler.
-                optionsNid.ValueChanged += par => av( par );
+                // Every node wires ValueChanged into m_SomeValueChanged, so an edit anywhere in the
+                // tree goes through the same handler.
+                optionsNid.ValueChanged += par => m_SomeValueChanged( par );
 
                 m_TargetDisplayParameters.Add( optionsNid );
             }
@@ -245,7 +245,7 @@ namespace TFTDisplayEditor_7_inches
                                                                                 true,
                                                                                 m_MainOptions, genralOptsGr, null, "True", "False" );
 
-                optionsNid.ValueChanged += par => av( par );
+                optionsNid.ValueChanged += par => m_SomeValueChanged( par );
 
                 m_TargetDisplayParameters.Add( optionsNid );
             }
@@ -316,7 +316,7 @@ namespace TFTDisplayEditor_7_inches
                    nodeUsedValue,
                    m_DefaultUserBkGndImage, subParams, null, "True", "False" );
 
-                nodeNid.ValueChanged += p1 => av( p1 );
+                nodeNid.ValueChanged += p1 => m_SomeValueChanged( p1 );
 
                 m_TargetDisplayParameters.Add( nodeNid );
 
@@ -379,7 +379,7 @@ namespace TFTDisplayEditor_7_inches
                    nodeSplashUsed,
                    m_SplashScreen, subParams, null, "True", "False" );
 
-                nodeSplash.ValueChanged += p1 => av( p1 );
+                nodeSplash.ValueChanged += p1 => m_SomeValueChanged( p1 );
 
                 m_TargetDisplayParameters.Add( nodeSplash );
 
@@ -445,7 +445,7 @@ namespace TFTDisplayEditor_7_inches
                    nodeSaverUsed,
                    m_ScreenSaver, subParams, null, "True", "False" );
 
-                nodeSaver.ValueChanged += p1 => av( p1 );
+                nodeSaver.ValueChanged += p1 => m_SomeValueChanged( p1 );
 
                 m_TargetDisplayParameters.Add( nodeSaver );
 
@@ -560,7 +560,7 @@ namespace TFTDisplayEditor_7_inches
                                                                  TargetDisplayParameter.PropertyTypes.Combo,
                                                                  true, m_BackGround, subParams, null,
                                                                  "True", "False" );
-            node.ValueChanged += p1 => av( p1 );
+            node.ValueChanged += p1 => m_SomeValueChanged( p1 );
 
             m_TargetDisplayParameters.Add( node );
 
@@ -572,14 +572,14 @@ namespace TFTDisplayEditor_7_inches
 
         /// <summary>
         /// Creates a field group with the given number of children and links it back to this
-        /// screen. It is wired to av like every other node and appended after the nodes that
-        /// already exist.
+        /// screen. It is wired to m_SomeValueChanged like every other node and appended after the
+        /// nodes that already exist.
         /// </summary>
         public TargetDisplayFieldsGroup AddFieldsGroup( int numChildren, string descKey )
         {
             TargetDisplayFieldsGroup newField = new TargetDisplayFieldsGroup( numChildren, descKey );
             newField.ParentScreen = this;
-            newField.ValueChanged += par => av( par );
+            newField.ValueChanged += par => m_SomeValueChanged( par );
             m_TargetDisplayParameters.Add( newField );
             return newField;
         }

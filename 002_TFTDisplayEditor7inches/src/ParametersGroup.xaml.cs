@@ -61,11 +61,11 @@ namespace TFTDisplayEditor_7_inches
             // beneath it.
             par = new TargetDisplayParameter(  -1, descKey,      false, false, TargetDisplayParameter.PropertyNames.Used,  TargetDisplayParameter.PropertyTypes.Combo,  false, pRect, coords, null, new string[]{ "True", "False" });
             par.ParentScreen = this;
-            // Any change in this tree, including its children, goes through av so the screen can
-            // react.
+            // Any change in this tree, including its children, goes through m_SomeValueChanged so
+            // the screen can react.
             par.ValueChanged += delegate(TargetDisplayParameter changedPar)
                                 {
-                                    av(changedPar);
+                                    m_SomeValueChanged(changedPar);
                                 };
             // The parameter tree, the list of standard images and the list of all rects are all
             // updated. This keeps the editor rows and the drawn rects in step.
@@ -316,7 +316,7 @@ namespace TFTDisplayEditor_7_inches
                 par = new TargetDisplayParameter(               -1,  descKey,                     false, false, TargetDisplayParameter.PropertyNames.Used,  TargetDisplayParameter.PropertyTypes.Combo,  (Properties.Settings.Default.Resolution == "TFT43P")?true:false, aRect, coords, null, new string[]{ "True", "False" });
                 par.ValueChanged += (del = delegate(TargetDisplayParameter changedPar)
                                      {
-                                         av(changedPar);
+                                         m_SomeValueChanged(changedPar);
                                      });
                 m_TargetDisplayParameters.Add(par);
                 #endregion
@@ -334,7 +334,7 @@ namespace TFTDisplayEditor_7_inches
                 par.ParentScreen = this;
                 par.ValueChanged += (del = delegate(TargetDisplayParameter changedPar)
                                      {
-                                         av(changedPar);
+                                         m_SomeValueChanged(changedPar);
                                      });
                 m_TargetDisplayParameters.Add(par);
                 #endregion
