@@ -38,9 +38,8 @@ namespace TFTDisplayEditor_7_inches.Devices
 
             string[] frames_dir = Global.DEFAULT_LIFT_DIR_FRAMES;
 
-            // Each entry of the shared default array is overwritten with the startup image folder
-            // prefixed, so the prefixing happens on every call and the same array is changed in
-            // place rather than copied.
+            // Each entry is prefixed with the startup image folder. The property builds a new array
+            // on every read, so the default names stay unprefixed for the next call.
             for (int i = 0; i < frames_dir.Length; i++)
                 frames_dir[i] = string.Format("{0}{1}", Global.StartupDirImgPath, frames_dir[i]);
 

@@ -57,9 +57,8 @@ namespace TFTDisplayEditor_7_inches.Devices
                 );
 
             var frames = Global.DEFAULT_LIFT_DIR_FRAMES;
-            // The path prefix is written back into the array held by
-            // Global.DEFAULT_LIFT_DIR_FRAMES itself, not into a copy. After this loop that array
-            // holds full paths.
+            // The path prefix is written into the new array that Global.DEFAULT_LIFT_DIR_FRAMES
+            // builds on every read, so after this loop it holds full paths.
             for (i = 0; i < frames.Length; i++)
                 frames[i] = $"{Global.StartupDirImgPath}{frames[i]}";
             groupMainScreen.AddAnimatedImageRect(

@@ -71,8 +71,8 @@ namespace TFTDisplayEditor_7_inches.Devices
             string[] friendlyKeys = Global.DEFAULT_LIFT_STATE_FRIENDLY_KEYS;
             string[] liftDirFrames = Global.DEFAULT_LIFT_DIR_FRAMES;
 
-            // Prefixes each direction frame file name with the direction image folder. The result
-            // is written back into the array returned by Global.DEFAULT_LIFT_DIR_FRAMES.
+            // Prefixes each direction frame file name with the direction image folder, in the new
+            // array that Global.DEFAULT_LIFT_DIR_FRAMES builds on every read.
             for (int i = 0; i < liftDirFrames.Length; i++)
                 liftDirFrames[i] = string.Format("{0}{1}", Global.StartupDirImgPath, liftDirFrames[i]);
 
@@ -310,8 +310,8 @@ namespace TFTDisplayEditor_7_inches.Devices
             string[] friendlyKeys = Global.DEFAULT_LIFT_STATE_FRIENDLY_KEYS;
             string[] liftDirFrames = Global.DEFAULT_LIFT_DIR_FRAMES;
 
-            // Prefixes each direction frame with the direction image folder, writing into the
-            // array returned by Global.DEFAULT_LIFT_DIR_FRAMES.
+            // Prefixes each direction frame with the direction image folder, in the new array that
+            // Global.DEFAULT_LIFT_DIR_FRAMES builds on every read.
             for (int i = 0; i < liftDirFrames.Length; i++)
                 liftDirFrames[i] = string.Format("{0}{1}", Global.StartupDirImgPath, liftDirFrames[i]);
 
