@@ -170,7 +170,7 @@ namespace TFTDisplayEditor_7_inches
         /// </summary>
         private void _ResizeMainPicture()
         {
-            int rulers = LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers ? 40 : 0;
+            int rulers = LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers ? 2 * Global.RulerSize : 0;
             int width = (int)(Global.TargetDisplayResolution.Width * Global.ViewZoom) + rulers;
             int height = (int)(Global.TargetDisplayResolution.Height * Global.ViewZoom) + rulers;
 

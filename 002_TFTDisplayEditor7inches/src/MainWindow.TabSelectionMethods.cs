@@ -251,7 +251,7 @@ namespace TFTDisplayEditor_7_inches
 			int leftViewMargin = 0;
 			// With rulers on, the picture is offset by 20 px on both axes, so the same value is
 			// also added to Top.
-			if ( Initialization.EnableMillimiteredRulers ) leftViewMargin = leftViewMargin = 20;
+			if ( Initialization.EnableMillimiteredRulers ) leftViewMargin = Global.RulerSize;
 
 			// The host is inset 1 px on every side (left/top +1, width/height -2) so the rect
 			// border stays visible.
@@ -631,10 +631,10 @@ namespace TFTDisplayEditor_7_inches
 			// coordinates.
 			if ( Initialization.EnableMillimiteredRulers )
 			{
-				tx -= 20;
-				ty -= 20;
-				newMousePos.X -= 20;
-				newMousePos.Y -= 20;
+				tx -= Global.RulerSize;
+				ty -= Global.RulerSize;
+				newMousePos.X -= Global.RulerSize;
+				newMousePos.Y -= Global.RulerSize;
 			}
 
 			if ( e.Button == System.Windows.Forms.MouseButtons.Left && m_SelectedScreen != null && m_SelectedScreen.SelectedRect != null &&

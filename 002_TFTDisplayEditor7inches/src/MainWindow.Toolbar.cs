@@ -98,8 +98,8 @@ namespace TFTDisplayEditor_7_inches
                 // With the rulers shown the display image is drawn 20 pixels right and down in
                 // picImage, so the invalidated area is shifted by the same amount; a rect at
                 // ViewRect (100, 50) repaints at (120, 70).
-                dirtyRect.X += 20;
-                dirtyRect.Y += 20;
+                dirtyRect.X += Global.RulerSize;
+                dirtyRect.Y += Global.RulerSize;
             }
 
             if (this.m_SelectedScreen.AnimatingRect is AnimatedImageDisplayRect)

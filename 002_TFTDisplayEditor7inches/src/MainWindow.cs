@@ -148,7 +148,7 @@ namespace TFTDisplayEditor_7_inches
 
             // The fields are drawn in display coordinates, inside the rulers' 20 px
             if (LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers)
-                e.Graphics.TranslateTransform(20, 20);
+                e.Graphics.TranslateTransform(Global.RulerSize, Global.RulerSize);
 
             // The picture shows the screen as drawn by the screen: unrotated
             if (m_Timer != null && m_SelectedScreen.AnimatingRect != null)

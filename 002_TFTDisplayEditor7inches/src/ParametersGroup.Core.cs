@@ -730,7 +730,7 @@ namespace TFTDisplayEditor_7_inches
             gr.ResetTransform();
             gr.DrawImage(m_BaseImage, 0, 0, m_BaseImage.Width, m_BaseImage.Height);
             if (LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers)
-                gr.TranslateTransform(20, 20);
+                gr.TranslateTransform(Global.RulerSize, Global.RulerSize);
             foreach (DisplayRect rect in rects)
             {
                 if (rect != null && rect.Used)
@@ -840,7 +840,7 @@ namespace TFTDisplayEditor_7_inches
             gr.ResetTransform();
             gr.Clear(DrawingColor.Black);
             if (LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers)
-                gr.TranslateTransform(20, 20);
+                gr.TranslateTransform(Global.RulerSize, Global.RulerSize);
 
             BackgroundImageDisplayRect bg = VisibleBackground;
             if (bg != null && bg.Used && (excluded == null || !excluded.Contains(bg)))

@@ -532,7 +532,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
                 // With rulers enabled, the repainted area is 20 px larger on each side so the
                 // rulers are cleared as well.
                 if (LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers)
-                    gr.DrawImage(bgImage, new System.Drawing.Rectangle(ViewLeft - 20, ViewTop - 20, ViewWidth + 40, ViewHeight + 40), new System.Drawing.Rectangle(ViewLeft, ViewTop, ViewWidth + 40, ViewHeight + 40), GraphicsUnit.Pixel);
+                    gr.DrawImage(bgImage, new System.Drawing.Rectangle(ViewLeft - Global.RulerSize, ViewTop - Global.RulerSize, ViewWidth + 2 * Global.RulerSize, ViewHeight + 2 * Global.RulerSize), new System.Drawing.Rectangle(ViewLeft, ViewTop, ViewWidth + 2 * Global.RulerSize, ViewHeight + 2 * Global.RulerSize), GraphicsUnit.Pixel);
                 else
                     gr.DrawImage(bgImage, ViewRect, ViewRect, GraphicsUnit.Pixel);
             }

@@ -201,7 +201,7 @@ namespace TFTDisplayEditor_7_inches.DisplayRects.Image
 				{
 					System.Drawing.Graphics g = gr;
 					if (LordaLia.Drawing.DisplayRects.Initialization.EnableMillimiteredRulers)
-						g.TranslateTransform(20, 20);
+						g.TranslateTransform(Global.RulerSize, Global.RulerSize);
 					g.FillRectangle(System.Drawing.Brushes.Black, ViewRect);
 					DrawFor43Inches(ref g, StandardRotations._0deg);
 				}
