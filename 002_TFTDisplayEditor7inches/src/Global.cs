@@ -1579,7 +1579,7 @@ namespace TFTDisplayEditor_7_inches
 
             // The handler forwards floor table edits to the main window, so changes mark the
             // document as modified.
-            m_FloorTable = new ClsFloorTable(64, -9);
+            m_FloorTable = new ClsFloorTable(64, ClsFloorTable.MIN_FIRST_FLOOR);
             m_FloorTable.SomeValueChanged += new ClsFloorTable.SomeValueChangedDelegate((TargetDisplayParameter par) => { (Application.Current.MainWindow as MainWindow).SomeDocumentValueChanged(par); });
 
             // Sized from the device's ServiceMessagesCount: 32 for 7", 22 for the others.
@@ -1760,7 +1760,7 @@ namespace TFTDisplayEditor_7_inches
                 // The floor table and service messages are rebuilt for the new device and rewired
                 // to the main window. Any error in this block is ignored, leaving the previous
                 // objects in place.
-                m_FloorTable = new ClsFloorTable(64, -9);
+                m_FloorTable = new ClsFloorTable(64, ClsFloorTable.MIN_FIRST_FLOOR);
                 m_FloorTable.SomeValueChanged += new ClsFloorTable.SomeValueChangedDelegate((TargetDisplayParameter par) => { (Application.Current.MainWindow as MainWindow).SomeDocumentValueChanged(par); });
 
                 m_ServiceMessages = new ClsServiceMessages(ServiceMessagesCount);

@@ -151,7 +151,7 @@ namespace TFTDisplayEditor_7_inches
 			if ( realloc )
 			{
 				Global.DefaultValues.LoadStyles(Properties.Settings.Default.Resolution);
-                Global.FloorTable.Realloc(64, -9);
+                Global.FloorTable.Realloc(64, ClsFloorTable.MIN_FIRST_FLOOR);
 				Global.ServiceMessages.Realloc(Global.ServiceMessagesCount);
 			}
 			groupMainScreen.Clear();
