@@ -56,7 +56,7 @@ namespace TFTDisplayEditor_7_inches
 			if ((p != null) && (p.PropertyType == TargetDisplayParameter.PropertyTypes.TextMultiLine))
 			{
 				if ((args.Key == Key.LeftShift) || (args.Key == Key.RightShift) ||
-					((System.Windows.Input.Keyboard.Modifiers & System.Windows.Input.ModifierKeys.Shift) != 0))
+					((Keyboard.Modifiers & ModifierKeys.Shift) != 0))
 				{
 					textBox.AcceptsReturn = true;
 				}
