@@ -44,24 +44,26 @@ Namespace ComboBoxes
             ' Text beside an image is placed half a row down; for example, a 32 px row puts it 16
             ' px below the top.
             tamanoY = CInt(0.5 * rec.Height)
+            Using brocha As New SolidBrush(e.ForeColor)
             Try
                 ' A non-ComboBoxIconItem item, or index -1, makes this throw; the Catch then draws
                 ' ToString or the box Text.
                 objItem = CType(Me.Items(e.Index), ComboBoxIconItem)
                 If objItem.ImageIndex <> -1 Then
                     Me.ImageList.Draw(e.Graphics, rec.Left, rec.Top, objItem.ImageIndex)
-                    e.Graphics.DrawString(objItem.Text, e.Font, New SolidBrush(e.ForeColor), rec.Left + tamano.Width, rec.Top + tamanoY)
+                    e.Graphics.DrawString(objItem.Text, e.Font, brocha, rec.Left + tamano.Width, rec.Top + tamanoY)
                 Else
-                    e.Graphics.DrawString(objItem.Text, e.Font, New SolidBrush(e.ForeColor), rec.Left, rec.Top)
+                    e.Graphics.DrawString(objItem.Text, e.Font, brocha, rec.Left, rec.Top)
                 End If
 
             Catch exc As Exception
                 If e.Index <> -1 Then
-                    e.Graphics.DrawString(Me.Items(e.Index).ToString(), e.Font, New SolidBrush(e.ForeColor), rec.Left, rec.Top)
+                    e.Graphics.DrawString(Me.Items(e.Index).ToString(), e.Font, brocha, rec.Left, rec.Top)
                 Else
-                    e.Graphics.DrawString(Me.Text, e.Font, New SolidBrush(e.ForeColor), rec.Left, rec.Top)
+                    e.Graphics.DrawString(Me.Text, e.Font, brocha, rec.Left, rec.Top)
                 End If
             End Try
+            End Using
             MyBase.OnDrawItem(e)
         End Sub
     End Class
