@@ -103,13 +103,13 @@ Namespace CustomDataGridView
                 'This function is very useful to determine the scroll position. Its key to determing the item index since the list box.
                 'header handles no translation of coordinates.
                 'The return result of GetScrollInfo will return 0 if there is no scroll bar.
-                result = GetScrollInfo(msg.LParam, ScrollBarDirection.SB_VERT, si)
+                result = GetScrollInfo(If(msg.Msg = &H20, msg.WParam, msg.LParam), ScrollBarDirection.SB_VERT, si)
                 'It appeared that the scroll value would cause the cursor to paint itself over the box.
                 'xFactor had the effect of adjusting the cursor back and forth
                 If result > 0 Then
                     ' The scroll thumb position is added so the visible row becomes an index into
                     ' the whole list.
-                    ItemIndex += si.nTrackPos
+                    If Me.DropDownStyle <> ComboBoxStyle.Simple Then ItemIndex += si.nTrackPos
                     If Me.DropDownStyle = ComboBoxStyle.Simple Then
                         simpleOffset = si.nTrackPos
                     End If
