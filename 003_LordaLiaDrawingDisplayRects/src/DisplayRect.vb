@@ -239,8 +239,8 @@ Public MustInherit Class DisplayRect
         Overlapping.OverlapTest.SortByLeftAscending()
         If (OverlapTest.HitTest(Me, locationTestedRect)) Then
             ' The right edge is pulled back to the hit neighbour's left edge, measured from
-            ' the left edge the rect had when the drag began.
-            Dim newWidth As Integer = locationTestedRect.Left - m_StartingRectangle.Left
+            ' the current left edge of the rect.
+            Dim newWidth As Integer = locationTestedRect.Left - m_DisplayRect.Left
             If (newWidth Mod 2 <> 0) Then
                 newWidth -= 1 'Adjust width even to allow the 2/4 bits per pixel format in the future
             End If
@@ -273,7 +273,7 @@ Public MustInherit Class DisplayRect
         If (OverlapTest.HitTest(Me, locationTestedRect)) Then
             ' The height is cut so that the bottom meets the neighbour's top. It is left
             ' unchanged if that would not give a positive height.
-            If locationTestedRect.Top - m_StartingRectangle.Top > 0 Then m_DisplayRect.Height = (locationTestedRect.Top - m_StartingRectangle.Top)
+            If locationTestedRect.Top - m_DisplayRect.Top > 0 Then m_DisplayRect.Height = (locationTestedRect.Top - m_DisplayRect.Top)
         End If
     End Sub
 
@@ -804,9 +804,9 @@ Public MustInherit Class DisplayRect
                 Else
                     OverlapTest.AddRect(Me)
                     ' The rect is treated as just moved so that Overlaps pushes it clear of
-                    ' its neighbours. m_StartingRectangle is not refreshed here, so a final
-                    ' revert goes to the rect saved by the last BeginRectOperationFromView.
-                    m_LastOperation = RectOperationsFromView.Move
+                    ' its neighbours. The current rect is saved as the starting rect, so a
+                    ' final revert goes back to the rect as it was when it became used.
+                    BeginRectOperationFromView(RectOperationsFromView.Move)
                     Overlaps()
                 End If
             End If
@@ -1186,48 +1186,49 @@ Public MustInherit Class DisplayRect
         End If
         ' No ruler is drawn on a side where a proximity test with 20 is true for that side.
         ' The other sides are still drawn.
-        If m_TestForProximity AndAlso m_ProximityGroup.ProximityTestTop(Me, 20) Then
+        If m_TestForProximity AndAlso m_ProximityGroup IsNot Nothing AndAlso m_ProximityGroup.ProximityTestTop(Me, 20) Then
             'Just do nothing for the moment
         Else
             If transparentBackground Then
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft, ViewTop - 20, Width, 20))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft, ViewTop - 20, ViewWidth, 20))
             Else
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewTop - 20, Width + 43, 20))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewTop - 20, ViewWidth + 43, 20))
             End If
             _DrawMillimeteredRulerHor(g, ViewTop, -1, horiznontalPxPerMM)
         End If
-        If m_TestForProximity AndAlso m_ProximityGroup.ProximityTestBottom(Me, 20) Then
+        If m_TestForProximity AndAlso m_ProximityGroup IsNot Nothing AndAlso m_ProximityGroup.ProximityTestBottom(Me, 20) Then
             'Just do nothing for the moment
         Else
             If transparentBackground Then
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft, ViewBottom, Width, 20))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft, ViewBottom, ViewWidth, 20))
             Else
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewBottom, Width + 43, 23))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewBottom, ViewWidth + 43, 23))
             End If
             _DrawMillimeteredRulerHor(g, ViewBottom, 1, horiznontalPxPerMM)
         End If
         'draw left v ruler
-        If m_TestForProximity AndAlso m_ProximityGroup.ProximityTestLeft(Me, 20) Then
+        If m_TestForProximity AndAlso m_ProximityGroup IsNot Nothing AndAlso m_ProximityGroup.ProximityTestLeft(Me, 20) Then
             'Just do nothing for the moment
         Else
             If transparentBackground Then
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewTop, 20, Height))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewTop, 20, ViewHeight))
             Else
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewTop - 20, 20, Height + 43))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewLeft - 20, ViewTop - 20, 20, ViewHeight + 43))
             End If
             _DrawMillimeteredRulerVer(g, ViewLeft, -1, verticalPxPerMM)
         End If
         'draw right v ruler
-        If m_TestForProximity AndAlso m_ProximityGroup.ProximityTestRight(Me, 20) Then
+        If m_TestForProximity AndAlso m_ProximityGroup IsNot Nothing AndAlso m_ProximityGroup.ProximityTestRight(Me, 20) Then
             'Just do nothing for the moment
         Else
             If transparentBackground Then
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewRight, ViewTop, 20, Height))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewRight, ViewTop, 20, ViewHeight))
             Else
-                g.FillRectangle(mySolidBrush, New RectangleF(ViewRight, ViewTop - 20, 23, Height + 43))
+                g.FillRectangle(mySolidBrush, New RectangleF(ViewRight, ViewTop - 20, 23, ViewHeight + 43))
             End If
             _DrawMillimeteredRulerVer(g, ViewRight, 1, verticalPxPerMM)
         End If
+        mySolidBrush.Dispose()
         Return
     End Sub
 
@@ -1243,7 +1244,7 @@ Public MustInherit Class DisplayRect
         Dim iy As Single
         ' One tick is drawn per millimetre. Ticks are 10 long at each centimetre, where they
         ' also get a label, 5 long at each half centimetre, and 3 long otherwise.
-        For ix = ViewLeft To ViewLeft + Width Step px_per_mm_hor                '-- draw all ticks
+        For ix = ViewLeft To ViewLeft + ViewWidth Step px_per_mm_hor * GlobalData.m_ViewZoom                '-- draw all ticks
             ' dx is the centimetre number used as the label.
             dx = CInt(milliMeters / 10)
             ' milliMeters = 0 already satisfies Mod 10 = 0, so the first tick is always a
@@ -1254,10 +1255,12 @@ Public MustInherit Class DisplayRect
                 iy = CSng(IIf(outSideSign > 0, y + tickLength, y - tickLength - 10))
                 ' Single-digit labels are shifted by 1 px and longer labels by 5 px, which
                 ' roughly centres the text on the tick.
-                g.DrawString(String.Format("{0}", dx), _
-                New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0), _
-                Brushes.DarkGray, _
-                CInt(IIf(dx < 10, ix - outSideSign * 1, ix - outSideSign * 5)), iy)
+                Using labelFont As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0)
+                    g.DrawString(String.Format("{0}", dx), _
+                    labelFont, _
+                    Brushes.DarkGray, _
+                    CInt(IIf(dx < 10, ix - outSideSign * 1, ix - outSideSign * 5)), iy)
+                End Using
             ElseIf (milliMeters Mod 5 = 0) Then
                 tickLength = 5
             Else
@@ -1277,17 +1280,19 @@ Public MustInherit Class DisplayRect
         Dim milliMeters As Integer = 0
         Dim iy As Single
         Dim ix As Single
-        For iy = ViewTop To ViewTop + Height Step px_per_mm_ver               '-- draw all ticks
+        For iy = ViewTop To ViewTop + ViewHeight Step px_per_mm_ver * GlobalData.m_ViewZoom               '-- draw all ticks
             If milliMeters Mod 10 = 0 OrElse milliMeters = 0 Then
                 tickLength = 10
                 '-- show the label every centimeter
                 ix = CSng(IIf(outSideSign > 0, x + tickLength - 3, x - tickLength - 10))
                 ' milliMeters is a multiple of 10 here, so the division prints a whole
                 ' centimetre number.
-                g.DrawString(String.Format("{0}", milliMeters / 10), _
-                New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0), _
-                Brushes.DarkGray, _
-                ix, iy)
+                Using labelFont As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0)
+                    g.DrawString(String.Format("{0}", milliMeters / 10), _
+                    labelFont, _
+                    Brushes.DarkGray, _
+                    ix, iy)
+                End Using
             ElseIf (milliMeters Mod 5 = 0) Then
                 tickLength = 5
             Else

@@ -71,6 +71,14 @@ Public Class RectTests
     End Sub
 
     <Fact>
+    Public Sub Used_LeavesAFieldThatCannotBeClearedOfItsNeighbourWhereItWas()
+        Init(200, 100)
+        Dim wide As New ImgRect(New Rectangle(0, 0, 200, 60), True, DisplayItem.CustomerLogo)
+        Dim a As New ImgRect(New Rectangle(20, 40, 40, 50), True, DisplayItem.CELogo)
+        Assert.Equal(New Rectangle(20, 40, 40, 50), a.Rect)
+    End Sub
+
+    <Fact>
     Public Sub CheckValues_CorrectTypedPositionsAndSizesToStayClearOfNeighbours()
         Init(200, 100)
         Dim a As New ImgRect(New Rectangle(10, 10, 40, 20), True, DisplayItem.CELogo)
