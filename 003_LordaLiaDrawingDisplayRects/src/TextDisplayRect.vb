@@ -142,7 +142,7 @@ Partial Public MustInherit Class TextDisplayRect
     ''' </summary>
     Public Overrides Sub Draw(ByRef gr As Graphics, ByVal rotation As StandardRotations)
         ' This font is scaled by the view zoom and disposed at the end of the method.
-        Dim clone As New Font(FontStyle.FontFamily, CSng(FontStyle.SizeInPoints * GlobalData.m_ViewZoom), FontStyle.Style, FontStyle.Unit)
+        Dim clone As New Font(FontStyle.FontFamily, CSng(FontStyle.Size * GlobalData.m_ViewZoom), FontStyle.Style, FontStyle.Unit)
 
         Dim bitmap As Bitmap
         Dim g As Graphics
@@ -210,6 +210,9 @@ Partial Public MustInherit Class TextDisplayRect
                 Dim fBmp As New Bitmap(1, 1, PixelFormat.Format32bppArgb)
                 Dim fg As Graphics = Graphics.FromImage(fBmp)
                 Dim fSize As SizeF = fg.MeasureString(s, FontStyle)
+                fg.Dispose()
+                fBmp.Dispose()
+                g.Dispose()
 
                 ' A lone space draws no ink, so it gets a fixed 4 px width and is not trimmed.
                 If s <> " " Then
@@ -255,6 +258,8 @@ Partial Public MustInherit Class TextDisplayRect
                 End If
 
                 x = 0.5 * (w - tempH)
+                g.Dispose()
+                aStrings(i).Dispose()
                 aStrings(i) = New Bitmap(w, h, PixelFormat.Format32bppArgb)
                 g = Graphics.FromImage(aStrings(i))
                 g.Clear(BackColor)
@@ -279,6 +284,7 @@ Partial Public MustInherit Class TextDisplayRect
                 ' height and centers its text vertically.
                 bmpG.DrawImage(aStrings(i), fStart, 0)
                 fStart += aStrings(i).Width
+                aStrings(i).Dispose()
             Next
 
             If rotation = StandardRotations._90deg Or rotation = StandardRotations._270deg Then
@@ -286,6 +292,8 @@ Partial Public MustInherit Class TextDisplayRect
             End If
             If TransparentBackground Then bmp.MakeTransparent(BackColor)
             gr.DrawImage(bmp, ViewRect)
+            bmpG.Dispose()
+            bmp.Dispose()
 
         End If
 
@@ -298,7 +306,7 @@ Partial Public MustInherit Class TextDisplayRect
     ''' Same as Draw, but at 1:1 scale and into the on-screen rectangle instead of ViewRect.
     ''' </summary>
     Public Overrides Sub DrawOnBitmap(ByRef gr As Graphics, ByVal rotation As StandardRotations)
-        Dim clone As New Font(FontStyle.FontFamily, CSng(FontStyle.SizeInPoints), FontStyle.Style, FontStyle.Unit)
+        Dim clone As New Font(FontStyle.FontFamily, CSng(FontStyle.Size), FontStyle.Style, FontStyle.Unit)
         Dim bitmap As Bitmap
         Dim g As Graphics
 
@@ -356,6 +364,9 @@ Partial Public MustInherit Class TextDisplayRect
                 Dim fBmp As New Bitmap(1, 1, PixelFormat.Format32bppArgb)
                 Dim fg As Graphics = Graphics.FromImage(fBmp)
                 textSize = fg.MeasureString(s, FontStyle)
+                fg.Dispose()
+                fBmp.Dispose()
+                g.Dispose()
 
                 If s <> " " Then
                     w = CInt(Math.Ceiling(textSize.Width))
@@ -395,6 +406,8 @@ Partial Public MustInherit Class TextDisplayRect
                 End If
 
                 x = 0.5 * (w - tempW)
+                g.Dispose()
+                aStrings(i).Dispose()
                 aStrings(i) = New Bitmap(w, h, PixelFormat.Format32bppArgb)
                 g = Graphics.FromImage(aStrings(i))
                 g.Clear(BackColor)
@@ -416,6 +429,7 @@ Partial Public MustInherit Class TextDisplayRect
             For i As Integer = 0 To maxIdx
                 bmpG.DrawImage(aStrings(i), fStart, 0)
                 fStart += aStrings(i).Width
+                aStrings(i).Dispose()
             Next
 
             If rotation = StandardRotations._90deg Or rotation = StandardRotations._270deg Then
@@ -423,6 +437,8 @@ Partial Public MustInherit Class TextDisplayRect
             End If
             If TransparentBackground Then bmp.MakeTransparent(BackColor)
             gr.DrawImage(bmp, Me.m_OnScreenRectangle)
+            bmpG.Dispose()
+            bmp.Dispose()
 
         End If
 
@@ -540,6 +556,8 @@ Partial Public MustInherit Class TextDisplayRect
                 bmp.Save(Path & Suffix & ".bmp", encode, Prms)
             End If
 
+            tempG.Dispose()
+            temp.Dispose()
             I += 1
             If logger IsNot Nothing Then
                 logger.IncrementProgress(1)
@@ -646,6 +664,7 @@ Partial Public MustInherit Class TextDisplayRect
                 ' After trimming, the text is drawn again, centered in the trimmed width w.
                 w = Utilities.Utilities.TrimStringBitmapWidthDedithered(bmp, PixelFormat, BackColor, bgColor16, offs)
 
+                g.Dispose()
                 g = Graphics.FromImage(bmp)
                 g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
                 g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
@@ -669,6 +688,8 @@ Partial Public MustInherit Class TextDisplayRect
                 bmp.Save(Path & Suffix & ".bmp", encode, Prms)
             End If
 
+            tempG.Dispose()
+            temp.Dispose()
             I = I + 1
             If logger IsNot Nothing Then
                 logger.IncrementProgress(1)
@@ -761,6 +782,9 @@ Partial Public MustInherit Class TextDisplayRect
             If character = " " Then
                 character = "space"
             End If
+            For Each c As Char In System.IO.Path.GetInvalidFileNameChars()
+                character = character.Replace(c.ToString(), "_" & AscW(c).ToString())
+            Next
 
             bmp.Save(Path & character & ".bmp", encode, Prms)
 
@@ -862,6 +886,7 @@ Partial Public MustInherit Class TextDisplayRect
             ' Blocks until the generator exits, so temp.ttf is deleted only after it has been
             ' used.
             myProcess.WaitForExit()
+            myProcess.Dispose()
             If System.IO.File.Exists(strPath + "temp.ttf") Then
                 Try
                     System.IO.File.Delete(strPath + "temp.ttf")
@@ -1689,6 +1714,7 @@ Partial Public MustInherit Class TextDisplayRect
 
         gr.DrawImage(bitmap, ViewRect)
 
+        If m_UseGradient Then fontBrush.Dispose()
         g.Dispose()
         bitmap.Dispose()
         clone.Dispose()

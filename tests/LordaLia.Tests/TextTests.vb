@@ -50,6 +50,16 @@ Public Class TextTests
     End Sub
 
     <Fact>
+    Public Sub PictureOfTheScreen_DrawsTheTextAtTheFontsPixelSize()
+        Init(200, 100)
+        Dim t As New TxtRect(New Rectangle(20, 10, 150, 60))
+        t.PreviewText(0) = "HHH"
+        Dim g As Graphics = Nothing, bmp = Canvas(200, 100, g)
+        t.DrawOnBitmap(g, StandardRotations._0deg)
+        Assert.InRange(Ink(bmp, Color.White).Height, Drawn(t).Height - 1, Drawn(t).Height + 1)
+    End Sub
+
+    <Fact>
     Public Sub FontDescriptors_GiveTheColourAsRgb565AndTheFontInWords()
         Init()
         Dim t As New TxtRect(New Rectangle(0, 0, 50, 20))
