@@ -446,16 +446,18 @@ Namespace Utilities
 
       ReDim lineBuffer(0 To outImg16.Width * 2)
 
-      numBytes = outImg16.Width * 2
+      Dim srcWidth As Integer = Math.Min(outImg16.Width, inImg.Width - xmin)
+
+      numBytes = srcWidth * 2
 
       For iy = 0 To outImg16.Height - 1
-        bdin = inImg.LockBits(New Rectangle(xmin, iy, outImg16.Width, 1), ImageLockMode.ReadOnly, PixelFormat.Format16bppRgb565)
+        bdin = inImg.LockBits(New Rectangle(xmin, iy, srcWidth, 1), ImageLockMode.ReadOnly, PixelFormat.Format16bppRgb565)
 
         Runtime.InteropServices.Marshal.Copy(bdin.Scan0, lineBuffer, 0, numBytes)
 
         inImg.UnlockBits(bdin)
 
-        bdout = outImg16.LockBits(New Rectangle(0, iy, outImg16.Width, 1), ImageLockMode.WriteOnly, PixelFormat.Format16bppRgb565)
+        bdout = outImg16.LockBits(New Rectangle(0, iy, srcWidth, 1), ImageLockMode.WriteOnly, PixelFormat.Format16bppRgb565)
 
         Runtime.InteropServices.Marshal.Copy(lineBuffer, 0, bdout.Scan0, numBytes)
 
@@ -696,13 +698,14 @@ Namespace Utilities
         img = Nothing
 
         While File.Exists(ImagePath)
+          If img IsNot Nothing Then img.Dispose()
           img = New Bitmap(ImagePath)
 
           If AreBitmapsEqual(img, srcImg) Then Exit While
 
           i = i + 1
 
-          ImgName = $"{Path.GetFileNameWithoutExtension(ImgName)}{i}{Path.GetExtension(ImgName)}"
+          ImgName = $"{Path.GetFileNameWithoutExtension(destImageName)}{i}{Path.GetExtension(destImageName)}"
           ImagePath = $"{destImagePath}\{ImgName}"
         End While
 
@@ -781,13 +784,14 @@ Namespace Utilities
           img = Nothing
 
           While File.Exists(fpath)
+            If img IsNot Nothing Then img.Dispose()
             img = New Bitmap(fpath)
 
             If AreBitmapsEqual(img, srcImg) Then Exit While
 
             i = i + 1
 
-            f = $"{Path.GetFileNameWithoutExtension(f)}{i}{Path.GetExtension(f)}"
+            f = $"{Path.GetFileNameWithoutExtension(ImageName)}{i}{Path.GetExtension(ImageName)}"
             fpath = $"{projectImagesOutDir}\{f}"
           End While
 
@@ -840,7 +844,7 @@ Namespace Utilities
       pDestImgFolder = projectName & "_images"
 
       Dim pIntDestImgFolder As String
-      pIntDestImgFolder = projectName.Substring(0, projectName.Length - 3) & "_images"
+      pIntDestImgFolder = If(projectName.Length >= 3, projectName.Substring(0, projectName.Length - 3), projectName) & "_images"
 
       isSrcImgFolder = False
       isDefaultImgFolder = False
@@ -929,6 +933,12 @@ Namespace Utilities
         Dim FmtTmp As BitmapFormat = BitmapFormat.Other
         Dim img As Bitmap = LoadImageFromFile(fpath, FmtTmp)
 
+        If img Is Nothing Then
+          MessageBox.Show("Invalid image file: " & fpath, g_AppTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+
+          Return ""
+        End If
+
         ' Force unrotation
         If UnrotationForImportedImages <> StandardRotations._0deg Then
           If UnrotationForImportedImages = StandardRotations._90deg Then
@@ -946,19 +956,23 @@ Namespace Utilities
           Dim unsc_y As Double = CDbl(IIf(Not Double.IsNaN(UnscalingForImportedImages_Y), (1 / UnscalingForImportedImages_Y), Double.NaN))
 
           ' Scale image
-          img = New Bitmap(CType(img, Image), rectWidth, rectHeight)
+          Dim unscaledImg As Bitmap = img
+          img = New Bitmap(CType(unscaledImg, Image), rectWidth, rectHeight)
+          unscaledImg.Dispose()
         End If
 
         ' Save unrotated and unscaled image
 
         If FmtTmp = BitmapFormat.Png Then
           img.Save(pImg, Imaging.ImageFormat.Png)
+          img.Dispose()
         ElseIf FmtTmp <> BitmapFormat.Bmp32bpp Then
           Dim img24 As New Bitmap(img.Width, img.Height, PixelFormat.Format24bppRgb)
           Dim g As Graphics = Graphics.FromImage(img24)
 
           ' Copies to a 24bpp bitmap
           g.DrawImage(img, 0, 0)
+          g.Dispose()
 
           img.Dispose()
 
@@ -973,6 +987,7 @@ Namespace Utilities
           img24.Dispose()
         Else
           Save32BitsBitmap(img, pImg)
+          img.Dispose()
         End If
       Else
         ' Copy source image file to project image folder
@@ -1062,7 +1077,7 @@ Namespace Utilities
 
       Dim bmpFileHdr As New BITMAPFILEHEADER
       Dim f As FileStream
-      Dim sTemp As String
+      Dim sTemp As String = Nothing
       Dim tmpbmp As Bitmap
 
       If Not HasLoggedUserModifyAccess(path) Then
@@ -1125,7 +1140,7 @@ Namespace Utilities
               pxFmt = PixelFormat.Format8bppIndexed
             Case 16
               If bmpOffset = 0 Then
-                pxFmt = PixelFormat.Format16bppGrayScale
+                pxFmt = PixelFormat.Format16bppRgb555
               ElseIf bmpOffset = 12 Then
                 pxFmt = PixelFormat.Format16bppRgb565
               ElseIf bmpOffset = 16 Then
@@ -1157,6 +1172,7 @@ Namespace Utilities
         End If
       Finally
         If f IsNot Nothing Then f.Dispose()
+        If sTemp IsNot Nothing Then File.Delete(sTemp)
       End Try
 
       Return bmp
@@ -1244,6 +1260,8 @@ Namespace Utilities
 
       While sec <> section
         sec = f.ReadLine
+
+        If sec Is Nothing Then Return Nothing
       End While
 
       ' Reads the section content
