@@ -242,9 +242,8 @@ Partial Public MustInherit Class TextDisplayRect
                     w = Utilities.Utilities.TrimStringBitmapWidth(aStrings(i), PixelFormat.Format32bppArgb, BackColor, True, False)
                 End If
 
-                ' tempH holds the zoomed text width and tempW the zoomed text height.
-                Dim tempH As Single = fSize.Width * GlobalData.m_ViewZoom
-                Dim tempW As Single = fSize.Height * GlobalData.m_ViewZoom
+                Dim tempW As Single = fSize.Width * GlobalData.m_ViewZoom
+                Dim tempH As Single = fSize.Height * GlobalData.m_ViewZoom
 
                 ' A trimmed width of 30 px and a height of 24 px at zoom 1.5 give a 45 x 36 field
                 ' bitmap.
@@ -252,18 +251,18 @@ Partial Public MustInherit Class TextDisplayRect
                 h = CInt(h * GlobalData.m_ViewZoom)
 
                 If MonoSpaceHeight Then
-                    ' Here the shift is tempW * 2 * zoom / 100, so a 40 px zoomed height at zoom 2
+                    ' Here the shift is tempH * 2 * zoom / 100, so a 40 px zoomed height at zoom 2
                     ' moves the text down 1.6 px.
-                    offsetY = tempW * (2 * GlobalData.m_ViewZoom / 100)
+                    offsetY = tempH * (2 * GlobalData.m_ViewZoom / 100)
                 End If
 
-                x = 0.5 * (w - tempH)
+                x = 0.5 * (w - tempW)
                 g.Dispose()
                 aStrings(i).Dispose()
                 aStrings(i) = New Bitmap(w, h, PixelFormat.Format32bppArgb)
                 g = Graphics.FromImage(aStrings(i))
                 g.Clear(BackColor)
-                g.DrawString(s, clone, FontColor, x, offsetY + CSng(0.5 * (h - tempW)))
+                g.DrawString(s, clone, FontColor, x, offsetY + CSng(0.5 * (h - tempH)))
 
                 totLen = totLen + aStrings(i).Width
 
