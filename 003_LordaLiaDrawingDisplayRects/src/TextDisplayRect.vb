@@ -397,9 +397,6 @@ Partial Public MustInherit Class TextDisplayRect
                 Dim tempW As Single = textSize.Width
                 Dim tempH As Single = textSize.Height
 
-                w = w
-                h = h
-
                 If MonoSpaceHeight Then
                     offsetY = tempH * 0.02F
                 End If
