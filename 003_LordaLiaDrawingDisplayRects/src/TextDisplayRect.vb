@@ -305,7 +305,7 @@ Partial Public MustInherit Class TextDisplayRect
     ''' Same as Draw, but at 1:1 scale and into the on-screen rectangle instead of ViewRect.
     ''' </summary>
     Public Overrides Sub DrawOnBitmap(ByRef gr As Graphics, ByVal rotation As StandardRotations)
-        Dim clone As New Font(FontStyle.FontFamily, CSng(FontStyle.Size), FontStyle.Style, FontStyle.Unit)
+        Dim clone As New Font(FontStyle.FontFamily, FontStyle.Size, FontStyle.Style, FontStyle.Unit)
         Dim bitmap As Bitmap
         Dim g As Graphics
 

@@ -957,7 +957,7 @@ Namespace Utilities
 
           ' Scale image
           Dim unscaledImg As Bitmap = img
-          img = New Bitmap(CType(unscaledImg, Image), rectWidth, rectHeight)
+          img = New Bitmap(unscaledImg, rectWidth, rectHeight)
           unscaledImg.Dispose()
         End If
 
@@ -1029,7 +1029,7 @@ Namespace Utilities
 
           tmp = CType(System.Drawing.Image.FromFile(path), Bitmap)
 
-          img = New Bitmap(CType(tmp, Image))
+          img = New Bitmap(tmp)
 
           tmp.Dispose()
 
@@ -1113,7 +1113,7 @@ Namespace Utilities
         If bmpInfoHeader.biBitCount = 8 Then
           f.Close()
           tmpbmp = CType(System.Drawing.Image.FromFile(path), Bitmap)
-          bmp = New Bitmap(CType(tmpbmp, Image))
+          bmp = New Bitmap(tmpbmp)
           tmpbmp.Dispose()
 
           Return bmp
