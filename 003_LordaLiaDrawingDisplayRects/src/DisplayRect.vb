@@ -1242,6 +1242,7 @@ Public MustInherit Class DisplayRect
         Dim ix As Single
         Dim dx As Integer
         Dim iy As Single
+        Dim labelFont As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0)
         ' One tick is drawn per millimetre. Ticks are 10 long at each centimetre, where they
         ' also get a label, 5 long at each half centimetre, and 3 long otherwise.
         For ix = ViewLeft To ViewLeft + ViewWidth Step px_per_mm_hor * GlobalData.m_ViewZoom                '-- draw all ticks
@@ -1255,12 +1256,10 @@ Public MustInherit Class DisplayRect
                 iy = CSng(IIf(outSideSign > 0, y + tickLength, y - tickLength - 10))
                 ' Single-digit labels are shifted by 1 px and longer labels by 5 px, which
                 ' roughly centres the text on the tick.
-                Using labelFont As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0)
-                    g.DrawString(String.Format("{0}", dx), _
-                    labelFont, _
-                    Brushes.DarkGray, _
-                    CInt(IIf(dx < 10, ix - outSideSign * 1, ix - outSideSign * 5)), iy)
-                End Using
+                g.DrawString(String.Format("{0}", dx), _
+                labelFont, _
+                Brushes.DarkGray, _
+                CInt(IIf(dx < 10, ix - outSideSign * 1, ix - outSideSign * 5)), iy)
             ElseIf (milliMeters Mod 5 = 0) Then
                 tickLength = 5
             Else
@@ -1269,6 +1268,7 @@ Public MustInherit Class DisplayRect
             g.DrawLine(Pens.DarkGray, ix, y, ix, y + outSideSign * tickLength)
             milliMeters += 1
         Next
+        labelFont.Dispose()
     End Sub
 
     Private Sub _DrawMillimeteredRulerVer(ByVal g As Graphics, _
@@ -1280,6 +1280,7 @@ Public MustInherit Class DisplayRect
         Dim milliMeters As Integer = 0
         Dim iy As Single
         Dim ix As Single
+        Dim labelFont As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0)
         For iy = ViewTop To ViewTop + ViewHeight Step px_per_mm_ver * GlobalData.m_ViewZoom               '-- draw all ticks
             If milliMeters Mod 10 = 0 OrElse milliMeters = 0 Then
                 tickLength = 10
@@ -1287,12 +1288,10 @@ Public MustInherit Class DisplayRect
                 ix = CSng(IIf(outSideSign > 0, x + tickLength - 3, x - tickLength - 10))
                 ' milliMeters is a multiple of 10 here, so the division prints a whole
                 ' centimetre number.
-                Using labelFont As New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Pixel, 0)
-                    g.DrawString(String.Format("{0}", milliMeters / 10), _
-                    labelFont, _
-                    Brushes.DarkGray, _
-                    ix, iy)
-                End Using
+                g.DrawString(String.Format("{0}", milliMeters / 10), _
+                labelFont, _
+                Brushes.DarkGray, _
+                ix, iy)
             ElseIf (milliMeters Mod 5 = 0) Then
                 tickLength = 5
             Else
@@ -1303,6 +1302,7 @@ Public MustInherit Class DisplayRect
             g.DrawLine(Pens.DarkGray, x, iy, x + outSideSign * tickLength, iy)
             milliMeters += 1
         Next
+        labelFont.Dispose()
     End Sub
 
 #End Region
