@@ -56,7 +56,8 @@ Public Class TextTests
         t.PreviewText(0) = "HHH"
         Dim g As Graphics = Nothing, bmp = Canvas(200, 100, g)
         t.DrawOnBitmap(g, StandardRotations._0deg)
-        Assert.InRange(Ink(bmp, Color.White).Height, Drawn(t).Height - 1, Drawn(t).Height + 1)
+        Dim preview = Drawn(t).Height
+        Assert.InRange(Ink(bmp, Color.White).Height, preview - 1, preview + 1)
     End Sub
 
     <Fact>
