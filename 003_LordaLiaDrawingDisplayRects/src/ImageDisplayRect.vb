@@ -563,7 +563,8 @@ Public MustInherit Class ImageDisplayRect
         Dim graphicBmp As Bitmap = Nothing
         Dim gr As Graphics = Nothing
 
-        For Each bmpImage As String In Me.Images
+        For count = 0 To m_Images.GetUpperBound(0)
+            Dim bmpImage As String = m_Images(count)
             If bmpImage <> "" Then
 
                 ' The backup copy keeps the source extension and is overwritten if present.
@@ -572,7 +573,7 @@ Public MustInherit Class ImageDisplayRect
                 End If
 
                 ' A slot with no cached bitmap is read again from disk. Unreadable files are
-                ' skipped without advancing the progress count.
+                ' skipped without advancing the progress count; count still follows the slot.
                 If m_Bitmaps(count) Is Nothing Then
                     Try
                         img = CType(System.Drawing.Image.FromFile(bmpImage), Bitmap)
@@ -599,13 +600,14 @@ Public MustInherit Class ImageDisplayRect
                 If Not UseCustomSaveBmpFunc AndAlso ((rotation = StandardRotations._90deg) Or (rotation = StandardRotations._270deg)) Then
                     width = Me.Height
                     height = Me.Width
-                End If
-
-                If Not UseCustomSaveBmpFunc Then
+                    ' The canvas height becomes the exported width after the quarter turn, so
+                    ' that side is padded, by the same rule as below.
+                    If (height Mod 2 <> 0) Then height += 1
+                    If (height Mod 4 <> 0) Then height += 2
+                ElseIf Not UseCustomSaveBmpFunc Then
                     ' Pads the canvas width to a multiple of 4 pixels: odd widths get +1, then
                     ' any width not divisible by 4 gets +2. For example, 5 becomes 6 and then
-                    ' 8, 6 becomes 8, and 4 stays 4. This gives the even width that the 16-bit
-                    ' writer needs.
+                    ' 8, 6 becomes 8, and 4 stays 4.
                     If (width Mod 2 <> 0) Then
                         width += 1
                     End If
@@ -632,15 +634,20 @@ Public MustInherit Class ImageDisplayRect
                 End If
                 gr.DrawImage(img, x, y, img.Width, img.Height)
 
-                If (rotation = StandardRotations._90deg) Or (rotation = StandardRotations._270deg) Then
+                ' The exact rotation is applied, as in ExportBitmaps.
+                If (rotation = StandardRotations._90deg) Then
                     graphicBmp.RotateFlip(RotateFlipType.Rotate90FlipNone)
+                ElseIf (rotation = StandardRotations._180deg) Then
+                    graphicBmp.RotateFlip(RotateFlipType.Rotate180FlipNone)
+                ElseIf (rotation = StandardRotations._270deg) Then
+                    graphicBmp.RotateFlip(RotateFlipType.Rotate270FlipNone)
                 End If
 
+                ' Read before Save16BitsBitmap flips graphicBmp vertically, so this is the
+                ' exported image's top-left pixel.
+                Dim newColor As Color = graphicBmp.GetPixel(0, 0)
                 Save16BitsBitmap(graphicBmp, strPath & Me.ImageName(count))
 
-                ' Save16BitsBitmap has already flipped graphicBmp vertically, so this reads
-                ' the exported image's bottom-left pixel, not its top-left one.
-                Dim newColor As Color = graphicBmp.GetPixel(0, 0)
                 Me.TransparentColor(count) = "[" & newColor.R.ToString() & "," & newColor.G.ToString() & "," & newColor.B.ToString() & "]"
 
                 gr.Dispose()
@@ -648,8 +655,6 @@ Public MustInherit Class ImageDisplayRect
                 If Not img Is m_Bitmaps(count) Then
                     img.Dispose()
                 End If
-
-                count += 1
 
                 logger.IncrementProgress(1)
             End If
@@ -831,7 +836,11 @@ Public MustInherit Class ImageDisplayRect
 
                     Utilities.Utilities.Clear16Bpp(graphicBmp, graphicBmp.Width, _
                                                    graphicBmp.Height, panningColor)
+                    ' DrawOnBitmap draws the selected image, so this slot is selected for it.
+                    Dim selected As Short = SelectedImage
+                    SelectedImage = CShort(i)
                     DrawOnBitmap(gr2, StandardRotations._0deg)
+                    SelectedImage = selected
                 End If
 
                 ' Export applies the exact rotation, unlike the preview methods, which turn
@@ -844,7 +853,8 @@ Public MustInherit Class ImageDisplayRect
                     graphicBmp.RotateFlip(RotateFlipType.Rotate270FlipNone)
                 End If
                 Dim imgVersion As Integer = 0
-                m_ExportedImagesNames(i) = ImageName(i)
+                ' PNG output is named .png, as Save with the PNG extension records it.
+                m_ExportedImagesNames(i) = If(ForceSavePng, ImageName(i, "png"), ImageName(i))
                 If removeDuplicatedNames Then
                     ' If a file with the export name already exists and differs in pixels, a
                     ' counter is appended to the current base name, and the loop repeats until
@@ -865,6 +875,9 @@ Public MustInherit Class ImageDisplayRect
                     End While
                 End If
 
+                ' Read before the 16 and 32-bit writers flip graphicBmp vertically, so this is
+                ' the exported image's top-left pixel.
+                Dim newColor As Color = graphicBmp.GetPixel(0, 0)
                 If ForceSavePng Then
                     graphicBmp.Save(strPath & m_ExportedImagesNames(i), ImageFormat.Png)
                     ' For PNG output, the recorded depth follows the flags, not the depth of
@@ -895,10 +908,6 @@ Public MustInherit Class ImageDisplayRect
                     End If
                 End If
 
-                ' When the 16-bit writer ran above, graphicBmp is now flipped vertically, and
-                ' (0,0) is the exported image's bottom-left pixel. The 32-bit and PNG paths
-                ' are called without that flip inside this method.
-                Dim newColor As Color = graphicBmp.GetPixel(0, 0)
                 If Not Force16bpp Then
                     ' The recorded colour is "[R,G,B]" in decimal, or with Force16bpp a 16-bit
                     ' value in four hex digits, as in "0x001F".
@@ -1324,8 +1333,9 @@ Public MustInherit Class ImageDisplayRect
         ' The pixel data starts after the file header, the info header and the 16 bytes
         ' written from rgma. bfOffBits and bfSize both count those 16 bytes through &H10.
         Dim Size As Int32 = Len(header) + Len(info) + &H10
-        ' Two bytes per pixel with no row padding. For example, an 8x4 bitmap gives 64 bytes.
-        Dim BitmapSize As Int32 = bmp.Width * bmp.Height * 2
+        ' Two bytes per pixel, each row padded to a multiple of 4 bytes as BMP rows are. For
+        ' example, an 8x4 bitmap gives 64 bytes and a 5x4 one 48.
+        Dim BitmapSize As Int32 = ((bmp.Width * 2 + 3) \ 4) * 4 * bmp.Height
 
         Using bw As New FileStream(path, FileMode.Create)
             header.bfOffBits = Size
@@ -1386,10 +1396,9 @@ Public MustInherit Class ImageDisplayRect
             Dim imgdata As BitmapData = bmp.LockBits(New Rectangle(0, 0, info.biWidth, info.biHeight), ImageLockMode.ReadOnly, PixelFormat.Format16bppRgb565)
 
             Dim b(info.biSizeImage - 1) As Byte
-            ' This copies biSizeImage bytes as one block, treating rows as width*2 bytes each.
-            ' LockBits rounds each row's stride up to a multiple of 4 bytes. So the block
-            ' matches the locked rows only when the width is even. For example, width 8 gives
-            ' stride 16, which equals 8*2.
+            ' This copies biSizeImage bytes as one block. LockBits rounds each row's stride up
+            ' to a multiple of 4 bytes, as the BMP rows counted in biSizeImage are, so the
+            ' padded rows match. For example, width 5 gives stride 12.
             System.Runtime.InteropServices.Marshal.Copy(imgdata.Scan0, b, 0, info.biSizeImage)
             bmp.UnlockBits(imgdata)
             bw.Write(b, 0, info.biSizeImage)

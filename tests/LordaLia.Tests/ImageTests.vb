@@ -35,9 +35,10 @@ Public Class ImageTests
 
     <Fact>
     Public Sub ExportBitmaps_WritesEachFilledSlotAtTheFieldSizeAndLogsIt()
-        Dim r = Slots(), logger As New RecLogger()
-        r.ExportBitmaps(TmpDir, StandardRotations._0deg, Double.NaN, Double.NaN, logger, False, False, False, ForceSavePng:=True)
-        Using png As New Bitmap(TmpDir & "blue.bmp")
+        Dim r = Slots(), logger As New RecLogger(), outDir = TmpDir & "png/"
+        Directory.CreateDirectory(outDir)
+        r.ExportBitmaps(outDir, StandardRotations._0deg, Double.NaN, Double.NaN, logger, False, False, False, ForceSavePng:=True)
+        Using png As New Bitmap(outDir & "blue.png")
             Assert.Equal(New Size(40, 30), png.Size)
             Assert.Equal(Color.Blue.ToArgb(), png.GetPixel(0, 0).ToArgb())
         End Using
