@@ -713,8 +713,12 @@ Partial Public MustInherit Class TextDisplayRect
             Dim temp As New Bitmap(1, 1, PixelFormat)
             Dim tempG As Graphics = Graphics.FromImage(temp)
             ' A lone space is measured as "-", so its glyph bitmap still gets its height and
-            ' margins from a visible character.
+            ' margins from a visible character. The view zoom is set aside for the measure, so
+            ' the glyph is measured at the unzoomed font that draws it below.
+            Dim viewZoom As Single = GlobalData.m_ViewZoom
+            GlobalData.m_ViewZoom = 1
             Dim tempsize As Size = GetTextMetrics43Inches(tempG, IIf(bRotate, StandardRotations._90deg, StandardRotations._0deg), marginX, marginY, fontHeight, IIf(s <> " ", s, "-"))
+            GlobalData.m_ViewZoom = viewZoom
 
             If s = " " Then
                 w = tempsize.Width
