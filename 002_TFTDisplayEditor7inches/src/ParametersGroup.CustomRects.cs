@@ -19,8 +19,8 @@ namespace TFTDisplayEditor_7_inches
             // The count of existing image rects serves as both the limit check and the suffix of
             // the new field's section and ID names. With 3 image rects on the screen, the new one
             // gets "CustomImage3" and "Custom_Image3" and index 3, and the fourth call after that
-            // is refused. If a field is removed, the count drops, so a later field can get a
-            // suffix that an existing one still uses.
+            // is refused. If a remaining field holds that index after a removal, the next free
+            // one is taken, counting on from 9 to 0.
             int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.JollyImage);
             // Ten custom fields of each kind is the ceiling. At the limit the user sees a message,
             // and nothing is created, registered or recorded for undo.
@@ -35,7 +35,7 @@ namespace TFTDisplayEditor_7_inches
                 return;
             }
 
-            TargetDisplayParameter r = CreateCustomImageRect(currentCount);
+            TargetDisplayParameter r = CreateCustomImageRect(Enumerable.Range(currentCount, 10).Select(i => i % 10).First(i => m_CustomImageRects.All(obj => obj.Index != i)));
             // Every new image field opens with the same placeholder picture from the startup logos
             // folder until the user picks another one.
             ((TFTDisplayEditor_7_inches.DisplayRects.Image.GenericImage)r.RelatedDisplayRect).set_Image(0, $"{Global.StartupLogosImgPath}{"vietato.png"}");
@@ -162,7 +162,7 @@ namespace TFTDisplayEditor_7_inches
         public void AddNewCustomAnimatedImageRect()
         {
             // The animation limit and its naming suffix count only AnimatedImageRect items on this
-            // screen.
+            // screen; a suffix still held after a removal gives way to the next free one.
             int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.JollyAnimation);
             if (currentCount >= 10)
             {
@@ -175,7 +175,7 @@ namespace TFTDisplayEditor_7_inches
                 return;
             }
 
-            TargetDisplayParameter r = CreateCustomAnimatedImageRect(currentCount);
+            TargetDisplayParameter r = CreateCustomAnimatedImageRect(Enumerable.Range(currentCount, 10).Select(i => i % 10).First(i => m_CustomAnimationRects.All(obj => obj.Index != i)));
             // Each new animation starts from a single placeholder frame, which matches the lower
             // bound of the 1..16 "Frames" range of its Frames row.
             ((TFTDisplayEditor_7_inches.DisplayRects.Image.GenericAnimation)r.RelatedDisplayRect).set_Image(0, $"{Global.StartupStateImgPath}{"alarm.png"}");
@@ -258,7 +258,8 @@ namespace TFTDisplayEditor_7_inches
         public void AddNewCustomTextRect()
         {
             // The text-field limit counts every TwoStateTextRect on the screen, so text rects of
-            // that kind added by other means also use up the ten slots.
+            // that kind added by other means also use up the ten slots. An index still held after a
+            // removal gives way to the next free one.
             int currentCount = m_DisplayRects.Count(obj => obj.ItemName == DisplayItem.JollyMessage);
             if (currentCount >= 10)
             {
@@ -271,7 +272,7 @@ namespace TFTDisplayEditor_7_inches
                 return;
             }
 
-            TargetDisplayParameter r = CreateCustomTextRect(currentCount);
+            TargetDisplayParameter r = CreateCustomTextRect(Enumerable.Range(currentCount, 10).Select(i => i % 10).First(i => m_CustomTextRects.All(obj => obj.Index != i)));
             r.IsJustAdded = true;
             EndAddingCustomRect(r);
         }
