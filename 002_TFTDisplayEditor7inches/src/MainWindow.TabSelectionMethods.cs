@@ -545,7 +545,7 @@ namespace TFTDisplayEditor_7_inches
 		/// </summary>
 		public void picImage_MouseUp( object sender, System.Windows.Forms.MouseEventArgs e )
 		{
-			if ( m_bLoadingProject ) return;
+			if ( m_bLoadingProject || m_SelectedScreen == null ) return;
 
 			if ( m_TimerRefreshWhileMoving != null ) m_TimerRefreshWhileMoving.Stop();
 			m_TimerRefreshWhileMoving = null;
@@ -641,7 +641,8 @@ namespace TFTDisplayEditor_7_inches
 				  ! (m_SelectedScreen.SelectedRect is TFTDisplayEditor_7_inches.DisplayRects.Image.BackgroundImageDisplayRect) &&
 			     m_IsDraggingRect == true )
 			{
-				TargetDisplayFieldsGroup curGroup = null;
+				// The group is also read when a group drag resizes, for the grid refresh below.
+				TargetDisplayFieldsGroup curGroup = m_SelectedScreen.SelectedFieldsGroup;
 				m_SelectedScreen.BackupSelectedRectGridItemsValues();
 				if ( m_bOnBorder.Horizontal == BorderHor.None && m_bOnBorder.Vertical == BorderVer.None )
 				{
