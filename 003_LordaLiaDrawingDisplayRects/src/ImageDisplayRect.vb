@@ -595,17 +595,8 @@ Public MustInherit Class ImageDisplayRect
                     Utilities.Utilities.ReplaceTransparentColor(img, Color.Magenta)
                 End If
 
-                ' For quarter turns the canvas is drawn with swapped sides and rotated after
-                ' drawing. That is skipped when UseCustomSaveBmpFunc is set.
-                If Not UseCustomSaveBmpFunc AndAlso ((rotation = StandardRotations._90deg) Or (rotation = StandardRotations._270deg)) Then
-                    width = Me.Height
-                    height = Me.Width
-                    ' The canvas height becomes the exported width after the quarter turn, so
-                    ' that side is padded, by the same rule as below.
-                    If (height Mod 2 <> 0) Then height += 1
-                    If (height Mod 4 <> 0) Then height += 2
-                ElseIf Not UseCustomSaveBmpFunc Then
-                    ' Pads the canvas width to a multiple of 4 pixels: odd widths get +1, then
+                If Not UseCustomSaveBmpFunc Then
+                    ' Pads the exported width to a multiple of 4 pixels: odd widths get +1, then
                     ' any width not divisible by 4 gets +2. For example, 5 becomes 6 and then
                     ' 8, 6 becomes 8, and 4 stays 4.
                     If (width Mod 2 <> 0) Then
@@ -614,6 +605,14 @@ Public MustInherit Class ImageDisplayRect
                     If (width Mod 4 <> 0) Then
                         width += 2
                     End If
+                End If
+
+                ' For quarter turns the canvas is drawn with swapped sides and rotated after
+                ' drawing, so the padded width is the canvas height. That is skipped when
+                ' UseCustomSaveBmpFunc is set.
+                If Not UseCustomSaveBmpFunc AndAlso ((rotation = StandardRotations._90deg) Or (rotation = StandardRotations._270deg)) Then
+                    height = width
+                    width = Me.Height
                 End If
                 graphicBmp = New Bitmap(width, height, PixelFormat.Format24bppRgb)
                 graphicBmp.SetResolution(96, 96)
