@@ -641,7 +641,7 @@ namespace TFTDisplayEditor_7_inches
 				  ! (m_SelectedScreen.SelectedRect is TFTDisplayEditor_7_inches.DisplayRects.Image.BackgroundImageDisplayRect) &&
 			     m_IsDraggingRect == true )
 			{
-				// The group is also read when a group drag resizes, for the grid refresh below.
+				// Read once for a group drag, whether it moves or resizes (the grid refresh below).
 				TargetDisplayFieldsGroup curGroup = m_SelectedScreen.SelectedFieldsGroup;
 				m_SelectedScreen.BackupSelectedRectGridItemsValues();
 				if ( m_bOnBorder.Horizontal == BorderHor.None && m_bOnBorder.Vertical == BorderVer.None )
@@ -650,7 +650,6 @@ namespace TFTDisplayEditor_7_inches
 						m_SelectedScreen.SelectedRect.MoveFromView( e.Location );
 					else
 					{
-						curGroup = m_SelectedScreen.SelectedFieldsGroup;
 						if ( curGroup != null )
 						{
 							// Two passes: every visible member must accept the move before any is
